@@ -41,7 +41,7 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
     End Property
     Public Overrides ReadOnly Property AcScriptItemGroupName As String
         Get
-            Return TORTERIO.CBoxToolsCAD.CBoxConstants.CBoxGroupName_CADDIV(LanguageCodeAsInt)
+            Return TORTERIO.CBox.CBoxToolsCAD.CBoxConstants.CBoxGroupName_CADDIV(LanguageCodeAsInt)
         End Get
     End Property
     Public Overrides ReadOnly Property AcScriptItemEnabled As Boolean
@@ -166,7 +166,7 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
         Set(Value As String)
             ' A rejected name shows a message and keeps the previous value. An empty or blank
             ' value has no disallowed characters and is stored as "".
-            If Value.Trim.IndexOfAny(TORTERIO.CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES) >= 0 Then
+            If Value.Trim.IndexOfAny(TORTERIO.CBox.CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES) >= 0 Then
                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                     MsgBox("Bemaßungsstil-Name enthält nicht zulässige Zeichen " &
                             "(nicht zulässig: '" & CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES & "').")
@@ -231,7 +231,7 @@ End Class
     End Property
     Public Overrides ReadOnly Property AcScriptItemGroupName As String
         Get
-            Return TORTERIO.CBoxToolsCAD.CBoxConstants.CBoxGroupName_CADDIV(LanguageCodeAsInt)
+            Return TORTERIO.CBox.CBoxToolsCAD.CBoxConstants.CBoxGroupName_CADDIV(LanguageCodeAsInt)
         End Get
     End Property
     Public Overrides ReadOnly Property AcScriptItemEnabled As Boolean
@@ -353,7 +353,7 @@ End Class
             ' the "no name" message.
             If Value.Trim.Length = 0 Then
                 pLayerName = Value.Trim
-            ElseIf Value.Trim.IndexOfAny(TORTERIO.CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES) >= 0 Then
+            ElseIf Value.Trim.IndexOfAny(TORTERIO.CBox.CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES) >= 0 Then
                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                     MsgBox("Layer-Name enthält nicht zulässige Zeichen " &
                             "(nicht zulässig: '" & CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES & "').")
@@ -417,7 +417,7 @@ End Class
     End Property
     Public Overrides ReadOnly Property AcScriptItemGroupName As String
         Get
-            Return TORTERIO.CBoxToolsCAD.CBoxConstants.CBoxGroupName_CADDIV(LanguageCodeAsInt)
+            Return TORTERIO.CBox.CBoxToolsCAD.CBoxConstants.CBoxGroupName_CADDIV(LanguageCodeAsInt)
         End Get
     End Property
     Public Overrides ReadOnly Property AcScriptItemEnabled As Boolean

@@ -1,0 +1,22 @@
+Namespace My
+
+    ''' <summary>The settings of the script objects: the appSettings of the host program's .config
+    ''' file, read once; a value set here lasts for the run.</summary>
+    Friend NotInheritable Class MySettings
+
+        Public Shared ReadOnly Property [Default] As New MySettings
+
+        ''' <summary>The template drawing that layers, styles and blocks are brought in from ("" = none).</summary>
+        Public Property TemplateDWG As String = If(Global.System.Configuration.ConfigurationManager.AppSettings("TemplateDWG"), "")
+
+    End Class
+
+    Friend Module MySettingsProperty
+        Friend ReadOnly Property Settings As MySettings
+            Get
+                Return MySettings.Default
+            End Get
+        End Property
+    End Module
+
+End Namespace

@@ -1,0 +1,669 @@
+' Stand-in for AutoCAD's entities and block records (Autodesk.AutoCAD.DatabaseServices), with the
+' geometry the jobs need computed for real.
+Imports Autodesk.AutoCAD.Runtime
+Imports Autodesk.AutoCAD.Colors
+Imports Autodesk.AutoCAD.Geometry
+
+Namespace Autodesk.AutoCAD.DatabaseServices
+
+    Public Structure Extents3d
+        Public ReadOnly Property MinPoint As Point3d
+        Public ReadOnly Property MaxPoint As Point3d
+        Public Sub New(min As Point3d, max As Point3d)
+            MinPoint = min : MaxPoint = max
+        End Sub
+        Public Sub AddPoint(p As Point3d)
+            _MinPoint = New Point3d(Math.Min(MinPoint.X, p.X), Math.Min(MinPoint.Y, p.Y), Math.Min(MinPoint.Z, p.Z))
+            _MaxPoint = New Point3d(Math.Max(MaxPoint.X, p.X), Math.Max(MaxPoint.Y, p.Y), Math.Max(MaxPoint.Z, p.Z))
+        End Sub
+        Public Sub AddExtents(e As Extents3d)
+            AddPoint(e.MinPoint) : AddPoint(e.MaxPoint)
+        End Sub
+        Friend Shared Function Of3d(points As IEnumerable(Of Point3d)) As Extents3d
+            If Not points.Any() Then Throw New Exception(ErrorStatus.InvalidInput, "no extents")
+            Dim e As New Extents3d(points.First, points.First)
+            For Each p In points : e.AddPoint(p) : Next
+            Return e
+        End Function
+    End Structure
+
+    Public MustInherit Class Entity
+        Inherits DBObject
+        Friend pLayer As ObjectId
+        Friend pLinetype As ObjectId
+        Friend pColor As Color
+
+        Private Function Table(name As String) As SymbolTable
+            Return If(Db, HostApplicationServices.WorkingDatabase).TableOf(name)
+        End Function
+
+        Public Property Layer As String
+            Get
+                Return If(pLayer.IsNull, "", DirectCast(pLayer.Obj, LayerTableRecord).Name)
+            End Get
+            Set(value As String)
+                CheckWrite()
+                pLayer = Table("LayerTableId").Item(value)
+            End Set
+        End Property
+        <Dwg(Table:="LayerTableId")> Public Property LayerId As ObjectId
+            Get
+                Return pLayer
+            End Get
+            Set(value As ObjectId)
+                CheckWrite()
+                If Not TypeOf value.Obj Is LayerTableRecord Then Throw New Exception(ErrorStatus.InvalidInput, "not a layer")
+                pLayer = value
+            End Set
+        End Property
+        Public Property Linetype As String
+            Get
+                Return If(pLinetype.IsNull, "", DirectCast(pLinetype.Obj, LinetypeTableRecord).Name)
+            End Get
+            Set(value As String)
+                CheckWrite()
+                pLinetype = Table("LinetypeTableId").Item(value)
+            End Set
+        End Property
+        <Dwg(Table:="LinetypeTableId")> Public Property LinetypeId As ObjectId
+            Get
+                Return pLinetype
+            End Get
+            Set(value As ObjectId)
+                CheckWrite()
+                pLinetype = value
+            End Set
+        End Property
+        <Dwg> Public Property Color As Color
+            Get
+                Return If(pColor, Color.FromColorIndex(ColorMethod.ByLayer, 256))
+            End Get
+            Set(value As Color)
+                CheckWrite()
+                pColor = value
+            End Set
+        End Property
+        Public Property ColorIndex As Integer
+            Get
+                Return Color.ColorIndex
+            End Get
+            Set(value As Integer)
+                Color = Color.FromColorIndex(ColorMethod.ByAci, CShort(value))
+            End Set
+        End Property
+        <Dwg> Public Property LineWeight As LineWeight = LineWeight.ByLayer
+        <Dwg> Public Property Visible As Boolean = True
+
+        Public ReadOnly Property BlockId As ObjectId
+            Get
+                Return OwnerId
+            End Get
+        End Property
+        Public ReadOnly Property BlockName As String
+            Get
+                Return If(TypeOf OwnerObj Is BlockTableRecord, DirectCast(OwnerObj, BlockTableRecord).Name, "")
+            End Get
+        End Property
+
+        ''' <summary>Takes the current layer, colour and linetype of the database.</summary>
+        Public Sub SetDatabaseDefaults()
+            SetDatabaseDefaults(If(Db, HostApplicationServices.WorkingDatabase))
+        End Sub
+        Public Sub SetDatabaseDefaults(d As Database)
+            pLayer = d.Clayer : pColor = d.Cecolor : pLinetype = d.Celtype
+        End Sub
+        Friend Sub FillDefaults(d As Database)
+            If pLayer.IsNull Then pLayer = d.Clayer
+            If pLinetype.IsNull Then pLinetype = d.Celtype
+            If pColor Is Nothing Then pColor = d.Cecolor
+        End Sub
+
+        Friend Overrides Sub CheckCanErase()
+            Dim l = TryCast(pLayer.Obj, LayerTableRecord)
+            If l IsNot Nothing AndAlso l.IsLocked Then Throw New Exception(ErrorStatus.OnLockedLayer)
+        End Sub
+
+        ''' <summary>The points that span the entity, for its extents.</summary>
+        Friend Overridable Function ExtentPoints() As IEnumerable(Of Point3d)
+            Return New Point3d() {}
+        End Function
+        Public ReadOnly Property GeometricExtents As Extents3d
+            Get
+                Return Extents3d.Of3d(ExtentPoints())
+            End Get
+        End Property
+        ''' <summary>Applies a transformation to the entity's geometry.</summary>
+        Public Overridable Sub TransformBy(m As Matrix3d)
+            CheckWrite()
+        End Sub
+        Public Function GetTransformedCopy(m As Matrix3d) As Entity
+            Dim c = DirectCast(Clone(), Entity)
+            c.TransformBy(m)
+            Return c
+        End Function
+    End Class
+
+    Public Class BlockTableRecord
+        Inherits SymbolTableRecord
+        Implements IEnumerable(Of ObjectId)
+        Public Const ModelSpace As String = "*Model_Space"
+        Public Const PaperSpace As String = "*Paper_Space"
+        Friend Entities As New List(Of ObjectId)
+        Friend DrawOrder As ObjectId
+        <Dwg> Public Property Origin As Point3d
+        <Dwg> Public Property Comments As String = ""
+        <Dwg> Public Property PathName As String = ""
+
+        Public ReadOnly Property IsLayout As Boolean
+            Get
+                Return Name.StartsWith(ModelSpace, StringComparison.OrdinalIgnoreCase) OrElse Name.StartsWith(PaperSpace, StringComparison.OrdinalIgnoreCase)
+            End Get
+        End Property
+        Public ReadOnly Property IsAnonymous As Boolean
+            Get
+                Return Name.StartsWith("*") AndAlso Not IsLayout
+            End Get
+        End Property
+        Public ReadOnly Property IsFromExternalReference As Boolean
+            Get
+                Return PathName <> ""
+            End Get
+        End Property
+        Public ReadOnly Property IsFromOverlayReference As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+        Public ReadOnly Property IsAProxy As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+        Public ReadOnly Property HasAttributeDefinitions As Boolean
+            Get
+                Return Me.Any(Function(id) TypeOf id.Obj Is AttributeDefinition)
+            End Get
+        End Property
+
+        Public Function AppendEntity(ent As Entity) As ObjectId
+            CheckWrite()
+            Dim d = Db
+            d.AddObject(ent, Me)
+            ent.FillDefaults(d)
+            Entities.Add(ent.ObjectId)
+            Return ent.ObjectId
+        End Function
+
+        ''' <summary>The block references that use this block, in all spaces and blocks.</summary>
+        Public Function GetBlockReferenceIds(directOnly As Boolean, forceValidity As Boolean) As ObjectIdCollection
+            Return New ObjectIdCollection(Db.Objects.OfType(Of BlockReference).Where(Function(r) Not r.ErasedFlag AndAlso r.BlockTableRecord.Obj Is Me AndAlso r.OwnerObj IsNot Nothing).Select(Function(r) r.ObjectId))
+        End Function
+
+        ''' <summary>The draw order table of this block, created on first use; it starts in the order of
+        ''' the entities.</summary>
+        Public ReadOnly Property DrawOrderTableId As ObjectId
+            Get
+                If DrawOrder.IsNull Then
+                    Dim t As New DrawOrderTable
+                    DrawOrder = Db.AddObject(t, Me)
+                End If
+                Return DrawOrder
+            End Get
+        End Property
+
+        Friend Overrides Function OwnedObjects() As IEnumerable(Of DBObject)
+            Return Entities.Select(Function(i) i.Obj)
+        End Function
+
+        Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
+            Return Entities.Where(Function(r) Not r.IsErased).ToList().GetEnumerator()
+        End Function
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
+    End Class
+
+    ''' <summary>The draw order of a block's entities: a list of their ids, first drawn first.</summary>
+    Public Class DrawOrderTable
+        Inherits DBObject
+        Friend Order As New List(Of ObjectId)
+
+        Private Function Current() As List(Of ObjectId)
+            Dim btr = DirectCast(OwnerObj, BlockTableRecord)
+            Order.RemoveAll(Function(i) Not btr.Entities.Contains(i))
+            For Each i In btr.Entities
+                If Not Order.Contains(i) Then Order.Add(i)
+            Next
+            Return Order
+        End Function
+        Public Function GetFullDrawOrder(honorSortentsMask As Byte) As ObjectIdCollection
+            Return New ObjectIdCollection(Current().Where(Function(i) Not i.IsErased))
+        End Function
+        Public Sub MoveToTop(ids As ObjectIdCollection)
+            CheckWrite()
+            Dim l = Current()
+            For Each i In ids : l.Remove(i) : Next
+            l.AddRange(ids)
+        End Sub
+        Public Sub MoveToBottom(ids As ObjectIdCollection)
+            CheckWrite()
+            Dim l = Current()
+            For Each i In ids : l.Remove(i) : Next
+            l.InsertRange(0, ids)
+        End Sub
+    End Class
+
+    Public MustInherit Class Curve
+        Inherits Entity
+        Public Overridable Property Closed As Boolean
+        Public Overridable Property StartPoint As Point3d
+        Public Overridable Property EndPoint As Point3d
+    End Class
+
+    Public Class Line
+        Inherits Curve
+        Private pStart, pEnd As Point3d
+        Public Sub New()
+        End Sub
+        Public Sub New(p1 As Point3d, p2 As Point3d)
+            pStart = p1 : pEnd = p2
+        End Sub
+        <Dwg> Public Overrides Property StartPoint As Point3d
+            Get
+                Return pStart
+            End Get
+            Set(value As Point3d)
+                CheckWrite() : pStart = value
+            End Set
+        End Property
+        <Dwg> Public Overrides Property EndPoint As Point3d
+            Get
+                Return pEnd
+            End Get
+            Set(value As Point3d)
+                CheckWrite() : pEnd = value
+            End Set
+        End Property
+        Public ReadOnly Property Length As Double
+            Get
+                Return pStart.DistanceTo(pEnd)
+            End Get
+        End Property
+        Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
+            Return {pStart, pEnd}
+        End Function
+        Public Overrides Sub TransformBy(m As Matrix3d)
+            MyBase.TransformBy(m)
+            pStart = pStart.TransformBy(m) : pEnd = pEnd.TransformBy(m)
+        End Sub
+    End Class
+
+    ''' <summary>A lightweight polyline: 2D vertices with bulges and widths at an elevation.</summary>
+    Public Class Polyline
+        Inherits Curve
+        Friend Structure Vertex
+            Public P As Point2d, Bulge As Double, StartWidth As Double, EndWidth As Double
+        End Structure
+        Friend Vertices As New List(Of Vertex)
+        Private pClosed As Boolean
+        <Dwg> Public Property Elevation As Double
+        <Dwg> Public Overrides Property Closed As Boolean
+            Get
+                Return pClosed
+            End Get
+            Set(value As Boolean)
+                CheckWrite() : pClosed = value
+            End Set
+        End Property
+        ''' <summary>The vertices in the drawing file: "x,y,bulge,startwidth,endwidth" separated by ";".</summary>
+        <Dwg> Friend Property VertexList As String
+            Get
+                Return String.Join(";", Vertices.Select(Function(v) String.Join(",", {v.P.X, v.P.Y, v.Bulge, v.StartWidth, v.EndWidth}.Select(Function(d) d.ToString("R", Globalization.CultureInfo.InvariantCulture)))))
+            End Get
+            Set(value As String)
+                Vertices.Clear()
+                For Each s In value.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
+                    Dim d = s.Split(","c).Select(Function(x) Double.Parse(x, Globalization.CultureInfo.InvariantCulture)).ToArray()
+                    Vertices.Add(New Vertex With {.P = New Point2d(d(0), d(1)), .Bulge = If(d.Length > 2, d(2), 0), .StartWidth = If(d.Length > 3, d(3), 0), .EndWidth = If(d.Length > 4, d(4), 0)})
+                Next
+            End Set
+        End Property
+        Public ReadOnly Property NumberOfVertices As Integer
+            Get
+                Return Vertices.Count
+            End Get
+        End Property
+        Public Sub AddVertexAt(index As Integer, p As Point2d, bulge As Double, startWidth As Double, endWidth As Double)
+            CheckWrite()
+            Vertices.Insert(index, New Vertex With {.P = p, .Bulge = bulge, .StartWidth = startWidth, .EndWidth = endWidth})
+        End Sub
+        Public Sub RemoveVertexAt(index As Integer)
+            CheckWrite()
+            Vertices.RemoveAt(index)
+        End Sub
+        Public Function GetPoint2dAt(index As Integer) As Point2d
+            Return Vertices(index).P
+        End Function
+        Public Function GetPoint3dAt(index As Integer) As Point3d
+            Return New Point3d(Vertices(index).P.X, Vertices(index).P.Y, Elevation)
+        End Function
+        Public Function GetBulgeAt(index As Integer) As Double
+            Return Vertices(index).Bulge
+        End Function
+        Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
+            Return Enumerable.Range(0, Vertices.Count).Select(Function(i) GetPoint3dAt(i))
+        End Function
+        Public Overrides Property StartPoint As Point3d
+            Get
+                Return GetPoint3dAt(0)
+            End Get
+            Set(value As Point3d)
+                SetPointAt(0, New Point2d(value.X, value.Y))
+            End Set
+        End Property
+        Public Overrides Property EndPoint As Point3d
+            Get
+                Return GetPoint3dAt(Vertices.Count - 1)
+            End Get
+            Set(value As Point3d)
+                SetPointAt(Vertices.Count - 1, New Point2d(value.X, value.Y))
+            End Set
+        End Property
+        Public Sub SetPointAt(index As Integer, p As Point2d)
+            CheckWrite()
+            Dim v = Vertices(index)
+            v.P = p
+            Vertices(index) = v
+        End Sub
+        Public Overrides Sub TransformBy(m As Matrix3d)
+            MyBase.TransformBy(m)
+            For i = 0 To Vertices.Count - 1
+                Dim v = Vertices(i)
+                Dim p = GetPoint3dAt(i).TransformBy(m)
+                v.P = New Point2d(p.X, p.Y)
+                Vertices(i) = v
+                If i = 0 Then Elevation = p.Z
+            Next
+        End Sub
+    End Class
+
+    ''' <summary>A 2D or 3D polyline; its vertices are kept as points (the vertex objects are not modelled).</summary>
+    Public MustInherit Class PolylineWithPoints
+        Inherits Curve
+        Friend Points As New List(Of Point3d)
+        Private pClosed As Boolean
+        <Dwg> Public Overrides Property Closed As Boolean
+            Get
+                Return pClosed
+            End Get
+            Set(value As Boolean)
+                CheckWrite() : pClosed = value
+            End Set
+        End Property
+        ''' <summary>The vertices in the drawing file: "x,y,z" separated by ";".</summary>
+        <Dwg> Friend Property PointList As String
+            Get
+                Return String.Join(";", Points.Select(Function(p) DwgFile.Format(p)))
+            End Get
+            Set(value As String)
+                Points = value.Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) DwgFile.ParsePoint(s)).ToList()
+            End Set
+        End Property
+        Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
+            Return Points
+        End Function
+        Public Overrides Sub TransformBy(m As Matrix3d)
+            MyBase.TransformBy(m)
+            Points = Points.Select(Function(p) p.TransformBy(m)).ToList()
+        End Sub
+    End Class
+    Public Class Polyline2d
+        Inherits PolylineWithPoints
+    End Class
+    Public Class Polyline3d
+        Inherits PolylineWithPoints
+    End Class
+
+    Public Enum AttachmentPoint
+        TopLeft = 1
+        TopCenter = 2
+        TopRight = 3
+        MiddleLeft = 4
+        MiddleCenter = 5
+        MiddleRight = 6
+        BottomLeft = 7
+        BottomCenter = 8
+        BottomRight = 9
+        BaseLeft = 10
+        BaseCenter = 11
+        BaseRight = 12
+        BaseAlign = 13
+        BottomAlign = 14
+        MiddleAlign = 15
+        TopAlign = 16
+        BaseFit = 17
+        BottomFit = 18
+        MiddleFit = 19
+        TopFit = 20
+        BaseMid = 21
+        BottomMid = 22
+        MiddleMid = 23
+        TopMid = 24
+    End Enum
+
+    Public Class DBText
+        Inherits Entity
+        Private pTextStyle As ObjectId
+        <Dwg> Public Property TextString As String = ""
+        <Dwg> Public Property Position As Point3d
+        <Dwg> Public Property AlignmentPoint As Point3d
+        <Dwg> Public Property Height As Double = 2.5
+        <Dwg> Public Property Rotation As Double
+        <Dwg> Public Property WidthFactor As Double = 1
+        <Dwg> Public Property Justify As AttachmentPoint = AttachmentPoint.BaseLeft
+        <Dwg> Public Property Normal As Vector3d = Vector3d.ZAxis
+        <Dwg(Table:="TextStyleTableId")> Public Property TextStyleId As ObjectId
+            Get
+                Return pTextStyle
+            End Get
+            Set(value As ObjectId)
+                CheckWrite() : pTextStyle = value
+            End Set
+        End Property
+        Public ReadOnly Property TextStyleName As String
+            Get
+                Return If(pTextStyle.IsNull, "", DirectCast(pTextStyle.Obj, TextStyleTableRecord).Name)
+            End Get
+        End Property
+        Public ReadOnly Property IsDefaultAlignment As Boolean
+            Get
+                Return Justify = AttachmentPoint.BaseLeft
+            End Get
+        End Property
+        Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
+            Dim w = Height * WidthFactor * 0.8 * Math.Max(1, TextString.Length)
+            Dim m = Matrix3d.Rotation(Rotation, Normal, Position)
+            Return {Position, New Point3d(Position.X + w, Position.Y, Position.Z).TransformBy(m), New Point3d(Position.X + w, Position.Y + Height, Position.Z).TransformBy(m), New Point3d(Position.X, Position.Y + Height, Position.Z).TransformBy(m)}
+        End Function
+        Public Overrides Sub TransformBy(m As Matrix3d)
+            MyBase.TransformBy(m)
+            Dim dir = New Vector3d(Math.Cos(Rotation), Math.Sin(Rotation), 0).TransformBy(m)
+            Height *= New Vector3d(0, 1, 0).TransformBy(m).Length
+            Position = Position.TransformBy(m) : AlignmentPoint = AlignmentPoint.TransformBy(m)
+            Rotation = Math.Atan2(dir.Y, dir.X)
+        End Sub
+    End Class
+
+    Public Class MText
+        Inherits Entity
+        Private pTextStyle As ObjectId
+        <Dwg> Public Property Contents As String = ""
+        <Dwg> Public Property Location As Point3d
+        <Dwg> Public Property TextHeight As Double = 2.5
+        <Dwg> Public Property Width As Double
+        <Dwg> Public Property Rotation As Double
+        <Dwg> Public Property Attachment As AttachmentPoint = AttachmentPoint.TopLeft
+        <Dwg(Table:="TextStyleTableId")> Public Property TextStyleId As ObjectId
+            Get
+                Return pTextStyle
+            End Get
+            Set(value As ObjectId)
+                CheckWrite() : pTextStyle = value
+            End Set
+        End Property
+        Public ReadOnly Property Text As String
+            Get
+                Return Contents
+            End Get
+        End Property
+        Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
+            Return {Location, New Point3d(Location.X + Math.Max(Width, TextHeight), Location.Y - TextHeight, Location.Z)}
+        End Function
+        Public Overrides Sub TransformBy(m As Matrix3d)
+            MyBase.TransformBy(m)
+            Location = Location.TransformBy(m)
+        End Sub
+    End Class
+
+    Public Class AttributeDefinition
+        Inherits DBText
+        <Dwg> Public Property Tag As String = ""
+        <Dwg> Public Property Prompt As String = ""
+        <Dwg> Public Property Invisible As Boolean
+        <Dwg> Public Property Constant As Boolean
+        <Dwg> Public Property Preset As Boolean
+        <Dwg> Public Property Verifiable As Boolean
+        <Dwg> Public Property LockPositionInBlock As Boolean
+    End Class
+
+    Public Class AttributeReference
+        Inherits DBText
+        <Dwg> Public Property Tag As String = ""
+        <Dwg> Public Property Invisible As Boolean
+        <Dwg> Public Property LockPositionInBlock As Boolean
+        ''' <summary>Takes tag, text and properties from the definition, placed by the block's transform.</summary>
+        Public Sub SetAttributeFromBlock(def As AttributeDefinition, blockTransform As Matrix3d)
+            For Each p In GetType(DBText).GetProperties().Where(Function(x) x.CanWrite AndAlso x.DeclaringType Is GetType(DBText))
+                p.SetValue(Me, p.GetValue(def))
+            Next
+            Tag = def.Tag : Invisible = def.Invisible : LockPositionInBlock = def.LockPositionInBlock
+            LayerId = def.LayerId : pColor = def.pColor : pLinetype = def.pLinetype
+            TransformBy(blockTransform)
+        End Sub
+        Friend Overrides Sub CheckCanErase()
+        End Sub
+    End Class
+
+    ''' <summary>The attributes of a block reference.</summary>
+    Public Class AttributeCollection
+        Implements IEnumerable(Of ObjectId)
+        Private ReadOnly Owner As BlockReference
+        Friend Sub New(owner As BlockReference)
+            Me.Owner = owner
+        End Sub
+        Private ReadOnly Property Live As List(Of ObjectId)
+            Get
+                Return Owner.Attributes.Where(Function(i) Not i.IsErased).ToList()
+            End Get
+        End Property
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Live.Count
+            End Get
+        End Property
+        Default Public ReadOnly Property Item(index As Integer) As ObjectId
+            Get
+                Return Live(index)
+            End Get
+        End Property
+        Public Function AppendAttribute(att As AttributeReference) As ObjectId
+            Owner.CheckWrite()
+            Dim id = Owner.Db.AddObject(att, Owner)
+            att.FillDefaults(Owner.Db)
+            Owner.Attributes.Add(id)
+            Return id
+        End Function
+        Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
+            Return Live.GetEnumerator()
+        End Function
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
+    End Class
+
+    Public Class BlockReference
+        Inherits Entity
+        Friend Attributes As New List(Of ObjectId)
+        Private pBlock As ObjectId
+        <Dwg> Public Property Position As Point3d
+        <Dwg> Public Property Rotation As Double
+        <Dwg> Public Property ScaleFactors As New Scale3d(1)
+        <Dwg> Public Property Normal As Vector3d = Vector3d.ZAxis
+
+        Public Sub New()
+        End Sub
+        Public Sub New(position As Point3d, blockTableRecord As ObjectId)
+            Me.Position = position : pBlock = blockTableRecord
+        End Sub
+
+        <Dwg(Table:="BlockTableId")> Public Property BlockTableRecord As ObjectId
+            Get
+                Return pBlock
+            End Get
+            Set(value As ObjectId)
+                CheckWrite() : pBlock = value
+            End Set
+        End Property
+        Public ReadOnly Property Name As String
+            Get
+                Return If(pBlock.IsNull, "", DirectCast(pBlock.Obj, BlockTableRecord).Name)
+            End Get
+        End Property
+        Public ReadOnly Property AttributeCollection As AttributeCollection
+            Get
+                Return New AttributeCollection(Me)
+            End Get
+        End Property
+
+        ''' <summary>Block definition coordinates to world: scale, rotate, orient by the normal, move.</summary>
+        Public ReadOnly Property BlockTransform As Matrix3d
+            Get
+                Dim origin = If(pBlock.IsNull, Point3d.Origin, DirectCast(pBlock.Obj, BlockTableRecord).Origin)
+                Dim s As New Matrix3d({ScaleFactors.X, 0, 0, 0, 0, ScaleFactors.Y, 0, 0, 0, 0, ScaleFactors.Z, 0, 0, 0, 0, 1})
+                Dim ocs = Matrix3d.PlaneToWorld(Normal)
+                Dim posOcs = Position.TransformBy(ocs.Inverse)
+                Return ocs * Matrix3d.Displacement(posOcs.GetAsVector) * Matrix3d.Rotation(Rotation, Vector3d.ZAxis, Point3d.Origin) * s * Matrix3d.Displacement(origin.GetAsVector.Negate)
+            End Get
+        End Property
+
+        Public Overrides Sub TransformBy(m As Matrix3d)
+            MyBase.TransformBy(m)
+            Dim newT = m * BlockTransform
+            Dim xA = Vector3d.XAxis.TransformBy(newT), yA = Vector3d.YAxis.TransformBy(newT), zA = Vector3d.ZAxis.TransformBy(newT)
+            Dim n = zA.GetNormal
+            Dim ocsInv = Matrix3d.PlaneToWorld(n).Inverse
+            Dim xo = xA.TransformBy(ocsInv), yo = yA.TransformBy(ocsInv)
+            Dim r = Math.Atan2(xo.Y, xo.X)
+            Rotation = If(r < 0, r + 2 * Math.PI, r)
+            ScaleFactors = New Scale3d(xA.Length, If(xo.X * yo.Y - xo.Y * yo.X < 0, -1, 1) * yA.Length, zA.Length)
+            Normal = n
+            Position = If(pBlock.IsNull, Point3d.Origin, DirectCast(pBlock.Obj, BlockTableRecord).Origin).TransformBy(newT)
+            For Each a In Attributes
+                DirectCast(a.Obj, Entity).TransformBy(m)
+            Next
+        End Sub
+
+        Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
+            If pBlock.IsNull Then Return {Position}
+            Dim t = BlockTransform
+            Dim pts = DirectCast(pBlock.Obj, BlockTableRecord).Where(Function(i) Not TypeOf i.Obj Is AttributeDefinition).SelectMany(Function(i) DirectCast(i.Obj, Entity).ExtentPoints()).Select(Function(p) p.TransformBy(t)).ToList()
+            pts.AddRange(Attributes.Where(Function(a) Not a.IsErased).SelectMany(Function(a) DirectCast(a.Obj, Entity).ExtentPoints()))
+            Return If(pts.Count = 0, {Position}, pts)
+        End Function
+
+        Friend Overrides Function OwnedObjects() As IEnumerable(Of DBObject)
+            Return Attributes.Select(Function(i) i.Obj)
+        End Function
+    End Class
+
+End Namespace
