@@ -1,0 +1,84 @@
+' Console and settings are shared by the whole run: tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>The jobs of ScriptObjects.vb and CreateTextstyle.vb, run through the start.</summary>
+Public Class ScriptObjectsTests
+
+    Private Const Base As String = "Database Clayer=WALL" & Microsoft.VisualBasic.vbLf &
+        "LayerTableRecord Name=WALL Color=3" & Microsoft.VisualBasic.vbLf &
+        "TextStyleTableRecord Name=Notes FileName=romans.shx" & Microsoft.VisualBasic.vbLf
+
+    <Fact> Public Sub CreateLayer_CopiesTheCurrentLayerAndMakesItCurrent()
+        Dim d As New Drawing(Base)
+        Assert.Contains("Result: True", d.Run("CreateLayer LayerName=WALLS"))
+        Assert.Equal(3, d.Layer("WALLS").Color.ColorIndex)
+        Assert.Equal("WALLS", d.Open(Of LayerTableRecord)(d.Saved.Clayer).Name)
+    End Sub
+
+    <Fact> Public Sub CreateLayer_TakesTheTemplateLayer_OrLeavesTheCurrentOneWhenNotActivated()
+        Dim d As New Drawing(Base, "LayerTableRecord Name=WALLS Color=1")
+        d.Run("CreateLayer LayerName=WALLS CommandAutoFinalize=False")
+        Assert.Equal(1, d.Layer("WALLS").Color.ColorIndex)
+        Assert.Equal("WALL", d.Open(Of LayerTableRecord)(d.Saved.Clayer).Name)
+    End Sub
+
+    <Fact> Public Sub CreateLayer_BlankNameStopsWithItsMessage()
+        Dim d As New Drawing(Base)
+        Dim out = d.Run("CreateLayer LayerName=")
+        Assert.Contains("No layer-name defined", out)
+        Assert.Contains("Result: False", out)
+    End Sub
+
+    <Fact> Public Sub CreateDimstyle_FromTemplate_SetsTheDimensionValuesWhenMadeCurrent()
+        Dim d As New Drawing(Base, "TextStyleTableRecord Name=ISO FileName=isocp.shx" & Microsoft.VisualBasic.vbLf & "DimStyleTableRecord Name=D2 Dimtxt=3.5 Dimtxsty=ISO")
+        Assert.Contains("Result: True", d.Run("CreateDimstyle DimstyleName=D2"))
+        Dim ds = d.Open(Of DimStyleTableRecord)(d.Saved.Dimstyle)
+        Assert.Equal("D2", ds.Name)
+        Assert.Equal(3.5, d.Saved.Dimtxt)
+        Assert.Equal("ISO", d.Open(Of TextStyleTableRecord)(ds.Dimtxsty).Name)
+    End Sub
+
+    <Fact> Public Sub CreateTextstyle_CopiesTheCurrentStyleWhenTheTemplateHasNone()
+        Dim d As New Drawing(Base & "Database Textstyle=Notes")
+        Dim out = d.Run("CreateTextstyle TextstyleName=T2")
+        Assert.Contains("'T2' not found in the template", out)
+        Dim ts = d.Open(Of TextStyleTableRecord)(d.Saved.Textstyle)
+        Assert.Equal("T2", ts.Name)
+        Assert.Equal("romans.shx", ts.FileName)
+    End Sub
+
+    <Fact> Public Sub ChangeTextstyle_ReplacesTheOldStyleEverywhere()
+        Dim d As New Drawing(Base &
+            "BlockTableRecord Name=TAG" & Microsoft.VisualBasic.vbLf &
+            "AttributeDefinition Tag=NR TextStyle=Notes" & Microsoft.VisualBasic.vbLf &
+            "DBText TextString=inner TextStyle=Notes" & Microsoft.VisualBasic.vbLf &
+            "BlockTableRecord Name=*Model_Space" & Microsoft.VisualBasic.vbLf &
+            "DBText TextString=a TextStyle=Notes" & Microsoft.VisualBasic.vbLf &
+            "DBText TextString=b TextStyle=Standard" & Microsoft.VisualBasic.vbLf &
+            "MText Contents=c TextStyle=Notes" & Microsoft.VisualBasic.vbLf &
+            "BlockReference BlockTableRecord=TAG" & Microsoft.VisualBasic.vbLf &
+            "AttributeReference Tag=NR TextStyle=Notes",
+            "TextStyleTableRecord Name=ISO FileName=isocp.shx")
+        Assert.Contains("Result: True", d.Run("ChangeTextstyle TextstyleNameOLD=Notes TextstyleNameNEW=ISO"))
+        Dim style = Function(e As Entity) d.Open(Of TextStyleTableRecord)(If(TypeOf e Is MText, DirectCast(e, MText).TextStyleId, DirectCast(e, DBText).TextStyleId)).Name
+        Dim ms = d.Entities()
+        Assert.Equal({"ISO", "Standard", "ISO"}, ms.Where(Function(e) Not TypeOf e Is BlockReference).Select(style))
+        Assert.Equal("ISO", style(d.Open(Of AttributeReference)(DirectCast(ms.Last(), BlockReference).AttributeCollection(0))))
+        Assert.All(d.Entities("TAG"), Sub(e) Assert.Equal("ISO", style(e)))
+    End Sub
+
+    <Fact> Public Sub ATransactionDisposedWithoutCommitUndoesItsChanges()
+        Dim db As New Database(True, True)
+        Using tr = db.TransactionManager.StartTransaction()
+            Dim lt = DirectCast(tr.GetObject(db.LayerTableId, OpenMode.ForWrite), LayerTable)
+            lt.Add(New LayerTableRecord With {.Name = "GONE"})
+            DirectCast(tr.GetObject(lt("0"), OpenMode.ForWrite), LayerTableRecord).IsFrozen = True
+        End Using
+        Using tr = db.TransactionManager.StartTransaction()
+            Dim lt = DirectCast(tr.GetObject(db.LayerTableId, OpenMode.ForRead), LayerTable)
+            Assert.False(lt.Has("GONE"))
+            Assert.False(DirectCast(tr.GetObject(lt("0"), OpenMode.ForRead), LayerTableRecord).IsFrozen)
+        End Using
+    End Sub
+
+End Class
