@@ -48,7 +48,7 @@ Public Class AcScriptObjects_AttributeChangeVisibility
 
     Public Overrides ReadOnly Property AcScriptItemGroupName As String
         Get
-            Return TORTERIO.CBoxToolsCAD.CBoxConstants.CBoxGroupName_BLOCKATT(CBoxBase.LanguageCodeAsInt)
+            Return TORTERIO.CBox.CBoxToolsCAD.CBoxConstants.CBoxGroupName_BLOCKATT(CBoxBase.LanguageCodeAsInt)
         End Get
     End Property
 

@@ -624,6 +624,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return New AttributeCollection(Me)
             End Get
         End Property
+        ''' <summary>The stand-in has no dynamic blocks.</summary>
+        Public ReadOnly Property IsDynamicBlock As Boolean = False
 
         ''' <summary>Block definition coordinates to world: scale, rotate, orient by the normal, move.</summary>
         Public ReadOnly Property BlockTransform As Matrix3d

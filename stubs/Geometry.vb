@@ -56,6 +56,9 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function TransformBy(m As Matrix3d) As Vector3d
             Return m.Apply(X, Y, Z, 0)
         End Function
+        Public Function RotateBy(angle As Double, axis As Vector3d) As Vector3d
+            Return TransformBy(Matrix3d.Rotation(angle, axis, Point3d.Origin))
+        End Function
         Public Shared Operator +(a As Vector3d, b As Vector3d) As Vector3d
             Return New Vector3d(a.X + b.X, a.Y + b.Y, a.Z + b.Z)
         End Operator
@@ -67,6 +70,9 @@ Namespace Autodesk.AutoCAD.Geometry
         End Operator
         Public Shared Operator *(s As Double, a As Vector3d) As Vector3d
             Return a * s
+        End Operator
+        Public Shared Operator /(a As Vector3d, s As Double) As Vector3d
+            Return New Vector3d(a.X / s, a.Y / s, a.Z / s)
         End Operator
         Public Overrides Function ToString() As String
             Return "(" & X & "," & Y & "," & Z & ")"

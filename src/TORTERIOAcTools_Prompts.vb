@@ -1,0 +1,63 @@
+Imports Autodesk.AutoCAD.ApplicationServices
+Imports Autodesk.AutoCAD.DatabaseServices
+Imports Autodesk.AutoCAD.EditorInput
+Imports Autodesk.AutoCAD.Geometry
+Imports Autodesk.AutoCAD.Runtime
+
+Namespace Global.TORTERIO.TORTERIOAcadConn
+
+    ''' <summary>Block names, block selections by name and the user's picks.</summary>
+    Partial Public Class TORTERIOAcTools
+
+        ''' <summary>The reference's block name; with Effective, a dynamic reference's own block rather
+        ''' than its anonymous copy (the stand-in has no dynamic blocks, so both are the same).</summary>
+        Public Shared Function getBlockName(ByVal tr As Transaction, ByVal BlkRef As BlockReference, ByVal Effective As Boolean) As String
+            Return BlkRef.Name
+        End Function
+
+        ''' <summary>
+        ''' The block references in the layouts (in model space only with ModelSpaceOnly) whose effective
+        ''' block name and layer match the AutoCAD wildcard lists BlockNames and LayerNames ('*', '?', '#',
+        ''' entries separated by ',' or ';'), case-insensitive. Manual selection is not written yet.
+        ''' </summary>
+        Public Shared Function getSelectionSet_ByDynamicBlockNames(ByVal ed As Editor, ByVal tr As Transaction, ByVal BlockNames As String, ByVal LayerNames As String, Optional ByVal ModelSpaceOnly As Boolean = False, Optional ByVal ManualSelection As Boolean = False, Optional ByVal SelectMessage As String = "") As ObjectIdCollection
+            Dim ids As New ObjectIdCollection
+            Dim bt As BlockTable = tr.GetObject(ed.Document.Database.BlockTableId, OpenMode.ForRead)
+            For Each btrId As ObjectId In bt
+                Dim btr As BlockTableRecord = tr.GetObject(btrId, OpenMode.ForRead)
+                If Not btr.IsLayout OrElse (ModelSpaceOnly AndAlso btr.Name <> BlockTableRecord.ModelSpace) Then Continue For
+                For Each id As ObjectId In btr
+                    Dim ref = TryCast(tr.GetObject(id, OpenMode.ForRead), BlockReference)
+                    If ref IsNot Nothing AndAlso matchesList(getBlockName(tr, ref, True), BlockNames) AndAlso matchesList(ref.Layer, LayerNames) Then ids.Add(id)
+                Next
+            Next
+            Return ids
+        End Function
+
+        ''' <summary>True when Name matches one entry of the wildcard list (AutoCAD's '*', '?', '#' are
+        ''' the same in Like).</summary>
+        Private Shared Function matchesList(ByVal Name As String, ByVal List As String) As Boolean
+            Return List.ToUpper.Split(","c, ";"c).Any(Function(p) Name.ToUpper Like p)
+        End Function
+
+        ''' <summary>Asks the user to pick one object of the class RxClassName (e.g. "AcDbBlockReference";
+        ''' with ExactMatch no derived class); the pick opened in Mode, or Nothing on Enter or cancel.</summary>
+        Public Shared Function selectSingle_byGeomName(ByVal tr As Transaction, ByVal doc As Document, ByVal Prompt As String, ByVal RxClassName As String, Optional ByVal Mode As OpenMode = OpenMode.ForRead, Optional ByVal ExactMatch As Boolean = False) As DBObject
+            Dim opts As New PromptEntityOptions(Prompt)
+            opts.SetRejectMessage("Not a " & RxClassName & ".")
+            opts.AddAllowedClass(GetType(Entity).Assembly.GetTypes().First(Function(t) GetType(Entity).IsAssignableFrom(t) AndAlso RXClass.GetClass(t).Name = RxClassName), ExactMatch)
+            Dim res As PromptEntityResult = doc.Editor.GetEntity(opts)
+            If res.Status <> PromptStatus.OK Then Return Nothing
+            Return tr.GetObject(res.ObjectId, Mode)
+        End Function
+
+        ''' <summary>Asks the user for a point; True and the point in world coordinates when one is given.</summary>
+        Public Shared Function getPoint(ByVal ed As Editor, ByVal Prompt As String, ByRef Pt As Point3d) As Boolean
+            Dim res As PromptPointResult = ed.GetPoint(New PromptPointOptions(Prompt))
+            If res.Status = PromptStatus.OK Then Pt = res.Value.TransformBy(ed.CurrentUserCoordinateSystem)
+            Return res.Status = PromptStatus.OK
+        End Function
+
+    End Class
+
+End Namespace
