@@ -181,9 +181,9 @@ Public Class AcScriptObjects_AttributeChangeVisibility
                             ' case is ignored. For example, filter "tb*" matches "TB_A4",
                             ' while filter "TB" matches only "TB".
                             If pBlkNameFilter.Contains("*") OrElse pBlkNameFilter.Contains("?") Then
-                                myNameMatch = myBlkName Like pBlkNameFilter.ToUpper
+                                myNameMatch = pBlkNameFilter.ToUpper.Split(";"c).Any(Function(f) myBlkName Like f)
                             Else
-                                myNameMatch = (myBlkName = pBlkNameFilter.ToUpper)
+                                myNameMatch = pBlkNameFilter.ToUpper.Split(";"c).Contains(myBlkName)
                             End If
 
                             ' If an attribute was picked directly, only that attribute is
