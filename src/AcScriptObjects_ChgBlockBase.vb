@@ -187,7 +187,7 @@ Public Class AcScriptObjects_ChgBlockBase
                 tmpV1 = (myBlk2Change.Position - WishedInsPt).RotateBy(-1 * myBlk2Change.Rotation, myBlk2Change.Normal)
                 tmpV2 = tmpV1 / myBlk2Change.ScaleFactors.X
 
-                Dim myTr As Matrix3d = Matrix3d.Displacement(tmpV2)
+                Dim myTr As Matrix3d = Matrix3d.Displacement(tmpV2 - CType(TrAct.GetObject(myBlk2Change.BlockTableRecord, OpenMode.ForRead), BlockTableRecord).Origin.GetAsVector)
 
                 ' Blockdefinition holen, suchen aller vorhandenen Referenzen zur Veränderungsbasis, diese 
                 ' berichtigen

@@ -4,9 +4,9 @@ Imports Autodesk.AutoCAD.Geometry
 Public Class PromptJobsTests
 
     Private Shared ReadOnly Lf As String = Microsoft.VisualBasic.vbLf
-    ' DOOR at 100,0 (102, attributes NR 103 and TYPE 104), WIN (105), DOOR at 200,0 turned 90° and scaled 2 (106, NR 107).
+    ' DOOR (base point 5,0) at 100,0 (102, attributes NR 103 and TYPE 104), WIN (105), DOOR at 200,0 turned 90° and scaled 2 (106, NR 107).
     Private Shared ReadOnly Blocks As String = String.Join(Lf,
-        "BlockTableRecord Name=DOOR", "Line StartPoint=0,0,0 EndPoint=10,0,0 Handle=110", "AttributeDefinition Tag=NR Handle=111",
+        "BlockTableRecord Name=DOOR Origin=5,0,0", "Line StartPoint=0,0,0 EndPoint=10,0,0 Handle=110", "AttributeDefinition Tag=NR Handle=111",
         "BlockTableRecord Name=WIN", "Line StartPoint=0,0,0 EndPoint=5,0,0 Handle=120",
         "BlockTableRecord Name=*Model_Space",
         "BlockReference BlockTableRecord=DOOR Position=100,0,0 Handle=102",
@@ -42,10 +42,10 @@ Public Class PromptJobsTests
         Dim d As New Drawing(Blocks)
         Assert.Contains("Result: True", d.Run("ChgBlockBase", "106" & Lf & "200,10"))
         Dim line = Obj(Of Line)(d, &H110)
-        AssertAt(New Point3d(-5, 0, 0), line.StartPoint)
+        AssertAt(New Point3d(-10, 0, 0), line.StartPoint)
         AssertAt(New Point3d(200, 10, 0), Obj(Of BlockReference)(d, &H106).Position)
         AssertAt(New Point3d(105, 0, 0), Obj(Of BlockReference)(d, &H102).Position)
-        AssertAt(New Point3d(200, 20, 0), line.EndPoint.TransformBy(Obj(Of BlockReference)(d, &H106).BlockTransform))
+        AssertAt(New Point3d(200, -10, 0), line.StartPoint.TransformBy(Obj(Of BlockReference)(d, &H106).BlockTransform))
     End Sub
 
     <Fact> Public Sub Prompts_EnterOrCancelEndTheJobs_AWrongPickIsAskedAgain()
