@@ -137,6 +137,7 @@ Public Class AcScriptObjects_DelByLayer
                 Else
                     TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("No (valid) layername defined, function cancelled.", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.MsgErrorFatal, False, Nothing)
                 End If
+                ret = False
             End If
         Catch ex As Exception
             If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then

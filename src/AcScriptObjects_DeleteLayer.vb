@@ -104,7 +104,7 @@ Public Class AcScriptObjects_DeleteLayer
                     ' Opening with forceOpenOnLockedLayer True lets entities on locked layers be
                     ' erased too.
                     Dim e As Entity = ta.GetObject(objid, OpenMode.ForWrite, False, True)
-                    If e.Layer.ToLower.Contains(";" & layername.ToLower & ";") Then
+                    If layername.ToLower.Contains(";" & e.Layer.ToLower & ";") Then
                         e.Erase()
                     End If
                 Next
@@ -155,7 +155,7 @@ Public Class AcScriptObjects_DeleteLayer
                         ' openErased False.
                         If brefatt.IsErased Then Continue For
                         Dim attrefdb As AttributeReference = CType(ta.GetObject(brefatt, OpenMode.ForWrite, False, True), AttributeReference)
-                        If attrefdb.Layer.ToLower.Contains(";" & Layername.ToLower & ";") Then
+                        If Layername.ToLower.Contains(";" & attrefdb.Layer.ToLower & ";") Then
                             attrefdb.Erase()
                         End If
                     Next

@@ -131,7 +131,7 @@ Public Class AcScriptObjects_LayerRename
                             alt = ta.GetObject(layerid, OpenMode.ForWrite)
                             ' A plain rename keeps the layer's ObjectId, so objects on it follow
                             ' without being touched.
-                            If Not orglayertable.Has(NewLayerName) Then
+                            If Not orglayertable.Has(NewLayerName) OrElse orglayertable(NewLayerName) = layerid Then
                                 alt.Name = pNewLayerName
                             Else
                                 ' delete old
@@ -164,6 +164,12 @@ Public Class AcScriptObjects_LayerRename
                                                         ' opened for write.
                                                         ent.UpgradeOpen()
                                                         ent.LayerId = linklayerid
+                                                    End If
+                                                    If TypeOf ent Is BlockReference Then
+                                                        For Each attId As ObjectId In CType(ent, BlockReference).AttributeCollection
+                                                            Dim att As Entity = ta.GetObject(attId, OpenMode.ForRead)
+                                                            If att.Layer.ToUpper = pOldLayerName.Trim.ToUpper Then att.UpgradeOpen() : att.LayerId = linklayerid
+                                                        Next
                                                     End If
                                                 End If
                                             End If

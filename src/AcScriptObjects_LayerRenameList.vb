@@ -170,7 +170,7 @@ Public Class AcScriptObjects_LayerRenameList
                         ' Both names must be non-empty after trimming, so a line like "WALL;"
                         ' is skipped.
                         If sOld <> String.Empty AndAlso sNew <> String.Empty Then
-                            Dim idLayold As ObjectId = TORTERIOAcadConn.TORTERIOAcTools.createLayer(Ta, AcadDoc.Database, sOld, 7, -1, 0.0, "", True, False, 0)
+                            Dim idLayold As ObjectId = CBoxToolsCAD.createLayer(Ta, AcadDoc.Database, sOld, 7, -1, 0.0, "", True, False, 0)
                             ' Without a valid, non-erased id for the old layer, the line
                             ' changes nothing and prints no message.
                             If idLayold.IsValid AndAlso idLayold.IsErased = False Then
@@ -182,7 +182,7 @@ Public Class AcScriptObjects_LayerRenameList
 
                                 'rename layer
                                 Dim bStepDone As Boolean = True
-                                Dim ObjID As ObjectId = TORTERIOAcadConn.TORTERIOAcTools.createLayer(Ta, AcadDoc.Database, sNew, 7, -1, 0.0, "", True, False, 0)
+                                Dim ObjID As ObjectId = CBoxToolsCAD.createLayer(Ta, AcadDoc.Database, sNew, 7, -1, 0.0, "", True, False, 0)
                                 ' A usable target id means both layers exist, so objects are
                                 ' moved onto the target and the old layer is erased
                                 ' afterwards.

@@ -45,4 +45,41 @@ Public Module CBoxToolsCAD
         Return ObjectId.Null
     End Function
 
+    ''' <summary>
+    ''' The layer LayerName: the drawing's own, else (FromTemplate) the template's, else a new layer
+    ''' with default properties; an invalid id when it cannot be made.
+    ''' </summary>
+    Public Function createLayer(ByVal tr As Transaction, ByVal db As Database, ByVal LayerName As String, ByVal FromTemplate As Boolean) As ObjectId
+        Dim id As ObjectId = createLayer(tr, db, LayerName, 7, -1, 0.0, "", True, False, MsgTypes.LogOnly)
+        If id.IsNull AndAlso FromTemplate Then id = importSymbTableFromTemplate(LayerName, "LayerTableId", db, tr)
+        If id.IsNull Then id = createLayer(tr, db, LayerName, 7, -1, 0.0, "", False, False, MsgTypes.LogOnly)
+        Return id
+    End Function
+
+    ''' <summary>
+    ''' The layer LayerName (any case) when the drawing has it; else, unless OnlyExisting (then Null),
+    ''' a new layer with colour ColorIndex, LineWeight (-1: the default) and Linetype ("": Continuous);
+    ''' Transparency is not applied (callers pass 0, opaque). SetCurrent makes it the current layer.
+    ''' A failure is reported as MsgType and gives Null.
+    ''' </summary>
+    Public Function createLayer(ByVal tr As Transaction, ByVal db As Database, ByVal LayerName As String, ByVal ColorIndex As Short, ByVal LineWeight As Integer, ByVal Transparency As Double, ByVal Linetype As String, ByVal OnlyExisting As Boolean, ByVal SetCurrent As Boolean, ByVal MsgType As MsgTypes) As ObjectId
+        Try
+            Dim lt As LayerTable = tr.GetObject(db.LayerTableId, OpenMode.ForRead)
+            Dim id As ObjectId = If(lt.Has(LayerName), lt(LayerName), ObjectId.Null)
+            If id.IsNull AndAlso Not OnlyExisting Then
+                Dim ltr As New LayerTableRecord With {.Name = LayerName, .Color = Autodesk.AutoCAD.Colors.Color.FromColorIndex(Autodesk.AutoCAD.Colors.ColorMethod.ByAci, ColorIndex)}
+                If LineWeight >= 0 Then ltr.LineWeight = LineWeight
+                If Linetype <> "" Then ltr.LinetypeObjectId = CType(tr.GetObject(db.LinetypeTableId, OpenMode.ForRead), LinetypeTable)(Linetype)
+                lt.UpgradeOpen()
+                id = lt.Add(ltr)
+                tr.AddNewlyCreatedDBObject(ltr, True)
+            End If
+            If SetCurrent AndAlso Not id.IsNull Then db.Clayer = id
+            Return id
+        Catch ex As Exception
+            MessageAdd2("Layer '" & LayerName & "' can't be created.", ex, MsgType, False, Nothing)
+            Return ObjectId.Null
+        End Try
+    End Function
+
 End Module

@@ -38,4 +38,15 @@ Namespace Global.TORTERIO.TORTERIOTools
 
     End Class
 
+    ''' <summary>String helpers.</summary>
+    Partial Public Class TORTERIOString
+
+        ''' <summary>How often Part occurs in Text (non-overlapping); 0 for an empty Part.</summary>
+        Public Shared Function TORTERIO_CharCount(ByVal Text As String, ByVal Part As String) As Integer
+            If String.IsNullOrEmpty(Text) OrElse String.IsNullOrEmpty(Part) Then Return 0
+            Return (Text.Length - Text.Replace(Part, "").Length) \ Part.Length
+        End Function
+
+    End Class
+
 End Namespace

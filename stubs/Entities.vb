@@ -215,12 +215,41 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return Entities.Select(Function(i) i.Obj)
         End Function
 
-        Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
-            Return Entities.Where(Function(r) Not r.IsErased).ToList().GetEnumerator()
+        Public Function GetEnumerator() As BlockTableRecordEnumerator
+            Return New BlockTableRecordEnumerator(Entities.Where(Function(r) Not r.IsErased).ToList())
+        End Function
+        Private Function GetEnumerator2() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
+            Return GetEnumerator()
         End Function
         Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
             Return GetEnumerator()
         End Function
+    End Class
+
+    Public Class BlockTableRecordEnumerator
+        Implements IEnumerator(Of ObjectId)
+        Private ReadOnly Items As IEnumerator(Of ObjectId)
+        Friend Sub New(ids As List(Of ObjectId))
+            Items = ids.GetEnumerator()
+        End Sub
+        Public ReadOnly Property Current As ObjectId Implements IEnumerator(Of ObjectId).Current
+            Get
+                Return Items.Current
+            End Get
+        End Property
+        Private ReadOnly Property Current1 As Object Implements IEnumerator.Current
+            Get
+                Return Items.Current
+            End Get
+        End Property
+        Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
+            Return Items.MoveNext()
+        End Function
+        Public Sub Reset() Implements IEnumerator.Reset
+            Items.Reset()
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     ''' <summary>The draw order of a block's entities: a list of their ids, first drawn first.</summary>

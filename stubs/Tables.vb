@@ -300,6 +300,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         <Dwg(Table:="LinetypeTableId")> Public Property LinetypeObjectId As ObjectId
         <Dwg> Public Property Description As String = ""
         Public Property IsHidden As Boolean
+        ''' <summary>Layer "0", the current layer and a layer that a live entity or attribute uses (in
+        ''' any space or block definition) cannot be erased.</summary>
+        Friend Overrides Sub CheckCanErase()
+            Dim inUse = Db.Objects.OfType(Of Entity).Any(Function(e) e.pLayer.Obj Is Me AndAlso Not e.ErasedFlag AndAlso Not (e.OwnerObj IsNot Nothing AndAlso e.OwnerObj.ErasedFlag))
+            If Name = "0" OrElse Db.Clayer.Obj Is Me OrElse inUse Then Throw New Exception(ErrorStatus.CannotBeErasedByCaller, "layer " & Name)
+        End Sub
     End Class
 
     Public Class TextStyleTableRecord

@@ -1,0 +1,44 @@
+Imports Autodesk.AutoCAD.DatabaseServices
+Imports Autodesk.AutoCAD.EditorInput
+
+Namespace Global.TORTERIO.TORTERIOAcadConn
+
+    Partial Public Class TORTERIOAcTools
+
+        ''' <summary>
+        ''' The entities on the layers matching LayerFilter (AutoCAD wild-cards; several patterns separated
+        ''' by ',' or ';'), in model space only or in model space and all layouts; Nothing when none match.
+        ''' ManualSelection (the user picks, prompted with SelectMessage) is not written yet.
+        ''' </summary>
+        Public Shared Function getSelectionSet(ByVal ed As Editor, ByVal LayerFilter As String, ByVal ModelSpaceOnly As Boolean, ByVal ManualSelection As Boolean, ByVal SelectMessage As String) As SelectionSet
+            Return SelectFiltered(ed, ModelSpaceOnly, ManualSelection, New TypedValue(8, LayerFilter.Replace(";", ",")))
+        End Function
+
+        ''' <summary>The block references whose block name matches BlockNames and whose layer matches
+        ''' LayerFilter (wild-cards, ',' lists); Nothing when none match.</summary>
+        Public Shared Function getSelectionSet_ByBlockNames(ByVal ed As Editor, ByVal BlockNames As String, Optional ByVal LayerFilter As String = "*", Optional ByVal ModelSpaceOnly As Boolean = False, Optional ByVal ManualSelection As Boolean = False, Optional ByVal SelectMessage As String = "") As SelectionSet
+            Return SelectFiltered(ed, ModelSpaceOnly, ManualSelection, New TypedValue(0, "INSERT"), New TypedValue(2, BlockNames), New TypedValue(8, LayerFilter))
+        End Function
+
+        Private Shared Function SelectFiltered(ByVal ed As Editor, ByVal ModelSpaceOnly As Boolean, ByVal ManualSelection As Boolean, ByVal ParamArray filter As TypedValue()) As SelectionSet
+            If ManualSelection Then Throw New NotImplementedException("selection by picking")
+            Dim values As New List(Of TypedValue)(filter)
+            If ModelSpaceOnly Then values.Add(New TypedValue(67, 0))
+            Dim res As PromptSelectionResult = ed.SelectAll(New SelectionFilter(values.ToArray))
+            Return If(res.Status = PromptStatus.OK, res.Value, Nothing)
+        End Function
+
+        ''' <summary>The objects of the selection, opened in the transaction; empty for Nothing.</summary>
+        Public Shared Function SelectionSet_to_DBObjectCollection(ByVal ss As SelectionSet, ByVal tr As Transaction, Optional ByVal mode As OpenMode = OpenMode.ForRead) As DBObjectCollection
+            Dim objs As New DBObjectCollection
+            If ss IsNot Nothing Then
+                For Each id As ObjectId In ss.GetObjectIds
+                    objs.Add(tr.GetObject(id, mode))
+                Next
+            End If
+            Return objs
+        End Function
+
+    End Class
+
+End Namespace
