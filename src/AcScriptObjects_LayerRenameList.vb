@@ -140,6 +140,7 @@ Public Class AcScriptObjects_LayerRenameList
             End If
         End If
 
+        If Not bResult Then Return False
         'main functionality
         Dim Ta As Transaction = Nothing
         Dim acadLock As DocumentLock = Nothing
@@ -186,7 +187,7 @@ Public Class AcScriptObjects_LayerRenameList
                                 ' A usable target id means both layers exist, so objects are
                                 ' moved onto the target and the old layer is erased
                                 ' afterwards.
-                                If ObjID.IsValid AndAlso ObjID.IsErased = False Then
+                                If ObjID.IsValid AndAlso ObjID.IsErased = False AndAlso ObjID <> idLayold Then
                                     bStepDone = True
                                 Else
                                     Dim LTR As LayerTableRecord
