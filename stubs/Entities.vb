@@ -226,6 +226,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
     End Class
 
+    ''' <summary>Walks the entities of a block record (what BlockTableRecord.GetEnumerator gives).</summary>
     Public Class BlockTableRecordEnumerator
         Implements IEnumerator(Of ObjectId)
         Private ReadOnly Items As IEnumerator(Of ObjectId)
