@@ -140,6 +140,7 @@ Public Class AcScriptObjects_LayerRenameList
             End If
         End If
 
+        If Not bResult Then Return False
         'main functionality
         Dim Ta As Transaction = Nothing
         Dim acadLock As DocumentLock = Nothing
@@ -170,7 +171,7 @@ Public Class AcScriptObjects_LayerRenameList
                         ' Both names must be non-empty after trimming, so a line like "WALL;"
                         ' is skipped.
                         If sOld <> String.Empty AndAlso sNew <> String.Empty Then
-                            Dim idLayold As ObjectId = TORTERIOAcadConn.TORTERIOAcTools.createLayer(Ta, AcadDoc.Database, sOld, 7, -1, 0.0, "", True, False, 0)
+                            Dim idLayold As ObjectId = CBoxToolsCAD.createLayer(Ta, AcadDoc.Database, sOld, 7, -1, 0.0, "", True, False, 0)
                             ' Without a valid, non-erased id for the old layer, the line
                             ' changes nothing and prints no message.
                             If idLayold.IsValid AndAlso idLayold.IsErased = False Then
@@ -182,11 +183,11 @@ Public Class AcScriptObjects_LayerRenameList
 
                                 'rename layer
                                 Dim bStepDone As Boolean = True
-                                Dim ObjID As ObjectId = TORTERIOAcadConn.TORTERIOAcTools.createLayer(Ta, AcadDoc.Database, sNew, 7, -1, 0.0, "", True, False, 0)
+                                Dim ObjID As ObjectId = CBoxToolsCAD.createLayer(Ta, AcadDoc.Database, sNew, 7, -1, 0.0, "", True, False, 0)
                                 ' A usable target id means both layers exist, so objects are
                                 ' moved onto the target and the old layer is erased
                                 ' afterwards.
-                                If ObjID.IsValid AndAlso ObjID.IsErased = False Then
+                                If ObjID.IsValid AndAlso ObjID.IsErased = False AndAlso ObjID <> idLayold Then
                                     bStepDone = True
                                 Else
                                     Dim LTR As LayerTableRecord
