@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>Runs the start as a user would: a drawing file written from text, the steps with their
 ''' properties, answers on standard input; gives back what it printed and the saved drawing.</summary>
 Public Class Drawing
@@ -24,7 +22,7 @@ Public Class Drawing
 
     ''' <summary>Runs the start on the drawing with these steps; returns what it printed.</summary>
     Public Function Run(steps As String, Optional input As String = "") As String
-        Dim args = {FilePath("in.dwg")}.Concat(Microsoft.VisualBasic.Split(steps)).Concat({"--out", FilePath("out.dwg")}).ToArray()
+        Dim args = {FilePath("in.dwg")}.Concat(Split(steps)).Concat({"--out", FilePath("out.dwg")}).ToArray()
         Dim oldOut = Console.Out, oldIn = Console.In
         Dim sw As New StringWriter
         Try

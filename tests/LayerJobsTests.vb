@@ -1,5 +1,3 @@
-Imports System.IO
-Imports Microsoft.VisualBasic
 
 ''' <summary>The layer jobs and the layer filters of the selection helpers, run through the start.</summary>
 Public Class LayerJobsTests

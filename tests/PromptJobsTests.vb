@@ -1,9 +1,8 @@
-Imports Autodesk.AutoCAD.Geometry
 
 ''' <summary>The interactive jobs, run through the start with the picks and points on standard input.</summary>
 Public Class PromptJobsTests
 
-    Private Shared ReadOnly Lf As String = Microsoft.VisualBasic.vbLf
+    Private Shared ReadOnly Lf As String = vbLf
     ' DOOR (base point 5,0) at 100,0 (102, attributes NR 103 and TYPE 104), WIN (105), DOOR at 200,0 turned 90° and scaled 2 (106, NR 107).
     Private Shared ReadOnly Blocks As String = String.Join(Lf,
         "BlockTableRecord Name=DOOR Origin=5,0,0", "Line StartPoint=0,0,0 EndPoint=10,0,0 Handle=110", "AttributeDefinition Tag=NR Handle=111",

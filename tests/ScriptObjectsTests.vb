@@ -4,9 +4,9 @@
 ''' <summary>The jobs of ScriptObjects.vb and CreateTextstyle.vb, run through the start.</summary>
 Public Class ScriptObjectsTests
 
-    Private Const Base As String = "Database Clayer=WALL" & Microsoft.VisualBasic.vbLf &
-        "LayerTableRecord Name=WALL Color=3" & Microsoft.VisualBasic.vbLf &
-        "TextStyleTableRecord Name=Notes FileName=romans.shx" & Microsoft.VisualBasic.vbLf
+    Private Const Base As String = "Database Clayer=WALL" & vbLf &
+        "LayerTableRecord Name=WALL Color=3" & vbLf &
+        "TextStyleTableRecord Name=Notes FileName=romans.shx" & vbLf
 
     <Fact> Public Sub CreateLayer_CopiesTheCurrentLayerAndMakesItCurrent()
         Dim d As New Drawing(Base)
@@ -30,7 +30,7 @@ Public Class ScriptObjectsTests
     End Sub
 
     <Fact> Public Sub CreateDimstyle_FromTemplate_SetsTheDimensionValuesWhenMadeCurrent()
-        Dim d As New Drawing(Base, "TextStyleTableRecord Name=ISO FileName=isocp.shx" & Microsoft.VisualBasic.vbLf & "DimStyleTableRecord Name=D2 Dimtxt=3.5 Dimtxsty=ISO")
+        Dim d As New Drawing(Base, "TextStyleTableRecord Name=ISO FileName=isocp.shx" & vbLf & "DimStyleTableRecord Name=D2 Dimtxt=3.5 Dimtxsty=ISO")
         Assert.Contains("Result: True", d.Run("CreateDimstyle DimstyleName=D2"))
         Dim ds = d.Open(Of DimStyleTableRecord)(d.Saved.Dimstyle)
         Assert.Equal("D2", ds.Name)
@@ -49,14 +49,14 @@ Public Class ScriptObjectsTests
 
     <Fact> Public Sub ChangeTextstyle_ReplacesTheOldStyleEverywhere()
         Dim d As New Drawing(Base &
-            "BlockTableRecord Name=TAG" & Microsoft.VisualBasic.vbLf &
-            "AttributeDefinition Tag=NR TextStyle=Notes" & Microsoft.VisualBasic.vbLf &
-            "DBText TextString=inner TextStyle=Notes" & Microsoft.VisualBasic.vbLf &
-            "BlockTableRecord Name=*Model_Space" & Microsoft.VisualBasic.vbLf &
-            "DBText TextString=a TextStyle=Notes" & Microsoft.VisualBasic.vbLf &
-            "DBText TextString=b TextStyle=Standard" & Microsoft.VisualBasic.vbLf &
-            "MText Contents=c TextStyle=Notes" & Microsoft.VisualBasic.vbLf &
-            "BlockReference BlockTableRecord=TAG" & Microsoft.VisualBasic.vbLf &
+            "BlockTableRecord Name=TAG" & vbLf &
+            "AttributeDefinition Tag=NR TextStyle=Notes" & vbLf &
+            "DBText TextString=inner TextStyle=Notes" & vbLf &
+            "BlockTableRecord Name=*Model_Space" & vbLf &
+            "DBText TextString=a TextStyle=Notes" & vbLf &
+            "DBText TextString=b TextStyle=Standard" & vbLf &
+            "MText Contents=c TextStyle=Notes" & vbLf &
+            "BlockReference BlockTableRecord=TAG" & vbLf &
             "AttributeReference Tag=NR TextStyle=Notes",
             "TextStyleTableRecord Name=ISO FileName=isocp.shx")
         Assert.Contains("Result: True", d.Run("ChangeTextstyle TextstyleNameOLD=Notes TextstyleNameNEW=ISO"))
