@@ -139,12 +139,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub New(ids As IEnumerable(Of ObjectId))
             For Each id In ids : Add(id) : Next
         End Sub
-        Public Function Contains2(id As ObjectId) As Boolean
-            Return Contains(id)
-        End Function
-        Public Sub AddRange(ids As IEnumerable(Of ObjectId))
-            For Each id In ids : Add(id) : Next
-        End Sub
     End Class
 
     Public Class DBObjectCollection
