@@ -67,18 +67,15 @@ Public Class ScriptObjectsTests
         Assert.All(d.Entities("TAG"), Sub(e) Assert.Equal("ISO", style(e)))
     End Sub
 
-    <Fact> Public Sub ATransactionDisposedWithoutCommitUndoesItsChanges()
-        Dim db As New Database(True, True)
-        Using tr = db.TransactionManager.StartTransaction()
-            Dim lt = DirectCast(tr.GetObject(db.LayerTableId, OpenMode.ForWrite), LayerTable)
-            lt.Add(New LayerTableRecord With {.Name = "GONE"})
-            DirectCast(tr.GetObject(lt("0"), OpenMode.ForWrite), LayerTableRecord).IsFrozen = True
-        End Using
-        Using tr = db.TransactionManager.StartTransaction()
-            Dim lt = DirectCast(tr.GetObject(db.LayerTableId, OpenMode.ForRead), LayerTable)
-            Assert.False(lt.Has("GONE"))
-            Assert.False(DirectCast(tr.GetObject(lt("0"), OpenMode.ForRead), LayerTableRecord).IsFrozen)
-        End Using
+    <Fact> Public Sub ChangeTextstyle_AnEntityOnALockedLayerRollsBackTheWholeRun()
+        Dim d As New Drawing(Base & "LayerTableRecord Name=LOCKED IsLocked=True" & vbLf &
+            "DBText TextString=a TextStyle=Notes" & vbLf & "DBText TextString=b TextStyle=Notes Layer=LOCKED",
+            "TextStyleTableRecord Name=ISO")
+        Dim out = d.Run("ChangeTextstyle TextstyleNameOLD=Notes TextstyleNameNEW=ISO")
+        Assert.Contains("Error changing textstyle", out)
+        Assert.Contains("Result: False", out)
+        Assert.All(d.Entities(), Sub(e) Assert.Equal("Notes", DirectCast(e, DBText).TextStyleName))
+        Assert.False(d.Open(Of TextStyleTable)(d.Saved.TextStyleTableId).Has("ISO"))
     End Sub
 
 End Class
