@@ -13,7 +13,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private pTm As TransactionManager
         Private pBlockTable, pLayerTable, pTextStyleTable, pDimStyleTable, pLinetypeTable, pRegAppTable As ObjectId
         Private pClayer, pTextstyle, pDimstyle, pCeltype As ObjectId
-        Private pCecolor As Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
         Friend FilePath As String = ""
         Friend Version As DwgVersion = DwgVersion.Current
 
@@ -107,13 +106,17 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
+        ''' <summary>The id, when it names a record of the header value's table.</summary>
+        Private Shared Function Checked(Of T As SymbolTableRecord)(id As ObjectId) As ObjectId
+            If Not TypeOf id.Obj Is T Then Throw New Exception(ErrorStatus.InvalidInput)
+            Return id
+        End Function
         <Dwg(Table:="LayerTableId")> Public Property Clayer As ObjectId
             Get
                 Return pClayer
             End Get
             Set(value As ObjectId)
-                If Not TypeOf value.Obj Is LayerTableRecord Then Throw New Exception(ErrorStatus.InvalidInput)
-                pClayer = value
+                pClayer = Checked(Of LayerTableRecord)(value)
             End Set
         End Property
         <Dwg(Table:="TextStyleTableId")> Public Property Textstyle As ObjectId
@@ -121,8 +124,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return pTextstyle
             End Get
             Set(value As ObjectId)
-                If Not TypeOf value.Obj Is TextStyleTableRecord Then Throw New Exception(ErrorStatus.InvalidInput)
-                pTextstyle = value
+                pTextstyle = Checked(Of TextStyleTableRecord)(value)
             End Set
         End Property
         <Dwg(Table:="DimStyleTableId")> Public Property Dimstyle As ObjectId
@@ -130,8 +132,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return pDimstyle
             End Get
             Set(value As ObjectId)
-                If Not TypeOf value.Obj Is DimStyleTableRecord Then Throw New Exception(ErrorStatus.InvalidInput)
-                pDimstyle = value
+                pDimstyle = Checked(Of DimStyleTableRecord)(value)
             End Set
         End Property
         <Dwg(Table:="LinetypeTableId")> Public Property Celtype As ObjectId
@@ -139,18 +140,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return pCeltype
             End Get
             Set(value As ObjectId)
-                If Not TypeOf value.Obj Is LinetypeTableRecord Then Throw New Exception(ErrorStatus.InvalidInput)
-                pCeltype = value
+                pCeltype = Checked(Of LinetypeTableRecord)(value)
             End Set
         End Property
-        <Dwg> Public Property Cecolor As Color
-            Get
-                Return pCecolor
-            End Get
-            Set(value As Color)
-                pCecolor = value
-            End Set
-        End Property
+        <Dwg> Public Property Cecolor As Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
         ''' <summary>The current dimension settings, copied from a style by SetDimstyleData.</summary>
         <Dwg> Public Property Dimtxt As Double = 2.5
         <Dwg> Public Property Dimasz As Double = 2.5
