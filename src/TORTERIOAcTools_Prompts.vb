@@ -58,6 +58,13 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return res.Status = PromptStatus.OK
         End Function
 
+        ''' <summary>The same, with a rubber band from BasePt (world coordinates).</summary>
+        Public Shared Function getPoint(ByVal ed As Editor, ByVal Prompt As String, ByRef Pt As Point3d, ByVal BasePt As Point3d) As Boolean
+            Dim res As PromptPointResult = ed.GetPoint(New PromptPointOptions(Prompt) With {.UseBasePoint = True, .BasePoint = BasePt.TransformBy(ed.CurrentUserCoordinateSystem.Inverse)})
+            If res.Status = PromptStatus.OK Then Pt = res.Value.TransformBy(ed.CurrentUserCoordinateSystem)
+            Return res.Status = PromptStatus.OK
+        End Function
+
     End Class
 
 End Namespace

@@ -7,10 +7,10 @@ Imports Autodesk.AutoCAD.Runtime
 
 Namespace Autodesk.AutoCAD.ApplicationServices
 
-    Public NotInheritable Class Application
+    Public Class Application
         Private Shared ReadOnly pDocs As New DocumentCollection
         Private Shared ReadOnly SysVars As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {
-            {"CMDECHO", 1S}, {"FILEDIA", 1S}, {"OSMODE", 0S}, {"CLAYER", "0"}, {"DWGPREFIX", ""}, {"DWGNAME", ""}}
+            {"CMDECHO", 1S}, {"FILEDIA", 1S}, {"ATTREQ", 1S}, {"ATTDIA", 1S}, {"OSMODE", 0S}, {"CLAYER", "0"}, {"DWGPREFIX", ""}, {"DWGNAME", ""}}
 
         Public Shared ReadOnly Property DocumentManager As DocumentCollection
             Get
@@ -167,6 +167,28 @@ Namespace Autodesk.AutoCAD.ApplicationServices
     End Class
     Public Delegate Sub LispWillStartEventHandler(sender As Object, e As LispWillStartEventArgs)
 
+End Namespace
+
+Namespace Autodesk.AutoCAD.ApplicationServices.Core
+    ''' <summary>The same application under the name newer releases give it.</summary>
+    Public Class Application
+        Inherits ApplicationServices.Application
+    End Class
+End Namespace
+
+Namespace Autodesk.AutoCAD.Internal
+    ''' <summary>The command line's helpers: there is no view to focus or prompt to redisplay here.</summary>
+    Public NotInheritable Class Utils
+        Public Shared Sub SetFocusToDwgView()
+        End Sub
+        Public Shared Sub PostCommandPrompt()
+        End Sub
+        ''' <summary>The newest entity of the working drawing's layouts (not inside a block definition).</summary>
+        Public Shared Function EntLast() As ObjectId
+            Dim e = HostApplicationServices.WorkingDatabase.Objects.OfType(Of Entity).LastOrDefault(Function(x) Not x.ErasedFlag AndAlso TypeOf x.OwnerObj Is BlockTableRecord AndAlso DirectCast(x.OwnerObj, BlockTableRecord).IsLayout)
+            Return If(e Is Nothing, ObjectId.Null, e.ObjectId)
+        End Function
+    End Class
 End Namespace
 
 Namespace Autodesk.AutoCAD.EditorInput

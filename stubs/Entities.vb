@@ -657,8 +657,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' <summary>The stand-in has no dynamic blocks.</summary>
         Public ReadOnly Property IsDynamicBlock As Boolean = False
 
-        ''' <summary>Block definition coordinates to world: scale, rotate, orient by the normal, move.</summary>
-        Public ReadOnly Property BlockTransform As Matrix3d
+        ''' <summary>Block definition coordinates to world: scale, rotate, orient by the normal, move.
+        ''' Setting it sets Position, Normal, Rotation and ScaleFactors; the attributes stay.</summary>
+        Public Property BlockTransform As Matrix3d
             Get
                 Dim origin = If(pBlock.IsNull, Point3d.Origin, DirectCast(pBlock.Obj, BlockTableRecord).Origin)
                 Dim s As New Matrix3d({ScaleFactors.X, 0, 0, 0, 0, ScaleFactors.Y, 0, 0, 0, 0, ScaleFactors.Z, 0, 0, 0, 0, 1})
@@ -666,20 +667,23 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim posOcs = Position.TransformBy(ocs.Inverse)
                 Return ocs * Matrix3d.Displacement(posOcs.GetAsVector) * Matrix3d.Rotation(Rotation, Vector3d.ZAxis, Point3d.Origin) * s * Matrix3d.Displacement(origin.GetAsVector.Negate)
             End Get
+            Set(newT As Matrix3d)
+                CheckWrite()
+                Dim xA = Vector3d.XAxis.TransformBy(newT), yA = Vector3d.YAxis.TransformBy(newT), zA = Vector3d.ZAxis.TransformBy(newT)
+                Dim n = zA.GetNormal
+                Dim ocsInv = Matrix3d.PlaneToWorld(n).Inverse
+                Dim xo = xA.TransformBy(ocsInv), yo = yA.TransformBy(ocsInv)
+                Dim r = Math.Atan2(xo.Y, xo.X)
+                Rotation = If(r < 0, r + 2 * Math.PI, r)
+                ScaleFactors = New Scale3d(xA.Length, If(xo.X * yo.Y - xo.Y * yo.X < 0, -1, 1) * yA.Length, zA.Length)
+                Normal = n
+                Position = If(pBlock.IsNull, Point3d.Origin, DirectCast(pBlock.Obj, BlockTableRecord).Origin).TransformBy(newT)
+            End Set
         End Property
 
         Public Overrides Sub TransformBy(m As Matrix3d)
             MyBase.TransformBy(m)
-            Dim newT = m * BlockTransform
-            Dim xA = Vector3d.XAxis.TransformBy(newT), yA = Vector3d.YAxis.TransformBy(newT), zA = Vector3d.ZAxis.TransformBy(newT)
-            Dim n = zA.GetNormal
-            Dim ocsInv = Matrix3d.PlaneToWorld(n).Inverse
-            Dim xo = xA.TransformBy(ocsInv), yo = yA.TransformBy(ocsInv)
-            Dim r = Math.Atan2(xo.Y, xo.X)
-            Rotation = If(r < 0, r + 2 * Math.PI, r)
-            ScaleFactors = New Scale3d(xA.Length, If(xo.X * yo.Y - xo.Y * yo.X < 0, -1, 1) * yA.Length, zA.Length)
-            Normal = n
-            Position = If(pBlock.IsNull, Point3d.Origin, DirectCast(pBlock.Obj, BlockTableRecord).Origin).TransformBy(newT)
+            BlockTransform = m * BlockTransform
             For Each a In Attributes
                 DirectCast(a.Obj, Entity).TransformBy(m)
             Next

@@ -146,6 +146,13 @@ Namespace Autodesk.AutoCAD.Geometry
         End Function
     End Structure
 
+    Public Structure CoordinateSystem3d
+        Public ReadOnly Origin As Point3d, Xaxis As Vector3d, Yaxis As Vector3d, Zaxis As Vector3d
+        Public Sub New(origin As Point3d, xAxis As Vector3d, yAxis As Vector3d, zAxis As Vector3d)
+            Me.Origin = origin : Me.Xaxis = xAxis : Me.Yaxis = yAxis : Me.Zaxis = zAxis
+        End Sub
+    End Structure
+
     ''' <summary>A 4x4 row-major transformation matrix acting on column vectors.</summary>
     Public Structure Matrix3d
         Private m As Double(,)
@@ -224,6 +231,13 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function PostMultiplyBy(right As Matrix3d) As Matrix3d
             Return Me * right
         End Function
+
+        ''' <summary>The origin and axes that the matrix maps the world's onto.</summary>
+        Public ReadOnly Property CoordinateSystem3d As CoordinateSystem3d
+            Get
+                Return New CoordinateSystem3d(Point3d.Origin.TransformBy(Me), Vector3d.XAxis.TransformBy(Me), Vector3d.YAxis.TransformBy(Me), Vector3d.ZAxis.TransformBy(Me))
+            End Get
+        End Property
 
         Public ReadOnly Property Translation As Vector3d
             Get

@@ -37,6 +37,7 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     Public Class PromptNestedEntityOptions
         Inherits PromptOptions
+        Public Property AllowNone As Boolean
         Public Sub New(message As String)
             MyBase.New(message)
         End Sub
@@ -44,6 +45,8 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     Public Class PromptPointOptions
         Inherits PromptOptions
+        Public Property UseBasePoint As Boolean
+        Public Property BasePoint As Point3d
         Public Sub New(message As String)
             MyBase.New(message)
         End Sub
@@ -117,6 +120,9 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return r
         End Function
 
+        Public Function GetEntity(message As String) As PromptEntityResult
+            Return GetEntity(New PromptEntityOptions(message))
+        End Function
         Public Function GetEntity(options As PromptEntityOptions) As PromptEntityResult
             Dim a = Ask(options.Message, Function(s)
                                              Dim p = Picked(s)
