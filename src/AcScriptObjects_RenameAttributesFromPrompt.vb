@@ -1,7 +1,7 @@
-Imports Teigha.Core
-Imports Teigha.DatabaseServices
+Imports Teigha = Autodesk.AutoCAD
+Imports Autodesk.AutoCAD.DatabaseServices
 Imports System.ComponentModel
-Imports Teigha.Runtime
+Imports Bricscad = Autodesk.AutoCAD
 Imports TORTERIO.TORTERIOTools
 
 <Serializable()>

@@ -45,6 +45,33 @@ Public Module CBoxToolsCAD
         Return ObjectId.Null
     End Function
 
+    ''' <summary>Unlocks every locked layer; the names of those that were locked.</summary>
+    Public Function unLockLayers(ByVal db As Database, ByVal tr As Transaction) As Specialized.StringCollection
+        Dim names As New Specialized.StringCollection
+        For Each id As ObjectId In CType(tr.GetObject(db.LayerTableId, OpenMode.ForRead), LayerTable)
+            Dim ltr As LayerTableRecord = tr.GetObject(id, OpenMode.ForRead)
+            If ltr.IsLocked Then
+                ltr.UpgradeOpen()
+                ltr.IsLocked = False
+                names.Add(ltr.Name)
+            End If
+        Next
+        Return names
+    End Function
+
+    ''' <summary>Locks the layers named in LayerNames again (see unLockLayers).</summary>
+    Public Sub reLockLayers(ByVal db As Database, ByVal tr As Transaction, ByVal LayerNames As Specialized.StringCollection)
+        Dim lt As LayerTable = tr.GetObject(db.LayerTableId, OpenMode.ForRead)
+        For Each name As String In LayerNames
+            If lt.Has(name) Then CType(tr.GetObject(lt(name), OpenMode.ForWrite), LayerTableRecord).IsLocked = True
+        Next
+    End Sub
+
+    ''' <summary>True when Name matches one of the patterns (wild-cards '*', '?', '#'), ignoring case.</summary>
+    Public Function isStringPartOfList(ByVal Name As String, ByVal Patterns As String()) As Boolean
+        Return Patterns.Any(Function(p) Name.ToUpper Like p.ToUpper)
+    End Function
+
     ''' <summary>
     ''' The layer LayerName: the drawing's own, else (FromTemplate) the template's, else a new layer
     ''' with default properties; an invalid id when it cannot be made.

@@ -36,6 +36,18 @@ Partial Public Module CBoxToolsCAD
             End Function
         End Class
 
+        ''' <summary>Text alignment codes for a String property: vertical L(ower)/M(iddle)/U(pper), then
+        ''' horizontal L(eft)/C(entre)/R(ight), chosen from a list.</summary>
+        Public Class AcTextAlignmentConverter
+            Inherits StringConverter
+            Public Overrides Function GetStandardValuesSupported(ByVal context As ITypeDescriptorContext) As Boolean
+                Return True
+            End Function
+            Public Overrides Function GetStandardValues(ByVal context As ITypeDescriptorContext) As StandardValuesCollection
+                Return New StandardValuesCollection({"LL", "LC", "LR", "ML", "MC", "MR", "UL", "UC", "UR"})
+            End Function
+        End Class
+
     End Class
 
 End Module

@@ -18,18 +18,16 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
         ''' <summary>
         ''' The block references in the layouts (in model space only with ModelSpaceOnly) whose effective
         ''' block name and layer match the AutoCAD wildcard lists BlockNames and LayerNames ('*', '?', '#',
-        ''' entries separated by ',' or ';'), case-insensitive. Manual selection is not written yet.
+        ''' entries separated by ',' or ';'), case-insensitive. With ManualSelection, of the objects the
+        ''' user selects (prompted with SelectMessage), in the order picked.
         ''' </summary>
         Public Shared Function getSelectionSet_ByDynamicBlockNames(ByVal ed As Editor, ByVal tr As Transaction, ByVal BlockNames As String, ByVal LayerNames As String, Optional ByVal ModelSpaceOnly As Boolean = False, Optional ByVal ManualSelection As Boolean = False, Optional ByVal SelectMessage As String = "") As ObjectIdCollection
             Dim ids As New ObjectIdCollection
-            Dim bt As BlockTable = tr.GetObject(ed.Document.Database.BlockTableId, OpenMode.ForRead)
-            For Each btrId As ObjectId In bt
-                Dim btr As BlockTableRecord = tr.GetObject(btrId, OpenMode.ForRead)
-                If Not btr.IsLayout OrElse (ModelSpaceOnly AndAlso btr.Name <> BlockTableRecord.ModelSpace) Then Continue For
-                For Each id As ObjectId In btr
-                    Dim ref = TryCast(tr.GetObject(id, OpenMode.ForRead), BlockReference)
-                    If ref IsNot Nothing AndAlso matchesList(getBlockName(tr, ref, True), BlockNames) AndAlso matchesList(ref.Layer, LayerNames) Then ids.Add(id)
-                Next
+            Dim ss As SelectionSet = SelectFiltered(ed, ModelSpaceOnly, ManualSelection, SelectMessage, New TypedValue(0, "INSERT"))
+            If ss Is Nothing Then Return ids
+            For Each id As ObjectId In ss.GetObjectIds
+                Dim ref As BlockReference = tr.GetObject(id, OpenMode.ForRead)
+                If matchesList(getBlockName(tr, ref, True), BlockNames) AndAlso matchesList(ref.Layer, LayerNames) Then ids.Add(id)
             Next
             Return ids
         End Function
@@ -37,7 +35,7 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
         ''' <summary>True when Name matches one entry of the wildcard list (AutoCAD's '*', '?', '#' are
         ''' the same in Like).</summary>
         Private Shared Function matchesList(ByVal Name As String, ByVal List As String) As Boolean
-            Return List.ToUpper.Split(","c, ";"c).Any(Function(p) Name.ToUpper Like p)
+            Return TORTERIO.CBox.CBoxToolsCAD.isStringPartOfList(Name, List.Split(","c, ";"c))
         End Function
 
         ''' <summary>Asks the user to pick one object of the class RxClassName (e.g. "AcDbBlockReference";

@@ -7,24 +7,24 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
 
         ''' <summary>
         ''' The entities on the layers matching LayerFilter (AutoCAD wild-cards; several patterns separated
-        ''' by ',' or ';'), in model space only or in model space and all layouts; Nothing when none match.
-        ''' ManualSelection (the user picks, prompted with SelectMessage) is not written yet.
+        ''' by ',' or ';'), in model space only or in model space and all layouts, or with ManualSelection of
+        ''' those the user selects (prompted with SelectMessage); Nothing when none match.
         ''' </summary>
         Public Shared Function getSelectionSet(ByVal ed As Editor, ByVal LayerFilter As String, ByVal ModelSpaceOnly As Boolean, ByVal ManualSelection As Boolean, ByVal SelectMessage As String) As SelectionSet
-            Return SelectFiltered(ed, ModelSpaceOnly, ManualSelection, New TypedValue(8, LayerFilter.Replace(";", ",")))
+            Return SelectFiltered(ed, ModelSpaceOnly, ManualSelection, SelectMessage, New TypedValue(8, LayerFilter.Replace(";", ",")))
         End Function
 
         ''' <summary>The block references whose block name matches BlockNames and whose layer matches
-        ''' LayerFilter (wild-cards, ',' lists); Nothing when none match.</summary>
+        ''' LayerFilter (wild-cards, ',' lists), or with ManualSelection of those the user selects; Nothing
+        ''' when none match.</summary>
         Public Shared Function getSelectionSet_ByBlockNames(ByVal ed As Editor, ByVal BlockNames As String, Optional ByVal LayerFilter As String = "*", Optional ByVal ModelSpaceOnly As Boolean = False, Optional ByVal ManualSelection As Boolean = False, Optional ByVal SelectMessage As String = "") As SelectionSet
-            Return SelectFiltered(ed, ModelSpaceOnly, ManualSelection, New TypedValue(0, "INSERT"), New TypedValue(2, BlockNames), New TypedValue(8, LayerFilter))
+            Return SelectFiltered(ed, ModelSpaceOnly, ManualSelection, SelectMessage, New TypedValue(0, "INSERT"), New TypedValue(2, BlockNames), New TypedValue(8, LayerFilter))
         End Function
 
-        Private Shared Function SelectFiltered(ByVal ed As Editor, ByVal ModelSpaceOnly As Boolean, ByVal ManualSelection As Boolean, ByVal ParamArray filter As TypedValue()) As SelectionSet
-            If ManualSelection Then Throw New NotImplementedException("selection by picking")
+        Private Shared Function SelectFiltered(ByVal ed As Editor, ByVal ModelSpaceOnly As Boolean, ByVal ManualSelection As Boolean, ByVal SelectMessage As String, ByVal ParamArray filter As TypedValue()) As SelectionSet
             Dim values As New List(Of TypedValue)(filter)
             If ModelSpaceOnly Then values.Add(New TypedValue(67, 0))
-            Dim res As PromptSelectionResult = ed.SelectAll(New SelectionFilter(values.ToArray))
+            Dim res As PromptSelectionResult = If(ManualSelection, ed.GetSelection(New PromptSelectionOptions With {.MessageForAdding = SelectMessage}, New SelectionFilter(values.ToArray)), ed.SelectAll(New SelectionFilter(values.ToArray)))
             Return If(res.Status = PromptStatus.OK, res.Value, Nothing)
         End Function
 

@@ -205,3 +205,16 @@ Namespace Autodesk.AutoCAD.EditorInput
     End Class
 
 End Namespace
+
+Namespace Autodesk.AutoCAD.ApplicationServices.Core
+
+    ''' <summary>The application as the core library names it: the same documents.</summary>
+    Public NotInheritable Class Application
+        Public Shared ReadOnly Property DocumentManager As DocumentCollection
+            Get
+                Return ApplicationServices.Application.DocumentManager
+            End Get
+        End Property
+    End Class
+
+End Namespace

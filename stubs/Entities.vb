@@ -571,6 +571,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         <Dwg> Public Property Tag As String = ""
         <Dwg> Public Property Invisible As Boolean
         <Dwg> Public Property LockPositionInBlock As Boolean
+        Public Sub New()
+        End Sub
+        Public Sub New(position As Point3d, text As String, tag As String, style As ObjectId)
+            Me.Position = position : TextString = text : Me.Tag = tag : TextStyleId = style
+        End Sub
         ''' <summary>Takes tag, text and properties from the definition, placed by the block's transform.</summary>
         Public Sub SetAttributeFromBlock(def As AttributeDefinition, blockTransform As Matrix3d)
             For Each p In GetType(DBText).GetProperties().Where(Function(x) x.CanWrite AndAlso x.DeclaringType Is GetType(DBText))
@@ -667,6 +672,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return ocs * Matrix3d.Displacement(posOcs.GetAsVector) * Matrix3d.Rotation(Rotation, Vector3d.ZAxis, Point3d.Origin) * s * Matrix3d.Displacement(origin.GetAsVector.Negate)
             End Get
         End Property
+
+        ''' <summary>Adds copies of the block's entities (attribute definitions too, not the
+        ''' reference's attributes) in world coordinates, in no database.</summary>
+        Public Sub Explode(entitySet As DBObjectCollection)
+            For Each entId As ObjectId In DirectCast(pBlock.Obj, BlockTableRecord)
+                entitySet.Add(DirectCast(entId.Obj, Entity).GetTransformedCopy(BlockTransform))
+            Next
+        End Sub
 
         Public Overrides Sub TransformBy(m As Matrix3d)
             MyBase.TransformBy(m)

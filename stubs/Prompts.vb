@@ -37,6 +37,8 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     Public Class PromptNestedEntityOptions
         Inherits PromptOptions
+        ''' <summary>False: Enter is refused and the prompt asks again.</summary>
+        Public Property AllowNone As Boolean = True
         Public Sub New(message As String)
             MyBase.New(message)
         End Sub
@@ -117,6 +119,9 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return r
         End Function
 
+        Public Function GetEntity(message As String) As PromptEntityResult
+            Return GetEntity(New PromptEntityOptions(message))
+        End Function
         Public Function GetEntity(options As PromptEntityOptions) As PromptEntityResult
             Dim a = Ask(options.Message, Function(s)
                                              Dim p = Picked(s)
@@ -131,7 +136,10 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return GetNestedEntity(New PromptNestedEntityOptions(message))
         End Function
         Public Function GetNestedEntity(options As PromptNestedEntityOptions) As PromptNestedEntityResult
-            Dim a = Ask(options.Message, Function(s) If(Picked(s) Is Nothing, "*Invalid selection*", Nothing))
+            Dim a As String
+            Do
+                a = Ask(options.Message, Function(s) If(Picked(s) Is Nothing, "*Invalid selection*", Nothing))
+            Loop While a IsNot Nothing AndAlso a = "" AndAlso Not options.AllowNone
             Dim p = If(String.IsNullOrEmpty(a), New List(Of Entity), Picked(a)).Select(Function(e) e.ObjectId).ToList()
             Return New PromptNestedEntityResult(a, p.LastOrDefault(), p.Take(p.Count - 1).Reverse().ToArray())
         End Function

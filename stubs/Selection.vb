@@ -57,6 +57,10 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Function
     End Class
 
+    Public Class PromptSelectionOptions
+        Public Property MessageForAdding As String
+    End Class
+
     Public Class PromptSelectionResult
         Public ReadOnly Property Status As PromptStatus
         Public ReadOnly Property Value As SelectionSet
@@ -74,12 +78,33 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Function SelectAll(filter As SelectionFilter) As PromptSelectionResult
             Dim ids As New List(Of ObjectId)
             For Each btr In Doc.Database.Objects.OfType(Of BlockTableRecord).Where(Function(b) b.IsLayout AndAlso Not b.IsErased)
-                ' *Model_Space is "Model"; *Paper_Space "Layout1", *Paper_Space0 "Layout2", ...
-                Dim n = btr.Name.Substring(BlockTableRecord.PaperSpace.Length)
-                Dim layout = If(btr.Name.Equals(BlockTableRecord.ModelSpace, StringComparison.OrdinalIgnoreCase), "Model", "Layout" & If(n = "", 1, Val(n) + 2))
-                ids.AddRange(btr.Cast(Of ObjectId).Where(Function(id) filter Is Nothing OrElse filter.GetFilter().All(Function(tv) Passes(DirectCast(id.Obj, Entity), layout, tv))))
+                ids.AddRange(btr.Cast(Of ObjectId).Where(Function(id) Passes(DirectCast(id.Obj, Entity), filter)))
             Next
             Return New PromptSelectionResult(If(ids.Count = 0, PromptStatus.Error, PromptStatus.OK), If(ids.Count = 0, Nothing, New SelectionSet(ids)))
+        End Function
+
+        ''' <summary>The user's selection: the handles of the picked entities on one line (separated by
+        ''' spaces or commas), in the order picked; those that fail the filter are left out. Enter, or
+        ''' nothing left: Status Error; cancel: Status Cancel.</summary>
+        Public Function GetSelection(options As PromptSelectionOptions, filter As SelectionFilter) As PromptSelectionResult
+            Dim ents As List(Of Entity) = Nothing
+            Dim a = Ask(If(options.MessageForAdding, "Select objects: "), Function(s)
+                                                                             ents = Picked(String.Join(">", s.Split({" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)))
+                                                                             If ents Is Nothing OrElse ents.Any(Function(e) Not TypeOf e.OwnerObj Is BlockTableRecord OrElse Not DirectCast(e.OwnerObj, BlockTableRecord).IsLayout) Then Return "*Invalid selection*"
+                                                                             Return Nothing
+                                                                         End Function)
+            If a Is Nothing Then Return New PromptSelectionResult(PromptStatus.Cancel, Nothing)
+            Dim ids = If(a = "", New List(Of ObjectId), ents.Where(Function(e) Passes(e, filter)).Select(Function(e) e.ObjectId).Distinct().ToList())
+            If a <> "" AndAlso ids.Count < ents.Count Then Console.Out.WriteLine((ents.Count - ids.Count) & " were filtered out.")
+            Return New PromptSelectionResult(If(ids.Count = 0, PromptStatus.Error, PromptStatus.OK), If(ids.Count = 0, Nothing, New SelectionSet(ids)))
+        End Function
+
+        Private Shared Function Passes(e As Entity, filter As SelectionFilter) As Boolean
+            ' *Model_Space is "Model"; *Paper_Space "Layout1", *Paper_Space0 "Layout2", ...
+            Dim btr = DirectCast(e.OwnerObj, BlockTableRecord)
+            Dim n = btr.Name.Substring(BlockTableRecord.PaperSpace.Length)
+            Dim layout = If(btr.Name.Equals(BlockTableRecord.ModelSpace, StringComparison.OrdinalIgnoreCase), "Model", "Layout" & If(n = "", 1, Val(n) + 2))
+            Return filter Is Nothing OrElse filter.GetFilter().All(Function(tv) Passes(e, layout, tv))
         End Function
 
         Private Shared Function Passes(e As Entity, layout As String, tv As TypedValue) As Boolean
