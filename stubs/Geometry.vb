@@ -59,6 +59,12 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function RotateBy(angle As Double, axis As Vector3d) As Vector3d
             Return TransformBy(Matrix3d.Rotation(angle, axis, Point3d.Origin))
         End Function
+        ''' <summary>The angle from the plane's X axis to the vector's projection, 0 to 2π.</summary>
+        Public Function AngleOnPlane(plane As Plane) As Double
+            Dim v = TransformBy(plane.ToWorld.Inverse)
+            Dim a = Math.Atan2(v.Y, v.X)
+            Return If(a < 0, a + 2 * Math.PI, a)
+        End Function
         Public Shared Operator +(a As Vector3d, b As Vector3d) As Vector3d
             Return New Vector3d(a.X + b.X, a.Y + b.Y, a.Z + b.Z)
         End Operator
@@ -113,6 +119,11 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function ToArray() As Double()
             Return {X, Y, Z}
         End Function
+        ''' <summary>The point in the plane's own 2D coordinates.</summary>
+        Public Function Convert2d(plane As Plane) As Point2d
+            Dim p = TransformBy(plane.ToWorld.Inverse)
+            Return New Point2d(p.X, p.Y)
+        End Function
         Public Shared Operator +(p As Point3d, v As Vector3d) As Point3d
             Return New Point3d(p.X + v.X, p.Y + v.Y, p.Z + v.Z)
         End Operator
@@ -132,6 +143,31 @@ Namespace Autodesk.AutoCAD.Geometry
             Return "(" & X & "," & Y & "," & Z & ")"
         End Function
     End Structure
+
+    Public Class Point3dCollection
+        Inherits System.Collections.ObjectModel.Collection(Of Point3d)
+        Public Sub New()
+        End Sub
+        Public Sub New(points As Point3d())
+            For Each p In points : Add(p) : Next
+        End Sub
+    End Class
+
+    ''' <summary>A plane through a point with a normal; New() is the world XY plane.</summary>
+    Public Class Plane
+        Public ReadOnly Property PointOnPlane As Point3d
+        Public ReadOnly Property Normal As Vector3d = Vector3d.ZAxis
+        Public Sub New()
+        End Sub
+        Public Sub New(origin As Point3d, normal As Vector3d)
+            PointOnPlane = origin : Me.Normal = normal
+        End Sub
+        Friend ReadOnly Property ToWorld As Matrix3d
+            Get
+                Return Matrix3d.Displacement(PointOnPlane.GetAsVector) * Matrix3d.PlaneToWorld(Normal)
+            End Get
+        End Property
+    End Class
 
     Public Structure Scale3d
         Public ReadOnly X As Double, Y As Double, Z As Double
