@@ -29,6 +29,14 @@ Public Class ScriptObjectsTests
         Assert.Contains("Result: False", out)
     End Sub
 
+    <Fact> Public Sub CreateLayer_ForbiddenCharacterIsRefusedWithItsMessage_AndTheRunGoesOn()
+        Dim d As New Drawing(Base)
+        Dim out = d.Run("CreateLayer LayerName=A<B CreateLayer LayerName=WALLS")
+        Assert.Contains("[msgbox] Layer-Name contains invalid characters", out)
+        Assert.False(d.Open(Of LayerTable)(d.Saved.LayerTableId).Has("A<B"))
+        Assert.Equal(3, d.Layer("WALLS").Color.ColorIndex)
+    End Sub
+
     <Fact> Public Sub CreateDimstyle_FromTemplate_SetsTheDimensionValuesWhenMadeCurrent()
         Dim d As New Drawing(Base, "TextStyleTableRecord Name=ISO FileName=isocp.shx" & vbLf & "DimStyleTableRecord Name=D2 Dimtxt=3.5 Dimtxsty=ISO")
         Assert.Contains("Result: True", d.Run("CreateDimstyle DimstyleName=D2"))
