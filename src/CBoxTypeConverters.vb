@@ -19,6 +19,19 @@ Partial Public Module CBoxToolsCAD
             End Function
         End Class
 
+        ''' <summary>Editor of a file name: an open-file dialog for drawings (*.dwg).</summary>
+        Public Class FileSelectTypeEditor_DWG_OPEN
+            Inherits UITypeEditor
+            Public Overrides Function GetEditStyle(ByVal context As ITypeDescriptorContext) As UITypeEditorEditStyle
+                Return UITypeEditorEditStyle.Modal
+            End Function
+            Public Overrides Function EditValue(ByVal context As ITypeDescriptorContext, ByVal provider As IServiceProvider, ByVal value As Object) As Object
+                Using dlg As New OpenFileDialog With {.Filter = "DWG (*.dwg)|*.dwg", .FileName = CStr(value)}
+                    Return If(dlg.ShowDialog() = DialogResult.OK, dlg.FileName, value)
+                End Using
+            End Function
+        End Class
+
         ''' <summary>Editor of a longer text: a dialog with a multi-line text box.</summary>
         Public Class FTextEditor
             Inherits UITypeEditor
