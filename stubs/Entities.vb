@@ -328,6 +328,19 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
     End Class
 
+    Public Class Circle
+        Inherits Curve
+        <Dwg> Public Property Center As Point3d
+        <Dwg> Public Property Radius As Double
+        Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
+            Return {New Point3d(Center.X - Radius, Center.Y - Radius, Center.Z), New Point3d(Center.X + Radius, Center.Y + Radius, Center.Z)}
+        End Function
+        Public Overrides Sub TransformBy(m As Matrix3d)
+            MyBase.TransformBy(m)
+            Center = Center.TransformBy(m) : Radius *= Vector3d.XAxis.TransformBy(m).Length
+        End Sub
+    End Class
+
     ''' <summary>A lightweight polyline: 2D vertices with bulges and widths at an elevation.</summary>
     Public Class Polyline
         Inherits Curve
