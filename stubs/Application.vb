@@ -7,7 +7,7 @@ Imports Autodesk.AutoCAD.Runtime
 
 Namespace Autodesk.AutoCAD.ApplicationServices
 
-    Public Class Application
+    Public NotInheritable Class Application
         Private Shared ReadOnly pDocs As New DocumentCollection
         Private Shared ReadOnly SysVars As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {
             {"CMDECHO", 1S}, {"FILEDIA", 1S}, {"ATTREQ", 1S}, {"ATTDIA", 1S}, {"OSMODE", 0S}, {"CLAYER", "0"}, {"DWGPREFIX", ""}, {"DWGNAME", ""}}
@@ -169,13 +169,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
 
 End Namespace
 
-Namespace Autodesk.AutoCAD.ApplicationServices.Core
-    ''' <summary>The same application under the name newer releases give it.</summary>
-    Public Class Application
-        Inherits ApplicationServices.Application
-    End Class
-End Namespace
-
 Namespace Autodesk.AutoCAD.Internal
     ''' <summary>The command line's helpers: there is no view to focus or prompt to redisplay here.</summary>
     Public NotInheritable Class Utils
@@ -224,6 +217,25 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Sub UpdateScreen()
         End Sub
         Public Property CurrentUserCoordinateSystem As Matrix3d = Matrix3d.Identity
+    End Class
+
+End Namespace
+
+Namespace Autodesk.AutoCAD.ApplicationServices.Core
+
+    ''' <summary>The application as the core library names it: the same documents.</summary>
+    Public NotInheritable Class Application
+        Public Shared ReadOnly Property DocumentManager As DocumentCollection
+            Get
+                Return ApplicationServices.Application.DocumentManager
+            End Get
+        End Property
+        Public Shared Function GetSystemVariable(name As String) As Object
+            Return ApplicationServices.Application.GetSystemVariable(name)
+        End Function
+        Public Shared Sub SetSystemVariable(name As String, value As Object)
+            ApplicationServices.Application.SetSystemVariable(name, value)
+        End Sub
     End Class
 
 End Namespace

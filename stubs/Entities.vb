@@ -328,6 +328,19 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
     End Class
 
+    Public Class Circle
+        Inherits Curve
+        <Dwg> Public Property Center As Point3d
+        <Dwg> Public Property Radius As Double
+        Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
+            Return {New Point3d(Center.X - Radius, Center.Y - Radius, Center.Z), New Point3d(Center.X + Radius, Center.Y + Radius, Center.Z)}
+        End Function
+        Public Overrides Sub TransformBy(m As Matrix3d)
+            MyBase.TransformBy(m)
+            Center = Center.TransformBy(m) : Radius *= Vector3d.XAxis.TransformBy(m).Length
+        End Sub
+    End Class
+
     ''' <summary>A lightweight polyline: 2D vertices with bulges and widths at an elevation.</summary>
     Public Class Polyline
         Inherits Curve
@@ -571,6 +584,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         <Dwg> Public Property Tag As String = ""
         <Dwg> Public Property Invisible As Boolean
         <Dwg> Public Property LockPositionInBlock As Boolean
+        Public Sub New()
+        End Sub
+        Public Sub New(position As Point3d, text As String, tag As String, style As ObjectId)
+            Me.Position = position : TextString = text : Me.Tag = tag : TextStyleId = style
+        End Sub
         ''' <summary>Takes tag, text and properties from the definition, placed by the block's transform.</summary>
         Public Sub SetAttributeFromBlock(def As AttributeDefinition, blockTransform As Matrix3d)
             For Each p In GetType(DBText).GetProperties().Where(Function(x) x.CanWrite AndAlso x.DeclaringType Is GetType(DBText))
@@ -680,6 +698,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Position = If(pBlock.IsNull, Point3d.Origin, DirectCast(pBlock.Obj, BlockTableRecord).Origin).TransformBy(newT)
             End Set
         End Property
+
+        ''' <summary>Adds copies of the block's entities (attribute definitions too, not the
+        ''' reference's attributes) in world coordinates, in no database.</summary>
+        Public Sub Explode(entitySet As DBObjectCollection)
+            For Each entId As ObjectId In DirectCast(pBlock.Obj, BlockTableRecord)
+                entitySet.Add(DirectCast(entId.Obj, Entity).GetTransformedCopy(BlockTransform))
+            Next
+        End Sub
 
         Public Overrides Sub TransformBy(m As Matrix3d)
             MyBase.TransformBy(m)
