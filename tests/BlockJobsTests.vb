@@ -1,0 +1,33 @@
+''' <summary>The block jobs (replace, explode, un-mirror, insert, stretch, door replace), run through the
+''' start; jig and pick answers on standard input.</summary>
+Public Class BlockJobsTests
+
+    Private Shared ReadOnly Lf As String = vbLf
+    ' DOOR: a line and attribute NR; at 10,0 on DOORS (100, NR "12" 101); a line (102) in model space.
+    Private Shared ReadOnly Doors As String = String.Join(Lf,
+        "LayerTableRecord Name=DOORS", "BlockTableRecord Name=DOOR", "Line StartPoint=0,0,0 EndPoint=1,0,0", "AttributeDefinition Tag=NR TextString=? Position=0,1,0",
+        "BlockTableRecord Name=*Model_Space",
+        "BlockReference Handle=100 BlockTableRecord=DOOR Position=10,0,0 Layer=DOORS", "AttributeReference Tag=NR TextString=12 Position=10,1,0",
+        "Line Handle=102 StartPoint=0,0,0 EndPoint=5,5,0")
+
+    Private Shared Function Obj(Of T As DBObject)(d As Drawing, handle As Long) As T
+        Return d.Open(Of T)(d.Saved.GetObjectId(False, New Handle(handle), 0))
+    End Function
+
+    <Fact> Public Sub Blockstretch_ScalesEachAxisByTheRatioOfTheDistancesFromTheInsertionPoint()
+        Dim d As New Drawing(Doors)
+        Assert.Contains("Result: True", d.Run("CADBLOCK_Blockstretch", "100" & Lf & "11,0" & Lf & "12,2" & Lf & "cancel" & Lf))
+        Dim s = Obj(Of BlockReference)(d, &H100).ScaleFactors
+        Assert.Equal({2.0, 1.0, 1.0}, {s.X, s.Y, s.Z})
+        d.Run("CADBLOCK_Blockstretch", "100" & Lf & "11,0" & Lf & "cancel" & Lf)
+        Assert.Equal(1.0, Obj(Of BlockReference)(d, &H100).ScaleFactors.X)
+    End Sub
+
+    <Fact> Public Sub EntityInBlockList_IsRefusedByTheLicenceCheck()
+        Dim d As New Drawing(Doors)
+        Dim out = d.Run("CADBLOCK_EntityInBlockList", "100" & Lf)
+        Assert.Contains("Module not activated (CBox_Advanced/TORTERIOCBox).", out)
+        Assert.Contains("Result: False", out)
+    End Sub
+
+End Class
