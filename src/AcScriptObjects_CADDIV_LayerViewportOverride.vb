@@ -7,8 +7,8 @@ Imports System.ComponentModel
 Imports System.Drawing.Design
 Imports System.IO
 Imports System.Xml.Serialization
-Imports TORTERIO.CBoxToolsCAD.CBoxTypeConverters
-Imports TORTERIO.CBoxToolsCAD.CBoxConstants
+Imports TORTERIO.CBox.CBoxToolsCAD.CBoxTypeConverters
+Imports TORTERIO.CBox.CBoxToolsCAD.CBoxConstants
 Imports TORTERIO.TORTERIOAcadConn
 Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging

@@ -7,7 +7,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports System.Collections
 Imports System.Collections.Generic
 Imports System.Data.OleDb
-Imports CBoxToolsCAD.CBoxConstants
+Imports TORTERIO.CBox.CBoxToolsCAD.CBoxConstants
 Imports System.ComponentModel
 Imports System.Drawing.Design
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
@@ -135,7 +135,7 @@ Public Class AcScriptObjects_Layout_From_Modelblock
 
 #End Region
 
-    Public Overrides Function executeFunction(Optional ByVal AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document = Nothing) As Boolean
+    Public Overrides Function executeFunction(ByVal AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document) As Boolean
 
         Dim pRetVal As Boolean = True
 

@@ -43,9 +43,15 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
         ''' <summary>Asks the user to pick one object of the class RxClassName (e.g. "AcDbBlockReference";
         ''' with ExactMatch no derived class); the pick opened in Mode, or Nothing on Enter or cancel.</summary>
         Public Shared Function selectSingle_byGeomName(ByVal tr As Transaction, ByVal doc As Document, ByVal Prompt As String, ByVal RxClassName As String, Optional ByVal Mode As OpenMode = OpenMode.ForRead, Optional ByVal ExactMatch As Boolean = False) As DBObject
+            Return selectSingle_byGeomName(tr, doc, Prompt, {RxClassName}, Mode, ExactMatch)
+        End Function
+        ''' <summary>The same, for an object of one of the classes RxClassNames.</summary>
+        Public Shared Function selectSingle_byGeomName(ByVal tr As Transaction, ByVal doc As Document, ByVal Prompt As String, ByVal RxClassNames As String(), Optional ByVal Mode As OpenMode = OpenMode.ForRead, Optional ByVal ExactMatch As Boolean = False) As DBObject
             Dim opts As New PromptEntityOptions(Prompt)
-            opts.SetRejectMessage("Not a " & RxClassName & ".")
-            opts.AddAllowedClass(GetType(Entity).Assembly.GetTypes().First(Function(t) GetType(Entity).IsAssignableFrom(t) AndAlso RXClass.GetClass(t).Name = RxClassName), ExactMatch)
+            opts.SetRejectMessage("Not a " & String.Join(", ", RxClassNames) & ".")
+            For Each RxClassName In RxClassNames
+                opts.AddAllowedClass(GetType(Entity).Assembly.GetTypes().First(Function(t) GetType(Entity).IsAssignableFrom(t) AndAlso RXClass.GetClass(t).Name = RxClassName), ExactMatch)
+            Next
             Dim res As PromptEntityResult = doc.Editor.GetEntity(opts)
             If res.Status <> PromptStatus.OK Then Return Nothing
             Return tr.GetObject(res.ObjectId, Mode)

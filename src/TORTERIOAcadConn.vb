@@ -16,6 +16,17 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             If toLog Then TORTERIOTools.TORTERIOMessaging.MessageAdd2(Message, Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.LogOnly)
         End Sub
 
+        ''' <summary>The application's COM object (an IAcadApplication).</summary>
+        Public Shared ReadOnly Property AcadAppCOM As Object
+            Get
+                Return Application.AcadApplication
+            End Get
+        End Property
+
+        ''' <summary>Gives the drawing window the focus before the user picks; the batch has no window.</summary>
+        Public Shared Sub AcSetFocus()
+        End Sub
+
     End Class
 
     ''' <summary>Lookups and helpers on the drawing database.</summary>

@@ -24,6 +24,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Public Shared Sub SetSystemVariable(name As String, value As Object)
             SysVars(name) = value
         End Sub
+        ''' <summary>The COM application object; the stand-in has none (stubs/Interop.vb).</summary>
+        Public Shared ReadOnly Property AcadApplication As Object = Nothing
         Public Shared Sub ShowAlertDialog(message As String)
             Console.Out.WriteLine("[alert] " & message)
         End Sub
@@ -121,6 +123,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                 Return pDb.TransactionManager
             End Get
         End Property
+        ''' <summary>The COM document object; the stand-in has none (stubs/Interop.vb).</summary>
+        Public ReadOnly Property AcadDocument As Object = Nothing
         Public Function LockDocument() As DocumentLock
             Return New DocumentLock
         End Function

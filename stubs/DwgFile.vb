@@ -32,6 +32,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Select Case True
                 Case TypeOf v Is Double : Return DirectCast(v, Double).ToString("R", Inv)
                 Case TypeOf v Is Point3d : Return Format(v)
+                Case TypeOf v Is Point2d : Dim x As Point2d = v : Return x.X.ToString("R", Inv) & "," & x.Y.ToString("R", Inv)
                 Case TypeOf v Is Vector3d : Dim x As Vector3d = v : Return Format(New Point3d(x.X, x.Y, x.Z))
                 Case TypeOf v Is Scale3d : Dim x As Scale3d = v : Return Format(New Point3d(x.X, x.Y, x.Z))
                 Case TypeOf v Is ObjectId
@@ -49,6 +50,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If t Is GetType(Double) Then Return Double.Parse(s, Inv)
             If t Is GetType(Boolean) Then Return s = "1" OrElse s.Equals("True", StringComparison.OrdinalIgnoreCase)
             If t Is GetType(Point3d) Then Return ParsePoint(s)
+            If t Is GetType(Point2d) Then Dim x = ParsePoint(s) : Return New Point2d(x.X, x.Y)
             If t Is GetType(Vector3d) Then Dim x = ParsePoint(s) : Return New Vector3d(x.X, x.Y, x.Z)
             If t Is GetType(Scale3d) Then Dim x = ParsePoint(s) : Return New Scale3d(x.X, x.Y, x.Z)
             If t Is GetType(Color) Then Return Color.Parse(s)
@@ -121,6 +123,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                         db.AddObject(o, table)
                     End If
                     If TypeOf o Is BlockTableRecord Then block = o
+                ElseIf t Is GetType(Layout) Then
+                    ' a layout of the same name, or the one of the same block, is changed
+                    o = db.Objects.OfType(Of Layout).FirstOrDefault(Function(l) l.LayoutName.Equals(get1("LayoutName"), StringComparison.OrdinalIgnoreCase) OrElse DirectCast(l.BlockTableRecordId.Obj, BlockTableRecord).Name.Equals(get1("BlockTableRecord"), StringComparison.OrdinalIgnoreCase))
+                    If o Is Nothing Then o = New Layout : db.AddObject(o, Nothing)
                 ElseIf t Is GetType(AttributeReference) Then
                     o = Activator.CreateInstance(t)
                     db.AddObject(o, lastRef)
@@ -194,6 +200,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                     Next
                 Next
             Next
+            For Each l In db.Objects.OfType(Of Layout).Where(live) : lines.Add(ObjectLine(db, l)) : Next
             Dim dir = IO.Path.GetDirectoryName(IO.Path.GetFullPath(path))
             If Not IO.Directory.Exists(dir) Then Throw New Exception(ErrorStatus.FileNotFound, dir)
             IO.File.WriteAllLines(path, lines)

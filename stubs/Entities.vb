@@ -159,6 +159,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return Name.StartsWith(ModelSpace, StringComparison.OrdinalIgnoreCase) OrElse Name.StartsWith(PaperSpace, StringComparison.OrdinalIgnoreCase)
             End Get
         End Property
+        ''' <summary>The layout of a model or paper space block; null for other blocks.</summary>
+        Public ReadOnly Property LayoutId As ObjectId
+            Get
+                Return If(Db?.Objects.OfType(Of Layout).FirstOrDefault(Function(l) Not l.ErasedFlag AndAlso l.BlockTableRecordId.Obj Is Me)?.ObjectId, ObjectId.Null)
+            End Get
+        End Property
         Public ReadOnly Property IsAnonymous As Boolean
             Get
                 Return Name.StartsWith("*") AndAlso Not IsLayout

@@ -46,6 +46,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             AddObject(New RegAppTableRecord With {.Name = "ACAD"}, pRegAppTable.Obj)
             AddObject(New BlockTableRecord With {.Name = BlockTableRecord.ModelSpace}, pBlockTable.Obj)
             AddObject(New BlockTableRecord With {.Name = BlockTableRecord.PaperSpace}, pBlockTable.Obj)
+            AddDefaultLayouts()
         End Sub
 
         ''' <summary>Makes an object database-resident with a new handle and puts it into its owner.</summary>
@@ -293,6 +294,20 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         <Dwg(Table:="LinetypeTableId")> Public Property LinetypeObjectId As ObjectId
         <Dwg> Public Property Description As String = ""
         Public Property IsHidden As Boolean
+        ''' <summary>The layer's colour per viewport (LayerViewportProperties).</summary>
+        Friend VpColors As New List(Of KeyValuePair(Of ObjectId, Color))
+        Public Function GetViewportOverrides(viewportId As ObjectId) As LayerViewportProperties
+            Return New LayerViewportProperties(Me, viewportId)
+        End Function
+        ''' <summary>VpColors in the drawing file's form: "#viewport handle:colour", separated by ';'.</summary>
+        <Dwg> Friend Property ViewportColors As String
+            Get
+                Return String.Join(";", VpColors.Where(Function(kv) Not kv.Key.IsErased).Select(Function(kv) "#" & kv.Key.Handle.ToString() & ":" & kv.Value.ToString()))
+            End Get
+            Set(value As String)
+                VpColors = value.Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(x) New KeyValuePair(Of ObjectId, Color)(Db.GetObjectId(False, New Handle(Convert.ToInt64(x.Split(":"c)(0).TrimStart("#"c), 16)), 0), Color.Parse(x.Split(":"c)(1)))).ToList()
+            End Set
+        End Property
         ''' <summary>Layer "0", the current layer and a layer that a live entity or attribute uses (in
         ''' any space or block definition) cannot be erased.</summary>
         Friend Overrides Sub CheckCanErase()
