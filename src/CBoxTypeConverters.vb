@@ -19,6 +19,19 @@ Partial Public Module CBoxToolsCAD
             End Function
         End Class
 
+        ''' <summary>Editor of a file name: an open-file dialog for drawings (*.dwg).</summary>
+        Public Class FileSelectTypeEditor_DWG_OPEN
+            Inherits UITypeEditor
+            Public Overrides Function GetEditStyle(ByVal context As ITypeDescriptorContext) As UITypeEditorEditStyle
+                Return UITypeEditorEditStyle.Modal
+            End Function
+            Public Overrides Function EditValue(ByVal context As ITypeDescriptorContext, ByVal provider As IServiceProvider, ByVal value As Object) As Object
+                Using dlg As New OpenFileDialog With {.Filter = "DWG (*.dwg)|*.dwg", .FileName = CStr(value)}
+                    Return If(dlg.ShowDialog() = DialogResult.OK, dlg.FileName, value)
+                End Using
+            End Function
+        End Class
+
         ''' <summary>Editor of a longer text: a dialog with a multi-line text box.</summary>
         Public Class FTextEditor
             Inherits UITypeEditor
@@ -33,6 +46,18 @@ Partial Public Module CBoxToolsCAD
                     frm.Controls.Add(ok)
                     Return If(frm.ShowDialog() = DialogResult.OK, txt.Text, value)
                 End Using
+            End Function
+        End Class
+
+        ''' <summary>Text alignment codes for a String property: vertical L(ower)/M(iddle)/U(pper), then
+        ''' horizontal L(eft)/C(entre)/R(ight), chosen from a list.</summary>
+        Public Class AcTextAlignmentConverter
+            Inherits StringConverter
+            Public Overrides Function GetStandardValuesSupported(ByVal context As ITypeDescriptorContext) As Boolean
+                Return True
+            End Function
+            Public Overrides Function GetStandardValues(ByVal context As ITypeDescriptorContext) As StandardValuesCollection
+                Return New StandardValuesCollection({"LL", "LC", "LR", "ML", "MC", "MR", "UL", "UC", "UR"})
             End Function
         End Class
 
