@@ -14,7 +14,6 @@ Imports TORTERIO.TORTERIOTools.TORTERIOFileAsString
 Imports TORTERIO.TORTERIOTools.TORTERIOStringLib
 
 Imports Autodesk.AutoCAD.ApplicationServices
-Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.GraphicsInterface
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput

@@ -10,8 +10,9 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
     Partial Public Class TORTERIOAcTools
 
         ''' <summary>The reference's block name; with Effective, a dynamic reference's own block rather
-        ''' than its anonymous copy (the stand-in has no dynamic blocks, so both are the same).</summary>
+        ''' than its anonymous copy.</summary>
         Public Shared Function getBlockName(ByVal tr As Transaction, ByVal BlkRef As BlockReference, ByVal Effective As Boolean) As String
+            If Effective Then Return CType(tr.GetObject(BlkRef.DynamicBlockTableRecord, OpenMode.ForRead), BlockTableRecord).Name
             Return BlkRef.Name
         End Function
 

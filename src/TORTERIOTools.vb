@@ -36,6 +36,11 @@ Namespace Global.TORTERIO.TORTERIOTools
             Console.Out.WriteLine(line)
         End Sub
 
+        ''' <summary>Logs the message with the name of the step or function it comes from.</summary>
+        Public Shared Sub MessageAdd(ByVal Message As String, ByVal Source As String, Optional ByVal ex As Exception = Nothing, Optional ByVal MsgType As MsgTypes = MsgTypes.Default, Optional ByVal ShowDialog As Boolean = False, Optional ByVal Owner As Object = Nothing)
+            MessageAdd2(Source & ": " & Message, ex, MsgType, ShowDialog, Owner)
+        End Sub
+
     End Class
 
     ''' <summary>String helpers.</summary>

@@ -69,6 +69,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Overrides Function ToString() As String
             Return Value.ToString("X")
         End Function
+        Public Shared Operator =(a As Handle, b As Handle) As Boolean
+            Return a.Value = b.Value
+        End Operator
+        Public Shared Operator <>(a As Handle, b As Handle) As Boolean
+            Return a.Value <> b.Value
+        End Operator
     End Structure
 
     Public Structure ObjectId

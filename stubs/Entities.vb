@@ -153,6 +153,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         <Dwg> Public Property Origin As Point3d
         <Dwg> Public Property Comments As String = ""
         <Dwg> Public Property PathName As String = ""
+        ''' <summary>Dynamic blocks: the dynamic block definition is marked Dynamic; an anonymous copy
+        ''' (*U...) that holds the current state of references names it in DynamicBlock.</summary>
+        <Dwg> Friend Property Dynamic As Boolean
+        <Dwg(Table:="BlockTableId")> Friend Property DynamicBlockId As ObjectId
+        Public ReadOnly Property IsDynamicBlock As Boolean
+            Get
+                Return Dynamic
+            End Get
+        End Property
 
         Public ReadOnly Property IsLayout As Boolean
             Get
@@ -326,6 +335,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             MyBase.TransformBy(m)
             pStart = pStart.TransformBy(m) : pEnd = pEnd.TransformBy(m)
         End Sub
+    End Class
+
+    Public Class Circle
+        Inherits Curve
+        <Dwg> Public Property Center As Point3d
+        <Dwg> Public Property Radius As Double
     End Class
 
     ''' <summary>A lightweight polyline: 2D vertices with bulges and widths at an elevation.</summary>
@@ -510,6 +525,47 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return Justify = AttachmentPoint.BaseLeft
             End Get
         End Property
+        ''' <summary>Justify by vertical (rows: base, bottom, middle, top) and horizontal mode.</summary>
+        Private Shared ReadOnly Modes As AttachmentPoint(,) = {
+            {AttachmentPoint.BaseLeft, AttachmentPoint.BaseCenter, AttachmentPoint.BaseRight, AttachmentPoint.BaseAlign, AttachmentPoint.BaseMid, AttachmentPoint.BaseFit},
+            {AttachmentPoint.BottomLeft, AttachmentPoint.BottomCenter, AttachmentPoint.BottomRight, AttachmentPoint.BottomAlign, AttachmentPoint.BottomMid, AttachmentPoint.BottomFit},
+            {AttachmentPoint.MiddleLeft, AttachmentPoint.MiddleCenter, AttachmentPoint.MiddleRight, AttachmentPoint.MiddleAlign, AttachmentPoint.MiddleMid, AttachmentPoint.MiddleFit},
+            {AttachmentPoint.TopLeft, AttachmentPoint.TopCenter, AttachmentPoint.TopRight, AttachmentPoint.TopAlign, AttachmentPoint.TopMid, AttachmentPoint.TopFit}}
+        Private Function ModeOf(vertical As Boolean) As Integer
+            For v = 0 To 3
+                For h = 0 To 5
+                    If Modes(v, h) = Justify Then Return If(vertical, v, h)
+                Next
+            Next
+            Return 0
+        End Function
+        Public Property HorizontalMode As TextHorizontalMode
+            Get
+                Return ModeOf(False)
+            End Get
+            Set(value As TextHorizontalMode)
+                Justify = Modes(VerticalMode, value)
+            End Set
+        End Property
+        Public Property VerticalMode As TextVerticalMode
+            Get
+                Return ModeOf(True)
+            End Get
+            Set(value As TextVerticalMode)
+                Justify = Modes(value, HorizontalMode)
+            End Set
+        End Property
+        ''' <summary>A field in the text: its code (e.g. "%<\AcObjProp Object(%<\_ObjId 1A>%).Parameter(3).UpdatedDistance>%");
+        ''' TextString holds the field's last value, as the drawing keeps it.</summary>
+        <Dwg> Friend Property FieldCode As String = ""
+        Public Function getTextWithFieldCodes() As String
+            Return If(FieldCode = "", TextString, FieldCode)
+        End Function
+        ''' <summary>The field becomes plain text: its last value stays.</summary>
+        Public Sub ConvertFieldToText()
+            CheckWrite()
+            FieldCode = ""
+        End Sub
         Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
             Dim w = Height * WidthFactor * 0.8 * Math.Max(1, TextString.Length)
             Dim m = Matrix3d.Rotation(Rotation, Normal, Position)
@@ -555,6 +611,21 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
     End Class
 
+    Public Enum TextHorizontalMode
+        TextLeft = 0
+        TextCenter = 1
+        TextRight = 2
+        TextAlign = 3
+        TextMid = 4
+        TextFit = 5
+    End Enum
+    Public Enum TextVerticalMode
+        TextBase = 0
+        TextBottom = 1
+        TextVerticalMid = 2
+        TextTop = 3
+    End Enum
+
     Public Class AttributeDefinition
         Inherits DBText
         <Dwg> Public Property Tag As String = ""
@@ -571,6 +642,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         <Dwg> Public Property Tag As String = ""
         <Dwg> Public Property Invisible As Boolean
         <Dwg> Public Property LockPositionInBlock As Boolean
+        Public Sub New()
+        End Sub
+        Public Sub New(position As Point3d, text As String, tag As String, style As ObjectId)
+            Me.Position = position : TextString = text : Me.Tag = tag : TextStyleId = style
+        End Sub
         ''' <summary>Takes tag, text and properties from the definition, placed by the block's transform.</summary>
         Public Sub SetAttributeFromBlock(def As AttributeDefinition, blockTransform As Matrix3d)
             For Each p In GetType(DBText).GetProperties().Where(Function(x) x.CanWrite AndAlso x.DeclaringType Is GetType(DBText))
@@ -621,6 +697,26 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
     End Class
 
+    Public Class DynamicBlockReferenceProperty
+        Private ReadOnly Owner As BlockReference
+        Public ReadOnly Property PropertyName As String
+        Friend Sub New(owner As BlockReference, name As String)
+            Me.Owner = owner : PropertyName = name
+        End Sub
+        Public Property Value As Object
+            Get
+                Return Owner.DynProps.First(Function(p) p.Key = PropertyName).Value
+            End Get
+            Set(v As Object)
+                Owner.CheckWrite()
+                Owner.DynProps(Owner.DynProps.FindIndex(Function(p) p.Key = PropertyName)) = New KeyValuePair(Of String, Object)(PropertyName, v)
+            End Set
+        End Property
+    End Class
+    Public Class DynamicBlockReferencePropertyCollection
+        Inherits System.Collections.ObjectModel.Collection(Of DynamicBlockReferenceProperty)
+    End Class
+
     Public Class BlockReference
         Inherits Entity
         Friend Attributes As New List(Of ObjectId)
@@ -654,8 +750,59 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return New AttributeCollection(Me)
             End Get
         End Property
-        ''' <summary>The stand-in has no dynamic blocks.</summary>
-        Public ReadOnly Property IsDynamicBlock As Boolean = False
+        ''' <summary>The values of the dynamic properties, in the drawing file "Name=Value;...".</summary>
+        Friend DynProps As New List(Of KeyValuePair(Of String, Object))
+        <Dwg> Friend Property DynamicProperties As String
+            Get
+                Return String.Join(";", DynProps.Select(Function(p) p.Key & "=" & Convert.ToString(p.Value, Globalization.CultureInfo.InvariantCulture)))
+            End Get
+            Set(value As String)
+                DynProps.Clear()
+                For Each s In value.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
+                    Dim v = s.Substring(s.IndexOf("="c) + 1), d As Double
+                    DynProps.Add(New KeyValuePair(Of String, Object)(s.Split("="c)(0), If(Double.TryParse(v, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d), CObj(d), v)))
+                Next
+            End Set
+        End Property
+        ''' <summary>The dynamic block definition: the one the anonymous definition names, else the own.</summary>
+        Public ReadOnly Property DynamicBlockTableRecord As ObjectId
+            Get
+                Dim btr = TryCast(pBlock.Obj, BlockTableRecord)
+                Return If(btr Is Nothing OrElse btr.DynamicBlockId.IsNull, pBlock, btr.DynamicBlockId)
+            End Get
+        End Property
+        Public ReadOnly Property IsDynamicBlock As Boolean
+            Get
+                Dim d = TryCast(DynamicBlockTableRecord.Obj, BlockTableRecord)
+                Return d IsNot Nothing AndAlso d.Dynamic
+            End Get
+        End Property
+        Public ReadOnly Property DynamicBlockReferencePropertyCollection As DynamicBlockReferencePropertyCollection
+            Get
+                Dim c As New DynamicBlockReferencePropertyCollection
+                If IsDynamicBlock Then
+                    For Each p In DynProps : c.Add(New DynamicBlockReferenceProperty(Me, p.Key)) : Next
+                End If
+                Return c
+            End Get
+        End Property
+        ''' <summary>Copies the reference's current definition into a new named block and points the
+        ''' reference at it; it is then no longer dynamic.</summary>
+        Public Sub ConvertToStaticBlock(newBlockName As String)
+            CheckWrite()
+            If Not IsDynamicBlock Then Throw New Exception(ErrorStatus.NotApplicable, "not a dynamic block reference")
+            Dim table = Db.TableOf("BlockTableId")
+            If newBlockName = "" OrElse newBlockName.IndexOfAny("<>/"":;?*|,=`".ToCharArray()) >= 0 Then Throw New Exception(ErrorStatus.InvalidInput, newBlockName)
+            If table.Has(newBlockName) Then Throw New Exception(ErrorStatus.DuplicateRecordName, newBlockName)
+            Dim src = DirectCast(pBlock.Obj, BlockTableRecord)
+            Dim n = DirectCast(src.Clone(), BlockTableRecord)
+            n.Entities = New List(Of ObjectId) : n.DrawOrder = ObjectId.Null : n.Dynamic = False : n.DynamicBlockId = ObjectId.Null
+            n.Name = newBlockName
+            Db.AddObject(n, table)
+            Db.WblockCloneObjects(New ObjectIdCollection(src), n.ObjectId, New IdMapping, DuplicateRecordCloning.Ignore, False)
+            pBlock = n.ObjectId
+            DynProps.Clear()
+        End Sub
 
         ''' <summary>Block definition coordinates to world: scale, rotate, orient by the normal, move.</summary>
         Public ReadOnly Property BlockTransform As Matrix3d

@@ -24,6 +24,9 @@ Namespace Autodesk.AutoCAD.EditorInput
         Inherits PromptOptions
         Friend RejectMessage As String = ""
         Friend Allowed As New List(Of Tuple(Of Type, Boolean))
+        ''' <summary>False: a pick on a locked layer is refused.</summary>
+        Public Property AllowObjectOnLockedLayer As Boolean = True
+        Public Property AllowNone As Boolean
         Public Sub New(message As String)
             MyBase.New(message)
         End Sub
@@ -121,6 +124,7 @@ Namespace Autodesk.AutoCAD.EditorInput
             Dim a = Ask(options.Message, Function(s)
                                              Dim p = Picked(s)
                                              If p Is Nothing OrElse p.Count <> 1 Then Return "*Invalid selection*"
+                                             If Not options.AllowObjectOnLockedLayer AndAlso CType(p(0).LayerId.Obj, LayerTableRecord).IsLocked Then Return "*On locked layer*"
                                              If options.Allowed.Count = 0 OrElse options.Allowed.Any(Function(c) If(c.Item2, p(0).GetType() Is c.Item1, c.Item1.IsInstanceOfType(p(0)))) Then Return Nothing
                                              Return options.RejectMessage
                                          End Function)

@@ -15,6 +15,42 @@ Namespace My.Resources
             End Get
         End Property
 
+        Friend ReadOnly Property BlockAttMoveValue_16x16 As Bitmap
+            Get
+                Return New Bitmap(16, 16)
+            End Get
+        End Property
+
+        Friend ReadOnly Property BlockAttMoveValue_32x32 As Bitmap
+            Get
+                Return New Bitmap(32, 32)
+            End Get
+        End Property
+
+        Friend ReadOnly Property BlockInsReplace_16x16 As Bitmap
+            Get
+                Return New Bitmap(16, 16)
+            End Get
+        End Property
+
+        Friend ReadOnly Property BlockInsReplace_32x32 As Bitmap
+            Get
+                Return New Bitmap(32, 32)
+            End Get
+        End Property
+
+        Friend ReadOnly Property BlockAttValueFilled_16x16 As Bitmap
+            Get
+                Return New Bitmap(16, 16)
+            End Get
+        End Property
+
+        Friend ReadOnly Property BlockAttValueFilled_32x32 As Bitmap
+            Get
+                Return New Bitmap(32, 32)
+            End Get
+        End Property
+
     End Module
 
 End Namespace

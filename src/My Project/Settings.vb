@@ -9,6 +9,10 @@ Namespace My
         ''' <summary>The template drawing that layers, styles and blocks are brought in from ("" = none).</summary>
         Public Property TemplateDWG As String = If(Global.System.Configuration.ConfigurationManager.AppSettings("TemplateDWG"), "")
 
+        ''' <summary>Nothing to write: the settings come from the host program's .config file.</summary>
+        Public Sub Save()
+        End Sub
+
     End Class
 
     Friend Module MySettingsProperty
