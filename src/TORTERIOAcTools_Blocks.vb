@@ -24,33 +24,9 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return tr.GetObject(bt(BlockName), mode)
         End Function
 
-        ''' <summary>The attribute with that tag (any case), opened in mode; Nothing when there is none.</summary>
-        Public Shared Function BlockRefGetAttRef(ByVal tr As Transaction, ByVal Atts As AttributeCollection, ByVal Tag As String, Optional ByVal mode As OpenMode = OpenMode.ForRead) As AttributeReference
-            For Each id As ObjectId In Atts
-                Dim att As AttributeReference = tr.GetObject(id, OpenMode.ForRead)
-                If att.Tag.Equals(Tag, StringComparison.OrdinalIgnoreCase) Then Return tr.GetObject(id, mode)
-            Next
-            Return Nothing
-        End Function
-
         ''' <summary>The attribute with that tag of the block reference BlkRefId.</summary>
         Public Shared Function BlockRefGetAttRef(ByVal tr As Transaction, ByVal BlkRefId As ObjectId, ByVal Tag As String, Optional ByVal mode As OpenMode = OpenMode.ForRead) As AttributeReference
             Return BlockRefGetAttRef(tr, CType(tr.GetObject(BlkRefId, OpenMode.ForRead), BlockReference).AttributeCollection, Tag, mode)
-        End Function
-
-        ''' <summary>The text of the attribute with that tag; "" when there is none.</summary>
-        Public Shared Function BlockRefGetAttValue(ByVal tr As Transaction, ByVal Atts As AttributeCollection, ByVal Tag As String) As String
-            Dim att = BlockRefGetAttRef(tr, Atts, Tag)
-            Return If(att Is Nothing, "", att.TextString)
-        End Function
-
-        ''' <summary>Sets the text of the attribute with that tag; False when there is none. The two flags
-        ''' are not used here.</summary>
-        Public Shared Function BlockRefSetAttValue(ByVal tr As Transaction, ByVal Atts As AttributeCollection, ByVal Tag As String, ByVal Value As String, Optional ByVal Flag1 As Boolean = False, Optional ByVal Flag2 As Boolean = False) As Boolean
-            Dim att = BlockRefGetAttRef(tr, Atts, Tag, OpenMode.ForWrite)
-            If att Is Nothing Then Return False
-            att.TextString = Value
-            Return True
         End Function
 
         ''' <summary>
@@ -86,13 +62,6 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
         Public Shared Function getTextPositionPoint(ByVal Text As DBText) As Point3d
             Return If(Text.IsDefaultAlignment, Text.Position, Text.AlignmentPoint)
         End Function
-
-        ''' <summary>Moves the text so that its placing point (getTextPositionPoint) lies on Pt.</summary>
-        Public Shared Sub setPositionPoint(ByVal Text As DBText, ByVal Pt As Point3d)
-            Dim move = Pt - getTextPositionPoint(Text)
-            Text.Position += move
-            Text.AlignmentPoint += move
-        End Sub
 
     End Class
 

@@ -822,6 +822,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
+        ''' <summary>Adds copies of the block's entities (attribute definitions too, not the
+        ''' reference's attributes) in world coordinates, in no database.</summary>
+        Public Sub Explode(entitySet As DBObjectCollection)
+            For Each entId As ObjectId In DirectCast(pBlock.Obj, BlockTableRecord)
+                entitySet.Add(DirectCast(entId.Obj, Entity).GetTransformedCopy(BlockTransform))
+            Next
+        End Sub
+
         Public Overrides Sub TransformBy(m As Matrix3d)
             MyBase.TransformBy(m)
             Dim newT = m * BlockTransform
