@@ -10,7 +10,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
     Public NotInheritable Class Application
         Private Shared ReadOnly pDocs As New DocumentCollection
         Private Shared ReadOnly SysVars As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {
-            {"CMDECHO", 1S}, {"FILEDIA", 1S}, {"OSMODE", 0S}, {"CLAYER", "0"}, {"DWGPREFIX", ""}, {"DWGNAME", ""}}
+            {"CMDECHO", 1S}, {"FILEDIA", 1S}, {"ATTREQ", 1S}, {"ATTDIA", 1S}, {"OSMODE", 0S}, {"CLAYER", "0"}, {"DWGPREFIX", ""}, {"DWGNAME", ""}}
 
         Public Shared ReadOnly Property DocumentManager As DocumentCollection
             Get
@@ -24,6 +24,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Public Shared Sub SetSystemVariable(name As String, value As Object)
             SysVars(name) = value
         End Sub
+        ''' <summary>The COM application object; the stand-in has none (stubs/Interop.vb).</summary>
+        Public Shared ReadOnly Property AcadApplication As Object = Nothing
         Public Shared Sub ShowAlertDialog(message As String)
             Console.Out.WriteLine("[alert] " & message)
         End Sub
@@ -121,6 +123,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                 Return pDb.TransactionManager
             End Get
         End Property
+        ''' <summary>The COM document object; the stand-in has none (stubs/Interop.vb).</summary>
+        Public ReadOnly Property AcadDocument As Object = Nothing
         Public Function LockDocument() As DocumentLock
             Return New DocumentLock
         End Function
@@ -169,6 +173,21 @@ Namespace Autodesk.AutoCAD.ApplicationServices
 
 End Namespace
 
+Namespace Autodesk.AutoCAD.Internal
+    ''' <summary>The command line's helpers: there is no view to focus or prompt to redisplay here.</summary>
+    Public NotInheritable Class Utils
+        Public Shared Sub SetFocusToDwgView()
+        End Sub
+        Public Shared Sub PostCommandPrompt()
+        End Sub
+        ''' <summary>The newest entity of the working drawing's layouts (not inside a block definition).</summary>
+        Public Shared Function EntLast() As ObjectId
+            Dim e = HostApplicationServices.WorkingDatabase.Objects.OfType(Of Entity).LastOrDefault(Function(x) Not x.ErasedFlag AndAlso TypeOf x.OwnerObj Is BlockTableRecord AndAlso DirectCast(x.OwnerObj, BlockTableRecord).IsLayout)
+            Return If(e Is Nothing, ObjectId.Null, e.ObjectId)
+        End Function
+    End Class
+End Namespace
+
 Namespace Autodesk.AutoCAD.EditorInput
 
     Public Enum PromptStatus
@@ -215,6 +234,12 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
                 Return ApplicationServices.Application.DocumentManager
             End Get
         End Property
+        Public Shared Function GetSystemVariable(name As String) As Object
+            Return ApplicationServices.Application.GetSystemVariable(name)
+        End Function
+        Public Shared Sub SetSystemVariable(name As String, value As Object)
+            ApplicationServices.Application.SetSystemVariable(name, value)
+        End Sub
     End Class
 
 End Namespace
