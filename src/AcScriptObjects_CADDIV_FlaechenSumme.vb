@@ -15,7 +15,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.Colors
 
 Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
-Imports CBoxToolsCAD.CBoxConstants
+Imports TORTERIO.CBox.CBoxToolsCAD.CBoxConstants
 
 
 

@@ -8,6 +8,8 @@ Public Module CBoxToolsCAD
     Public Class CBoxConstants
         ''' <summary>Characters AutoCAD does not allow in symbol names.</summary>
         Public Const DisallowedCharForNAMES As String = "<>/\"":;?*|,=`"
+        ''' <summary>Where users write for help with a job's set-up.</summary>
+        Public Const TORTERIOHotlineEMail As String = "hotline@torterio.example"
         ' Group names, indexed by CBoxBase.LanguageCodeAsInt: 0 English, 1 German.
         Public Shared ReadOnly CBoxGroupName_CADDIV As String() = {"CAD miscellaneous", "CAD Diverses"}
         Public Shared ReadOnly CBoxGroupName_BLOCK As String() = {"Blocks", "Blöcke"}

@@ -51,6 +51,18 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return tr.GetObject(res.ObjectId, Mode)
         End Function
 
+        ''' <summary>Asks the user to pick a block reference whose name matches BlockNames (wildcard list);
+        ''' a pick of another block is refused and asked again. The reference's id, or Null on Enter or
+        ''' cancel.</summary>
+        Public Shared Function selectSingle_byBlockNames(ByVal tr As Transaction, ByVal doc As Document, ByVal BlockNames As String, ByVal Prompt As String) As ObjectId
+            Do
+                Dim ref As BlockReference = selectSingle_byGeomName(tr, doc, Prompt, "AcDbBlockReference")
+                If ref Is Nothing Then Return ObjectId.Null
+                If matchesList(getBlockName(tr, ref, True), BlockNames) Then Return ref.ObjectId
+                doc.Editor.WriteMessage("Block '" & ref.Name & "' is not one of '" & BlockNames & "'." & vbLf)
+            Loop
+        End Function
+
         ''' <summary>Asks the user for a point; True and the point in world coordinates when one is given.</summary>
         Public Shared Function getPoint(ByVal ed As Editor, ByVal Prompt As String, ByRef Pt As Point3d) As Boolean
             Dim res As PromptPointResult = ed.GetPoint(New PromptPointOptions(Prompt))

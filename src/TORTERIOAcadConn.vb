@@ -33,6 +33,35 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return tr.GetObject(bt(BlockTableRecord.ModelSpace), mode)
         End Function
 
+        ''' <summary>The id of the drawing's model space (read in the drawing's top transaction).</summary>
+        Public Shared Function getModelSpaceID(ByVal db As Database) As ObjectId
+            Return CType(db.BlockTableId.GetObject(OpenMode.ForRead), BlockTable)(BlockTableRecord.ModelSpace)
+        End Function
+
+        ''' <summary>The text of the reference's attribute with that tag (any case); "" when it has none.</summary>
+        Public Shared Function BlockRefGetAttValue(ByVal tr As Transaction, ByVal atts As AttributeCollection, ByVal Tag As String) As String
+            For Each id As ObjectId In atts
+                Dim att As AttributeReference = tr.GetObject(id, OpenMode.ForRead)
+                If att.Tag.Equals(Tag, StringComparison.OrdinalIgnoreCase) Then Return att.TextString
+            Next
+            Return ""
+        End Function
+
+        ''' <summary>Sets the text of the reference's first attribute with that tag (any case), opened for
+        ''' write as Transaction.GetObject does with OpenErased / ForceOpenOnLockedLayer; False when the
+        ''' reference has no such attribute.</summary>
+        Public Shared Function BlockRefSetAttValue(ByVal tr As Transaction, ByVal atts As AttributeCollection, ByVal Tag As String, ByVal Value As String, Optional ByVal OpenErased As Boolean = False, Optional ByVal ForceOpenOnLockedLayer As Boolean = False) As Boolean
+            For Each id As ObjectId In atts
+                Dim att As AttributeReference = tr.GetObject(id, OpenMode.ForRead)
+                If att.Tag.Equals(Tag, StringComparison.OrdinalIgnoreCase) Then
+                    att = tr.GetObject(id, OpenMode.ForWrite, OpenErased, ForceOpenOnLockedLayer)
+                    att.TextString = Value
+                    Return True
+                End If
+            Next
+            Return False
+        End Function
+
     End Class
 
 End Namespace

@@ -83,7 +83,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                     Return existing.ObjectId
                 End If
                 Dim n = DirectCast(o.Clone(), SymbolTableRecord)
-                If TypeOf n Is BlockTableRecord Then DirectCast(n, BlockTableRecord).Entities = New List(Of ObjectId) : DirectCast(n, BlockTableRecord).DrawOrder = ObjectId.Null
                 dest.AddObject(n, table)
                 mapping.Map(o.ObjectId) = n.ObjectId
                 made.Add(n)

@@ -343,6 +343,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private ReadOnly Tm As TransactionManager
         Private ReadOnly Saved As List(Of Tuple(Of Object, Object()))
         Private Done As Boolean
+        Private pDisposed As Boolean
 
         Friend Sub New(tm As TransactionManager)
             Me.Tm = tm
@@ -392,7 +393,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
         Public Sub Dispose() Implements IDisposable.Dispose
             Abort()
+            pDisposed = True
         End Sub
+        Public ReadOnly Property IsDisposed As Boolean
+            Get
+                Return pDisposed
+            End Get
+        End Property
     End Class
 
     Public Class HostApplicationServices

@@ -158,8 +158,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Next
                 If TypeOf r.Item1 Is Entity Then DirectCast(r.Item1, Entity).FillDefaults(db)
             Next
-            For Each o In db.Objects : o.WriteEnabled = False : Next
             db.FilePath = IO.Path.GetFullPath(path)
+            db.LoadXrefs()
+            For Each o In db.Objects : o.WriteEnabled = False : Next
         End Sub
 
         Private Shared Function ObjectLine(db As Database, o As Object) As String
@@ -187,7 +188,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim btr = DirectCast(id.Obj, BlockTableRecord)
                 lines.Add(ObjectLine(db, btr))
                 Dim order = If(btr.DrawOrder.IsNull, btr.Entities, DirectCast(btr.DrawOrder.Obj, DrawOrderTable).GetFullDrawOrder(0).ToList())
-                For Each e In order.Where(Function(x) Not x.IsErased)
+                ' An xref's content comes from its own drawing.
+                For Each e In order.Where(Function(x) Not x.IsErased AndAlso Not btr.IsFromExternalReference)
                     lines.Add(ObjectLine(db, e.Obj))
                     For Each a In e.Obj.OwnedObjects().Where(live)
                         lines.Add(ObjectLine(db, a))

@@ -146,6 +146,10 @@ Namespace Autodesk.AutoCAD.Geometry
         End Function
     End Structure
 
+    Public Class Point3dCollection
+        Inherits System.Collections.ObjectModel.Collection(Of Point3d)
+    End Class
+
     ''' <summary>A 4x4 row-major transformation matrix acting on column vectors.</summary>
     Public Structure Matrix3d
         Private m As Double(,)

@@ -82,6 +82,11 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return New PromptSelectionResult(If(ids.Count = 0, PromptStatus.Error, PromptStatus.OK), If(ids.Count = 0, Nothing, New SelectionSet(ids)))
         End Function
 
+        ''' <summary>The pickfirst selection, shown on the command line by handle (AutoCAD shows its grips).</summary>
+        Public Sub SetImpliedSelection(selectedObjects As ObjectId())
+            Console.Out.WriteLine("Selected: " & String.Join(",", selectedObjects.Select(Function(id) id.Handle.ToString())))
+        End Sub
+
         Private Shared Function Passes(e As Entity, layout As String, tv As TypedValue) As Boolean
             Select Case tv.TypeCode
                 Case 0 : Return Wildcard.Matches(RXClass.GetClass(e.GetType()).DxfName, tv.Value)

@@ -6,6 +6,13 @@ Imports Autodesk.AutoCAD.Geometry
 
 Namespace Autodesk.AutoCAD.DatabaseServices
 
+    Public Enum FileOpenMode
+        OpenForReadAndReadShare = 1
+        OpenForReadAndWriteNoShare = 2
+        OpenForReadAndAllShare = 3
+        OpenTryForReadShare = 4
+    End Enum
+
     Partial Public Class Database
         Implements IDisposable
         Friend ReadOnly Objects As New List(Of DBObject)
@@ -166,6 +173,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Public Sub ReadDwgFile(path As String, mode As IO.FileShare, allowCPConversion As Boolean, password As String)
+            DwgFile.Read(Me, path)
+        End Sub
+        Public Sub ReadDwgFile(path As String, mode As FileOpenMode, allowCPConversion As Boolean, password As String)
             DwgFile.Read(Me, path)
         End Sub
         Public Sub SaveAs(path As String, version As DwgVersion)

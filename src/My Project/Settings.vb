@@ -9,6 +9,11 @@ Namespace My
         ''' <summary>The template drawing that layers, styles and blocks are brought in from ("" = none).</summary>
         Public Property TemplateDWG As String = If(Global.System.Configuration.ConfigurationManager.AppSettings("TemplateDWG"), "")
 
+        ''' <summary>Keeps the settings: these are application settings of the host's .config, which
+        ''' the user edits there; as with .NET's application-scoped settings nothing is written back.</summary>
+        Public Sub Save()
+        End Sub
+
     End Class
 
     Friend Module MySettingsProperty
