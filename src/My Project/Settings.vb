@@ -9,8 +9,7 @@ Namespace My
         ''' <summary>The template drawing that layers, styles and blocks are brought in from ("" = none).</summary>
         Public Property TemplateDWG As String = If(Global.System.Configuration.ConfigurationManager.AppSettings("TemplateDWG"), "")
 
-        ''' <summary>Keeps the settings: these are application settings of the host's .config, which
-        ''' the user edits there; as with .NET's application-scoped settings nothing is written back.</summary>
+        ''' <summary>Nothing to write: the settings come from the host program's .config file.</summary>
         Public Sub Save()
         End Sub
 
