@@ -853,6 +853,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             MyBase.TransformBy(m)
             BlockTransform = m * BlockTransform
             For Each a In Attributes
+                a.Obj.WriteEnabled = True
                 DirectCast(a.Obj, Entity).TransformBy(m)
             Next
         End Sub
