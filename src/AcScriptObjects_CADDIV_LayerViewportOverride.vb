@@ -196,7 +196,8 @@ Public Class AcScriptObjects_CADDIV_LayerViewportOverride
                                         ' Keyed by layer name, so picking many objects on one
                                         ' layer yields one entry. The first layer id seen for
                                         ' a name is kept.
-                                        If listOfLayers.ContainsKey(ent.Layer) = False Then listOfLayers.Add(ent.Layer, ent.LayerId)
+                                        ' The "~" parts of an inverted filter each let the others' layers through, so every part is left out here.
+                                        If listOfLayers.ContainsKey(ent.Layer) = False AndAlso Not (pLayerNameFilterInvert AndAlso CBoxToolsCAD.isStringPartOfList(ent.Layer, pLayerNameFilter.Split(";"c, ","c))) Then listOfLayers.Add(ent.Layer, ent.LayerId)
                                     End If
                                 Next
                             Else

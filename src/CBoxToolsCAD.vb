@@ -69,9 +69,10 @@ Public Module CBoxToolsCAD
         Next
     End Sub
 
-    ''' <summary>True when Name matches one of the patterns (wild-cards '*', '?', '#'), ignoring case.</summary>
-    Public Function isStringPartOfList(ByVal Name As String, ByVal Patterns As String()) As Boolean
-        Return Patterns.Any(Function(p) Name.ToUpper Like p.ToUpper)
+    ''' <summary>True when Name matches one of the patterns (wild-cards '*', '?', '#'), ignoring case
+    ''' unless CaseSensitive.</summary>
+    Public Function isStringPartOfList(ByVal Name As String, ByVal Patterns As String(), Optional ByVal CaseSensitive As Boolean = False) As Boolean
+        Return Patterns.Any(Function(p) If(CaseSensitive, Name Like p, Name.ToUpper Like p.ToUpper))
     End Function
 
     ''' <summary>

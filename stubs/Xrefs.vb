@@ -43,6 +43,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Partial Public Class BlockTableRecord
         Friend XrefLoaded As Boolean
+        Friend XrefDb As Database
+        ''' <summary>The xref's drawing as it was loaded (its layers "XREF|LAYER"); Nothing when not loaded.</summary>
+        Public Function GetXrefDatabase(includeUnresolvedXrefs As Boolean) As Database
+            Return If(XrefLoaded, XrefDb, Nothing)
+        End Function
         Public ReadOnly Property XrefStatus As XrefStatus
             Get
                 If Not IsFromExternalReference Then Return XrefStatus.NotAnXref
@@ -101,7 +106,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Next
                 Dim ms = DirectCast(src.TableOf("BlockTableId").Item(BlockTableRecord.ModelSpace).Obj, BlockTableRecord)
                 src.WblockCloneObjects(New ObjectIdCollection(ms), btr.ObjectId, New IdMapping, DuplicateRecordCloning.Ignore, False)
-                btr.XrefLoaded = True
+                btr.XrefLoaded = True : btr.XrefDb = src
             Next
         End Sub
     End Class
