@@ -190,6 +190,14 @@ Public Class AcScriptObjects_BlDelEmptyAtt : Inherits CBoxBase
                 TORTERIOTools.TORTERIOMessaging.MessageAdd2("No (valid) layername-filter defined", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Undefined, False, Nothing)
             End If
         End If
+        If success AndAlso String.IsNullOrEmpty(AttributeToCheck) Then
+            success = False
+            If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Kein zu prüfendes Attribut definiert", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Undefined, False, Nothing)
+            Else
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("No attribute to check defined", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Undefined, False, Nothing)
+            End If
+        End If
 
 
         '--- Part I: Function

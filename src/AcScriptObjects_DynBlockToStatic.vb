@@ -249,11 +249,6 @@ Imports ISHM = TORTERIO.TORTERIOTools.TORTERIOMessaging
                                         acEnt0.Erase()
                                     End If
                                 Next
-
-                                ' iCounter counts new definitions and repointed references
-                                ' alike, e.g. one new definition used by three references
-                                ' reports 4.
-                                iCounter += 1
                             Catch ex As System.Exception
                                 '-- If the static block cannot be created, then get the existing one with that name.
                                 acBlkTblRecNewStaticBlk = TORTERIOAcT.getBlockDef(acTrans, AcadDoc.Database, sBlockNameFullNew, OpenMode.ForRead)
@@ -268,6 +263,7 @@ Imports ISHM = TORTERIO.TORTERIOTools.TORTERIOMessaging
                                 For Each acObjId3 As ObjectId In vBlkRefIds
                                     Dim acBlkRef3 As BlockReference = acTrans.GetObject(acObjId3, OpenMode.ForWrite)
                                     acBlkRef3.BlockTableRecord = acBlkTblRecNewStaticBlk.ObjectId
+                                    ' iCounter counts the converted references.
                                     iCounter += 1
                                 Next
                             End If

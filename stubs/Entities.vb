@@ -767,6 +767,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend DynProps As New List(Of KeyValuePair(Of String, Object))
         <Dwg> Friend Property DynamicProperties As String
             Get
+                If Not IsDynamicBlock Then Return ""
                 Return String.Join(";", DynProps.Select(Function(p) p.Key & "=" & Convert.ToString(p.Value, Globalization.CultureInfo.InvariantCulture)))
             End Get
             Set(value As String)
