@@ -322,6 +322,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
             Return {pStart, pEnd}
         End Function
+        Friend Overrides Function Segs() As List(Of Seg)
+            Return New List(Of Seg) From {New Seg(pStart, pEnd, 0, 0, Length)}
+        End Function
+        Friend Overrides Function Piece(a As Double, b As Double) As Curve
+            Dim r = DirectCast(Clone(), Line)
+            r.pStart = GetPointAtParameter(a) : r.pEnd = GetPointAtParameter(b)
+            Return r
+        End Function
         Public Overrides Sub TransformBy(m As Matrix3d)
             MyBase.TransformBy(m)
             pStart = pStart.TransformBy(m) : pEnd = pEnd.TransformBy(m)
@@ -336,6 +344,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Structure
         Friend Vertices As New List(Of Vertex)
         Private pClosed As Boolean
+        Public Sub New()
+        End Sub
+        Public Sub New(vertices As Integer)
+        End Sub
         <Dwg> Public Property Elevation As Double
         <Dwg> Public Overrides Property Closed As Boolean
             Get
@@ -379,6 +391,28 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
         Public Function GetBulgeAt(index As Integer) As Double
             Return Vertices(index).Bulge
+        End Function
+        Public Function GetStartWidthAt(index As Integer) As Double
+            Return Vertices(index).StartWidth
+        End Function
+        Public Function GetEndWidthAt(index As Integer) As Double
+            Return Vertices(index).EndWidth
+        End Function
+        Friend Overrides Function Segs() As List(Of Seg)
+            Dim n = Vertices.Count
+            Return Enumerable.Range(0, If(pClosed, n, n - 1)).Select(Function(i) New Seg(GetPoint3dAt(i), GetPoint3dAt((i + 1) Mod n), Vertices(i).Bulge, i, i + 1)).ToList()
+        End Function
+        Friend Overrides Function Piece(a As Double, b As Double) As Curve
+            Dim r = DirectCast(Clone(), Polyline), s = Segs(), p = a
+            r.Vertices.Clear() : r.pClosed = False
+            While p < b - 0.000000001
+                Dim i = CInt(Math.Floor(p + 0.000000001)), sg = s(i Mod s.Count), nxt = Math.Min(i + 1, b)
+                r.Vertices.Add(New Vertex With {.P = New Point2d(sg.PointAt(p - i).X, sg.PointAt(p - i).Y), .Bulge = Math.Tan(sg.Theta * (nxt - p) / 4), .StartWidth = Vertices(i Mod s.Count).StartWidth, .EndWidth = Vertices(i Mod s.Count).EndWidth})
+                p = nxt
+            End While
+            Dim e = GetPointAtParameter(If(b > EndParam + 0.000000001, b - EndParam, b))
+            r.Vertices.Add(New Vertex With {.P = New Point2d(e.X, e.Y)})
+            Return r
         End Function
         Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
             Return Enumerable.Range(0, Vertices.Count).Select(Function(i) GetPoint3dAt(i))
@@ -441,6 +475,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
         Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
             Return Points
+        End Function
+        Friend Overrides Function Segs() As List(Of Seg)
+            Dim n = Points.Count
+            Return Enumerable.Range(0, If(pClosed, n, n - 1)).Select(Function(i) New Seg(Points(i), Points((i + 1) Mod n), 0, i, i + 1)).ToList()
+        End Function
+        Friend Overrides Function Piece(a As Double, b As Double) As Curve
+            Throw New Exception(ErrorStatus.NotApplicable)
         End Function
         Public Overrides Sub TransformBy(m As Matrix3d)
             MyBase.TransformBy(m)
