@@ -340,6 +340,45 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits Curve
         <Dwg> Public Property Center As Point3d
         <Dwg> Public Property Radius As Double
+        <Dwg> Public Property Normal As Vector3d = Vector3d.ZAxis
+        Public Sub New()
+        End Sub
+        Public Sub New(center As Point3d, normal As Vector3d, radius As Double)
+            Me.Center = center : Me.Normal = normal : Me.Radius = radius
+        End Sub
+        Public Overrides Property Closed As Boolean
+            Get
+                Return True
+            End Get
+            Set(value As Boolean)
+            End Set
+        End Property
+        ''' <summary>Two half circles: parameter 0 to π and π to 2π, from the point at angle 0.</summary>
+        Friend Overrides Function Segs() As List(Of Seg)
+            Dim a = Center + Vector3d.XAxis * Radius, b = Center - Vector3d.XAxis * Radius
+            Return New List(Of Seg) From {New Seg(a, b, 1, 0, Math.PI), New Seg(b, a, 1, Math.PI, 2 * Math.PI)}
+        End Function
+        Friend Overrides Function Piece(a As Double, b As Double) As Curve
+            Dim r As New Arc(Center, Radius, a, b)
+            r.pLayer = pLayer : r.pColor = pColor : r.pLinetype = pLinetype : r.LineWeight = LineWeight
+            Return r
+        End Function
+        Public Overrides Property StartPoint As Point3d
+            Get
+                Return Segs()(0).A
+            End Get
+            Set(value As Point3d)
+                Throw New Exception(ErrorStatus.NotApplicable)
+            End Set
+        End Property
+        Public Overrides Property EndPoint As Point3d
+            Get
+                Return StartPoint
+            End Get
+            Set(value As Point3d)
+                Throw New Exception(ErrorStatus.NotApplicable)
+            End Set
+        End Property
         Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
             Return {New Point3d(Center.X - Radius, Center.Y - Radius, Center.Z), New Point3d(Center.X + Radius, Center.Y + Radius, Center.Z)}
         End Function
