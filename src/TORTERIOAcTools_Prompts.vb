@@ -56,6 +56,20 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return res.Status = PromptStatus.OK
         End Function
 
+        ''' <summary>Asks the user for a point; Ok tells whether one was given, Pt is it in the current UCS.
+        ''' InitGetFlags (acedInitGet's bits) and AllowNone change nothing here.</summary>
+        Public Shared Sub getPoint(ByVal ed As Editor, ByVal Prompt As String, ByRef Pt As Point3d, ByRef Ok As Boolean, ByVal InitGetFlags As Integer, ByVal AllowNone As Boolean)
+            Dim res As PromptPointResult = ed.GetPoint(New PromptPointOptions(Prompt))
+            Ok = res.Status = PromptStatus.OK
+            If Ok Then Pt = res.Value
+        End Sub
+
+        ''' <summary>Asks the user to pick a curve (line, arc, circle, polyline, ...); it opened in Mode, or
+        ''' Nothing on Enter or cancel.</summary>
+        Public Shared Function selectSingleCurve(ByVal tr As Transaction, ByVal doc As Document, ByVal Prompt As String, Optional ByVal Mode As OpenMode = OpenMode.ForRead, Optional ByVal ExactMatch As Boolean = False) As Curve
+            Return selectSingle_byGeomName(tr, doc, Prompt, "AcDbCurve", Mode, ExactMatch)
+        End Function
+
         ''' <summary>The same, with a rubber band from BasePt (world coordinates).</summary>
         Public Shared Function getPoint(ByVal ed As Editor, ByVal Prompt As String, ByRef Pt As Point3d, ByVal BasePt As Point3d) As Boolean
             Dim res As PromptPointResult = ed.GetPoint(New PromptPointOptions(Prompt) With {.UseBasePoint = True, .BasePoint = BasePt.TransformBy(ed.CurrentUserCoordinateSystem.Inverse)})

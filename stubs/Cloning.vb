@@ -15,25 +15,28 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Structure IdPair
         Public ReadOnly Property Key As ObjectId
         Public ReadOnly Property Value As ObjectId
-        Public Sub New(key As ObjectId, value As ObjectId)
-            Me.Key = key : Me.Value = value
+        ''' <summary>True for an object asked to be copied, False for one copied along with it.</summary>
+        Public ReadOnly Property IsPrimary As Boolean
+        Public Sub New(key As ObjectId, value As ObjectId, Optional isPrimary As Boolean = False)
+            Me.Key = key : Me.Value = value : Me.IsPrimary = isPrimary
         End Sub
     End Structure
 
     Public Class IdMapping
         Implements IEnumerable(Of IdPair), IDisposable
         Friend ReadOnly Map As New Dictionary(Of ObjectId, ObjectId)
+        Friend ReadOnly Primary As New HashSet(Of ObjectId)
         Default Public ReadOnly Property Item(key As ObjectId) As IdPair
             Get
                 If Not Map.ContainsKey(key) Then Throw New Exception(ErrorStatus.KeyNotFound)
-                Return New IdPair(key, Map(key))
+                Return New IdPair(key, Map(key), Primary.Contains(key))
             End Get
         End Property
         Public Function Contains(key As ObjectId) As Boolean
             Return Map.ContainsKey(key)
         End Function
         Public Function GetEnumerator() As IEnumerator(Of IdPair) Implements IEnumerable(Of IdPair).GetEnumerator
-            Return Map.Select(Function(kv) New IdPair(kv.Key, kv.Value)).ToList().GetEnumerator()
+            Return Map.Select(Function(kv) New IdPair(kv.Key, kv.Value, Primary.Contains(kv.Key))).ToList().GetEnumerator()
         End Function
         Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
             Return GetEnumerator()

@@ -148,7 +148,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
     End Class
 
-    Public MustInherit Class DBObject
+    Partial Public MustInherit Class DBObject
         Implements IDisposable
         Friend Db As Database
         Friend HandleValue As Long
@@ -228,14 +228,21 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Overridable Function Clone() As Object
             Dim c = DirectCast(MemberwiseClone(), DBObject)
             StateCopy.Restore(c, StateCopy.Capture(Me))
-            c.Db = Nothing : c.HandleValue = 0 : c.OwnerObj = Nothing : c.ErasedFlag = False : c.WriteEnabled = False
+            c.Db = Nothing : c.HandleValue = 0 : c.OwnerObj = Nothing : c.ErasedFlag = False : c.WriteEnabled = False : c.ExtDict = ObjectId.Null
             Return c
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            Disposed = True
         End Sub
         Public Sub Close()
         End Sub
+        Private Disposed As Boolean
+        Public ReadOnly Property IsDisposed As Boolean
+            Get
+                Return Disposed
+            End Get
+        End Property
 
         ''' <summary>Every object this one owns that lives in the database list (entities, attributes).</summary>
         Friend Overridable Function OwnedObjects() As IEnumerable(Of DBObject)

@@ -136,6 +136,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Overridable Sub TransformBy(m As Matrix3d)
             CheckWrite()
         End Sub
+        ''' <summary>Redraws the entity; the stand-in draws nothing.</summary>
+        Public Sub Draw()
+        End Sub
         Public Function GetTransformedCopy(m As Matrix3d) As Entity
             Dim c = DirectCast(Clone(), Entity)
             c.TransformBy(m)

@@ -15,6 +15,18 @@ Namespace My.Resources
             End Get
         End Property
 
+        Friend ReadOnly Property BreakLineCrossing_16x16 As Bitmap
+            Get
+                Return New Bitmap(16, 16)
+            End Get
+        End Property
+
+        Friend ReadOnly Property BreakLineCrossing_32x32 As Bitmap
+            Get
+                Return New Bitmap(32, 32)
+            End Get
+        End Property
+
         Friend ReadOnly Property BlockAttCountVal_16x16 As Bitmap
             Get
                 Return New Bitmap(16, 16)
