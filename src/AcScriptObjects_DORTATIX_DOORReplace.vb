@@ -10,7 +10,6 @@ Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.Geometry
-Imports Microsoft.VisualBasic
 Imports System.ComponentModel
 Imports System.Drawing.Design
 
@@ -197,7 +196,7 @@ Public Class AcScriptObjects_DORTATIX_DOORReplace
                     Dim btr As BlockTableRecord = Nothing
                     Dim newId As ObjectId = TORTERIOAcTools.BlockRefInsert(tr, AcadDoc, btr, pNewBlockName, oldRef.Position, oldRef.LayerId, New Scale3d(1, 1, 1), rotation, True, TORTERIOMessaging.MsgTypes.All)
                     Dim newRef As BlockReference = CType(tr.GetObject(newId, OpenMode.ForWrite), BlockReference)
-                    newRef.Layer = pNewLayer
+                    If pNewLayer <> "" Then newRef.Layer = pNewLayer
                     newRef.Normal = oldRef.Normal
                     ' Sets the insertion point again after Normal, so the new block ends up on
                     ' the old position whatever the insert call placed.

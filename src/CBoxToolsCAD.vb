@@ -76,6 +76,18 @@ Public Module CBoxToolsCAD
     End Function
 
     ''' <summary>
+    ''' The block definition BlockName: the drawing's own, else (FromTemplate) the one brought in from
+    ''' the template drawing; an invalid id when neither has it. FromBlockFolder: the block folder
+    ''' holds no definitions of its own here.
+    ''' </summary>
+    Public Function getBlockDefByBlockName(ByVal BlockName As String, ByVal FromTemplate As Boolean, ByVal FromBlockFolder As Boolean, ByVal db As Database, ByVal tr As Transaction) As ObjectId
+        Dim bt As BlockTable = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
+        If bt.Has(BlockName) Then Return bt(BlockName)
+        If FromTemplate Then Return importSymbTableFromTemplate(BlockName, "BlockTableId", db, tr)
+        Return ObjectId.Null
+    End Function
+
+    ''' <summary>
     ''' The layer LayerName: the drawing's own, else (FromTemplate) the template's, else a new layer
     ''' with default properties; an invalid id when it cannot be made.
     ''' </summary>

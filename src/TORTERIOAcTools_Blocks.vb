@@ -105,6 +105,30 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Next
         End Sub
 
+        ''' <summary>The value of the reference's dynamic property of that name; Nothing when it has none.</summary>
+        Public Shared Function BlockRefGetDynamicPropValue(ByVal BlkRef As BlockReference, ByVal PropName As String) As Object
+            For Each prop As DynamicBlockReferenceProperty In BlkRef.DynamicBlockReferencePropertyCollection
+                If prop.PropertyName = PropName Then Return prop.Value
+            Next
+            Return Nothing
+        End Function
+
+        ''' <summary>Sets the reference's dynamic property of that name (Nothing leaves it); False when
+        ''' it has none or refuses the value, with a message when ShowError.</summary>
+        Public Shared Function BlockRefSetDynamicPropValue(ByVal BlkRef As BlockReference, ByVal PropName As String, ByVal Value As Object, ByVal ShowError As Boolean) As Boolean
+            Try
+                For Each prop As DynamicBlockReferenceProperty In BlkRef.DynamicBlockReferencePropertyCollection
+                    If prop.PropertyName = PropName Then
+                        If Value IsNot Nothing Then prop.Value = Value
+                        Return Value IsNot Nothing
+                    End If
+                Next
+            Catch ex As Exception
+                If ShowError Then MessageAdd2("Dynamic property '" & PropName & "' can't be set.", ex)
+            End Try
+            Return False
+        End Function
+
         ''' <summary>The point a text is placed by: its position when left-aligned, else its alignment point.</summary>
         Public Shared Function getTextPositionPoint2(ByVal txt As DBText) As Point3d
             Return If(txt.IsDefaultAlignment, txt.Position, txt.AlignmentPoint)

@@ -160,6 +160,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' (*U...) that holds the current state of references names it in DynamicBlock.</summary>
         <Dwg> Friend Property Dynamic As Boolean
         <Dwg(Table:="BlockTableId")> Friend Property DynamicBlockId As ObjectId
+        ''' <summary>A dynamic definition's properties with the values a new reference starts with.</summary>
+        <Dwg> Friend Property DynamicProperties As String = ""
         Public ReadOnly Property IsDynamicBlock As Boolean
             Get
                 Return Dynamic
@@ -826,6 +828,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
         Public Sub New(position As Point3d, blockTableRecord As ObjectId)
             Me.Position = position : pBlock = blockTableRecord
+            If IsDynamicBlock Then DynamicProperties = DirectCast(DynamicBlockTableRecord.Obj, BlockTableRecord).DynamicProperties
         End Sub
 
         <Dwg(Table:="BlockTableId")> Public Property BlockTableRecord As ObjectId

@@ -47,4 +47,28 @@ Public Class BlockJobsTests
         Assert.Equal(0.5, Obj(Of BlockReference)(d, &H103).Rotation)
     End Sub
 
+    <Fact> Public Sub DOORReplace_PutsTheNewDoorInTurnedAndFlippedWithSizesAndNumber_OnTheOldLayerWhenNoneIsNamed()
+        ' T_OLD at 10,0 (100, NR A1) and mirrored at 20,0 turned 0.5 (102, NR A2); T_NEW starts at width 800.
+        Dim d As New Drawing(String.Join(Lf, "LayerTableRecord Name=OLDL", "BlockTableRecord Name=T_OLD Dynamic=True", "AttributeDefinition Tag=NR",
+            "BlockTableRecord Name=T_NEW Dynamic=True DynamicProperties=""Lichte Breite=800;Abstand=0;Links-Rechts=0""", "AttributeDefinition Tag=NR Position=1,0,0",
+            "BlockTableRecord Name=*Model_Space",
+            "BlockReference Handle=100 BlockTableRecord=T_OLD Position=10,0,0 Layer=OLDL DynamicProperties=""Lichte Breite=1010;Abstand=5""", "AttributeReference Tag=NR TextString=A1",
+            "BlockReference Handle=102 BlockTableRecord=T_OLD Position=20,0,0 ScaleFactors=-1,1,1 Rotation=0.5 DynamicProperties=""Lichte Breite=900;Abstand=3""", "AttributeReference Tag=NR TextString=A2"))
+        Assert.Contains("T_OLD - 2 Blöcke ersetzt.", d.Run("DORTATIX_DOORReplace OldBlockName=T_OLD OldLayerName=* NewBlockName=T_NEW Attributes=NR|NR"))
+        Dim refs = d.Entities().OfType(Of BlockReference).ToList()
+        Assert.Equal({"T_NEW", "T_NEW"}, refs.Select(Function(r) r.Name))
+        Assert.Equal({"OLDL", "0"}, refs.Select(Function(r) r.Layer))
+        Assert.Equal({Math.PI / 2, 0.5 + 3 * Math.PI / 2}, refs.Select(Function(r) r.Rotation))
+        Assert.Equal({"Lichte Breite=1010;Abstand=5;Links-Rechts=0", "Lichte Breite=900;Abstand=3;Links-Rechts=1"}, refs.Select(Function(r) String.Join(";", r.DynamicBlockReferencePropertyCollection.Cast(Of DynamicBlockReferenceProperty).Select(Function(p) p.PropertyName & "=" & p.Value.ToString()))))
+        Assert.Equal({"A1", "A2"}, refs.Select(Function(r) d.Open(Of AttributeReference)(r.AttributeCollection(0)).TextString))
+        d.Run("DORTATIX_DOORReplace OldBlockName=T_OLD OldLayerName=* NewBlockName=T_NEW NewLayer=DOORS")
+        Assert.All(d.Entities().OfType(Of BlockReference), Sub(r) Assert.Equal("DOORS", r.Layer))
+    End Sub
+
+    <Fact> Public Sub TORTERIOTemplate_IsRefusedByTheLicenceCheck()
+        Dim out = New Drawing(Doors).Run("AcScriptObjects__TORTERIOTemplate")
+        Assert.Contains("Module not activated (CBox_Advanced/TORTERIOCBox).", out)
+        Assert.Contains("Result: False", out)
+    End Sub
+
 End Class
