@@ -51,6 +51,16 @@ Public Module Program
         For Each s In runs
             Console.WriteLine("== " & s.GetType().Name & " (" & s.AcScriptItemName_DISPLAY & ")")
             Dim ok = s.initAssembly(folder) AndAlso s.executeFunction(Application.DocumentManager.MdiActiveDocument)
+            ' The host's part: AutoCAD runs the command line once the step has returned; the next step
+            ' begins when this one is no longer active. A step still active when the command line has
+            ' nothing left to run is cancelled (Ctrl+C), as a user would; then it is no longer waited for.
+            Dim cancelled = False
+            Do
+                If Application.RunCommandLine() Then Continue Do
+                If Not s.isActive OrElse cancelled Then Exit Do
+                cancelled = True
+                Application.DocumentManager.MdiActiveDocument.SendStringToExecute(ChrW(3) & ChrW(3), True, False, False)
+            Loop
             Console.WriteLine("Result: " & ok.ToString())
         Next
         If outFile IsNot Nothing Then doc.Database.SaveAs(outFile, doc.Database.OriginalFileVersion)

@@ -15,6 +15,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Colors
 Imports Autodesk.AutoCAD.BoundaryRepresentation
 Imports Autodesk.AutoCAD.DatabaseServices.filters
+Imports Exception = System.Exception
 <Assembly: CommandClass(GetType(TORTERIO.CBox.AcScriptObjects_AcadCommandExtended))> 
 #End Region
 ''' <summary>

@@ -82,4 +82,91 @@ Public Module CBoxToolsCAD
         End Try
     End Function
 
+    ''' <summary>Whether the template drawing (My.Settings.TemplateDWG) has the linetype Name.</summary>
+    Public Function findLinetypeByNameInTemplate(ByVal Name As String) As Boolean
+        Dim template As String = My.Settings.TemplateDWG
+        If template = "" OrElse Not IO.File.Exists(template) Then Return False
+        Using src As New Database(False, True)
+            src.ReadDwgFile(template, IO.FileShare.Read, True, "")
+            Using tr As Transaction = src.TransactionManager.StartTransaction
+                Return CType(tr.GetObject(src.LinetypeTableId, OpenMode.ForRead), LinetypeTable).Has(Name)
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The entry Name of the dictionary DictIdName (a Database property, "MLeaderStyleDictionaryId")
+    ''' in db: the drawing's own entry, else a copy of the template drawing's; an invalid id when
+    ''' neither has it.
+    ''' </summary>
+    Public Function importDictionaryFromTemplate(ByVal DictIdName As String, ByVal Name As String, ByVal db As Database, ByVal tr As Transaction, Optional ByVal MsgType As MsgTypes = MsgTypes.LogOnly) As ObjectId
+        Dim destDict As DBDictionary = tr.GetObject(CallByName(db, DictIdName, CallType.Get), OpenMode.ForRead)
+        If destDict.Contains(Name) Then Return destDict.GetAt(Name)
+        Dim template As String = My.Settings.TemplateDWG
+        If template <> "" AndAlso IO.File.Exists(template) Then
+            Using src As New Database(False, True)
+                src.ReadDwgFile(template, IO.FileShare.Read, True, "")
+                Using srcTr As Transaction = src.TransactionManager.StartTransaction
+                    Dim srcDict As DBDictionary = srcTr.GetObject(CallByName(src, DictIdName, CallType.Get), OpenMode.ForRead)
+                    If srcDict.Contains(Name) Then
+                        Dim copy As DBObject = srcTr.GetObject(srcDict.GetAt(Name), OpenMode.ForRead).Clone()
+                        destDict.UpgradeOpen()
+                        Dim id As ObjectId = destDict.SetAt(Name, copy)
+                        tr.AddNewlyCreatedDBObject(copy, True)
+                        Return id
+                    End If
+                End Using
+            End Using
+        End If
+        MessageAdd2("'" & Name & "' not found in the template drawing ('" & template & "').", Nothing, MsgType, False, Nothing)
+        Return ObjectId.Null
+    End Function
+
+    ''' <summary>
+    ''' Copies the record Name of the type TypeName ("BlockTableRecord", "LayerTableRecord", ...) from
+    ''' the template drawing into db, in a transaction of its own; True when db has it afterwards.
+    ''' TemplateDWG: another template than the settings' one ("" = the settings').
+    ''' </summary>
+    Public Function transferObjectFromTemplateDWG(ByVal Name As String, ByVal TypeName As String, ByVal db As Database, ByVal MsgType As MsgTypes, ByVal TemplateDWG As String) As Boolean
+        Dim saved As String = My.Settings.TemplateDWG
+        If TemplateDWG <> "" Then My.Settings.TemplateDWG = TemplateDWG
+        Try
+            Using tr As Transaction = db.TransactionManager.StartTransaction
+                Dim id As ObjectId = importSymbTableFromTemplate(Name, TypeName.Replace("Record", "Id"), db, tr, MsgType)
+                tr.Commit()
+                Return Not id.IsNull
+            End Using
+        Finally
+            My.Settings.TemplateDWG = saved
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Where the block BlockName is, as "file;name": ";name" when the active drawing has it,
+    ''' "template;name" when (SearchTemplate) the template drawing has it, "folder\name.dwg;" when
+    ''' (SearchBlockFolder) the block folder (BlockFolder, "" = My.Settings.BlockFolder) has that
+    ''' drawing; ";" when the name already gives its file ("name=file"); "" when none has it.
+    ''' </summary>
+    Public Function findBlockByName(ByVal BlockName As String, ByVal SearchTemplate As Boolean, ByVal SearchBlockFolder As Boolean, ByVal BlockFolder As String) As String
+        If BlockName.Contains("=") Then Return ";"
+        Dim doc = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        For Each file As String In {"", If(SearchTemplate, My.Settings.TemplateDWG, "")}
+            Dim db As Database = If(file = "", doc?.Database, Nothing)
+            If db Is Nothing AndAlso file <> "" AndAlso IO.File.Exists(file) Then
+                db = New Database(False, True)
+                db.ReadDwgFile(file, IO.FileShare.Read, True, "")
+            End If
+            If db Is Nothing Then Continue For
+            Using tr As Transaction = db.TransactionManager.StartTransaction
+                Dim bt As BlockTable = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
+                If bt.Has(BlockName) Then Return file & ";" & CType(tr.GetObject(bt(BlockName), OpenMode.ForRead), BlockTableRecord).Name
+            End Using
+        Next
+        Dim folder As String = If(BlockFolder <> "", BlockFolder, My.Settings.BlockFolder)
+        If SearchBlockFolder AndAlso folder <> "" AndAlso IO.File.Exists(IO.Path.Combine(folder, BlockName & ".dwg")) Then
+            Return IO.Path.GetFullPath(IO.Path.Combine(folder, BlockName & ".dwg")) & ";"
+        End If
+        Return ""
+    End Function
+
 End Module

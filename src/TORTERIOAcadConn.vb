@@ -16,6 +16,20 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             If toLog Then TORTERIOTools.TORTERIOMessaging.MessageAdd2(Message, Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.LogOnly)
         End Sub
 
+
+        ''' <summary>The document the user works in (the active one).</summary>
+        Public Shared ReadOnly Property AcadDocument_Current As Document
+            Get
+                Return Application.DocumentManager.MdiActiveDocument
+            End Get
+        End Property
+
+        ''' <summary>Sends the text to the command line of the current document (CR = ENTER); it runs
+        ''' once control is back with AutoCAD.</summary>
+        Public Shared Sub AcSendCommand(ByVal Command As String)
+            AcadDocument_Current.SendStringToExecute(Command, True, False, True)
+        End Sub
+
     End Class
 
     ''' <summary>Lookups and helpers on the drawing database.</summary>
@@ -26,6 +40,23 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Dim tst As TextStyleTable = tr.GetObject(db.TextStyleTableId, OpenMode.ForRead)
             If Not tst.Has(Name) Then Return Nothing
             Return tr.GetObject(tst(Name), mode)
+        End Function
+
+        ''' <summary>The block references of the drawing (in every block) whose effective block name is
+        ''' Name, any case, anonymous references of a dynamic block included.</summary>
+        Public Shared Function getBlockRefsByName(ByVal tr As Transaction, ByVal db As Database, ByVal Name As String) As ObjectIdCollection
+            Dim ids As New ObjectIdCollection
+            For Each btrId As ObjectId In CType(tr.GetObject(db.BlockTableId, OpenMode.ForRead), BlockTable)
+                For Each id As ObjectId In CType(tr.GetObject(btrId, OpenMode.ForRead), BlockTableRecord)
+                    Dim br = TryCast(tr.GetObject(id, OpenMode.ForRead), BlockReference)
+                    If br IsNot Nothing AndAlso getBlockName(tr, br, True).Equals(Name, StringComparison.OrdinalIgnoreCase) Then ids.Add(id)
+                Next
+            Next
+            Return ids
+        End Function
+
+        Public Shared Function getObjectByObjectID(ByVal tr As Transaction, ByVal id As ObjectId, ByVal mode As OpenMode) As DBObject
+            Return tr.GetObject(id, mode)
         End Function
 
         Public Shared Function getModelSpace(ByVal tr As Transaction, ByVal db As Database, ByVal mode As OpenMode) As BlockTableRecord

@@ -47,6 +47,26 @@ Namespace Global.TORTERIO.TORTERIOTools
             Return (Text.Length - Text.Replace(Part, "").Length) \ Part.Length
         End Function
 
+        ''' <summary>The part Index (0-based) of Text split at Separator; "" when there is no such part.</summary>
+        Public Shared Function TORTERIO_StringPart(ByVal Text As String, ByVal Index As Integer, ByVal Separator As String) As String
+            Dim parts As String() = If(Text, "").Split({Separator}, StringSplitOptions.None)
+            Return If(Index >= 0 AndAlso Index < parts.Length, parts(Index), "")
+        End Function
+
+        ''' <summary>The text between the Index-th (0-based) OpenMark and the CloseMark after it, with
+        ''' the marks when WithMarks; "" when there is none.</summary>
+        Public Shared Function TORTERIO_StringPart2(ByVal Text As String, ByVal Index As Integer, ByVal OpenMark As String, ByVal CloseMark As String, ByVal WithMarks As Boolean) As String
+            Dim start As Integer = -1
+            For i As Integer = 0 To Index
+                start = Text.IndexOf(OpenMark, start + 1, StringComparison.Ordinal)
+                If start < 0 Then Return ""
+            Next
+            Dim close As Integer = Text.IndexOf(CloseMark, start + OpenMark.Length, StringComparison.Ordinal)
+            If close < 0 Then Return ""
+            If WithMarks Then Return Text.Substring(start, close + CloseMark.Length - start)
+            Return Text.Substring(start + OpenMark.Length, close - start - OpenMark.Length)
+        End Function
+
     End Class
 
 End Namespace

@@ -24,6 +24,16 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Public Shared Sub SetSystemVariable(name As String, value As Object)
             SysVars(name) = value
         End Sub
+        ''' <summary>The stand-in's own: what AutoCAD does when it gets control back. Runs the queued
+        ''' command-line input of every document, then raises Idle; True when there was input to run.</summary>
+        Public Shared Function RunCommandLine() As Boolean
+            Dim ran = False
+            For Each d In pDocs
+                ran = d.RunInput() OrElse ran
+            Next
+            Core.Application.OnIdle()
+            Return ran
+        End Function
         Public Shared Sub ShowAlertDialog(message As String)
             Console.Out.WriteLine("[alert] " & message)
         End Sub
@@ -86,7 +96,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
     Public Class Document
         Private ReadOnly pDb As Database
         Private ReadOnly pEd As EditorInput.Editor
-        ''' <summary>Raised for every command sent with SendStringToExecute.</summary>
         Public Event CommandWillStart As CommandEventHandler
         Public Event CommandEnded As CommandEventHandler
         Public Event LispWillStart As LispWillStartEventHandler
@@ -125,20 +134,78 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Return New DocumentLock
         End Function
 
-        ''' <summary>Writes the text to the command line as AutoCAD would echo it and raises the
-        ''' command or LISP events; the command itself is not executed.</summary>
+        ''' <summary>Queues the text for the command line, as AutoCAD does: it runs when the host gets
+        ''' control back (Application.RunCommandLine), after the calling code has returned.</summary>
         Public Sub SendStringToExecute(command As String, activate As Boolean, wrapUpInactiveDoc As Boolean, echoCommand As Boolean)
-            Console.Out.WriteLine("Command: " & command.Replace(vbCr, "⏎").Replace(vbLf, "⏎"))
-            Dim name = command.Trim().Split(" "c, vbCr(0), vbLf(0))(0)
-            If name.StartsWith("(") Then
-                RaiseEvent LispWillStart(Me, New LispWillStartEventArgs(command))
-                RaiseEvent LispEnded(Me, EventArgs.Empty)
-            Else
-                Dim e As New CommandEventArgs(name.TrimStart("_"c, "."c, "-"c).ToUpperInvariant())
-                RaiseEvent CommandWillStart(Me, e)
-                RaiseEvent CommandEnded(Me, e)
-            End If
+            pInput &= command
         End Sub
+
+        Public Event CommandCancelled As CommandEventHandler
+        Public Event LispCancelled As EventHandler
+        Private pInput As String = ""
+        Private pLisp As String = Nothing
+
+        ''' <summary>The global name of the command that waits for input; "" when none runs.</summary>
+        Public ReadOnly Property CommandInProgress As String = ""
+
+        ''' <summary>The command processor: takes the queued input line by line (each ended by CR or LF),
+        ''' shows it and raises the events; nothing is executed. On an empty command line a line is a
+        ''' command (CommandWillStart) or, starting with "(", a LISP expression read until its
+        ''' parentheses balance (LispWillStart, LispEnded). A command takes the lines that follow as
+        ''' its input and ends at an empty line (ENTER: CommandEnded). Ctrl+C or ESC cancels
+        ''' (CommandCancelled, LispCancelled). Back on an empty command line the editor raises
+        ''' EnteringQuiescentState. A line without its CR or LF waits for more input.</summary>
+        Friend Function RunInput() As Boolean
+            Dim ran = False
+            While pInput <> ""
+                Dim i = pInput.IndexOfAny({ChrW(13), ChrW(10), ChrW(3), ChrW(27)})
+                If i < 0 Then Exit While
+                Dim line = pInput.Substring(0, i), ends = pInput(i)
+                pInput = pInput.Substring(i + 1)
+                ran = True
+                If ends = ChrW(3) OrElse ends = ChrW(27) Then
+                    If CommandInProgress <> "" OrElse pLisp IsNot Nothing Then Console.Out.WriteLine("*Cancel*")
+                    If CommandInProgress <> "" Then
+                        Dim e As New CommandEventArgs(CommandInProgress)
+                        _CommandInProgress = ""
+                        RaiseEvent CommandCancelled(Me, e)
+                        pEd.OnQuiescent()
+                    ElseIf pLisp IsNot Nothing Then
+                        pLisp = Nothing
+                        RaiseEvent LispCancelled(Me, EventArgs.Empty)
+                        pEd.OnQuiescent()
+                    End If
+                ElseIf pLisp IsNot Nothing OrElse (CommandInProgress = "" AndAlso line.TrimStart().StartsWith("(")) Then
+                    Console.Out.WriteLine(If(pLisp Is Nothing, "Command: ", "    ") & line)
+                    If pLisp Is Nothing Then RaiseEvent LispWillStart(Me, New LispWillStartEventArgs(line))
+                    pLisp &= line & vbLf
+                    Dim depth = 0, quoted = False
+                    For Each c In pLisp
+                        If c = """"c Then quoted = Not quoted
+                        If Not quoted AndAlso c = "("c Then depth += 1
+                        If Not quoted AndAlso c = ")"c Then depth -= 1
+                    Next
+                    If depth <= 0 Then
+                        pLisp = Nothing
+                        RaiseEvent LispEnded(Me, EventArgs.Empty)
+                        If CommandInProgress = "" Then pEd.OnQuiescent()
+                    End If
+                ElseIf CommandInProgress <> "" Then
+                    Console.Out.WriteLine("    " & If(line = "", "<ENTER>", line))
+                    If line = "" Then
+                        Dim e As New CommandEventArgs(CommandInProgress)
+                        _CommandInProgress = ""
+                        RaiseEvent CommandEnded(Me, e)
+                        pEd.OnQuiescent()
+                    End If
+                ElseIf line.Trim() <> "" Then
+                    Console.Out.WriteLine("Command: " & line)
+                    _CommandInProgress = line.Trim().TrimStart("_"c, "."c, "-"c, "'"c).ToUpperInvariant()
+                    RaiseEvent CommandWillStart(Me, New CommandEventArgs(CommandInProgress))
+                End If
+            End While
+            Return ran
+        End Function
 
         Public Sub CloseAndDiscard()
             Application.DocumentManager.Remove(Me)
@@ -166,6 +233,18 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         End Sub
     End Class
     Public Delegate Sub LispWillStartEventHandler(sender As Object, e As LispWillStartEventArgs)
+
+End Namespace
+
+Namespace Autodesk.AutoCAD.ApplicationServices.Core
+
+    Public NotInheritable Class Application
+        ''' <summary>Raised each time the host has run the queued command-line input and waits.</summary>
+        Public Shared Event Idle As EventHandler
+        Friend Shared Sub OnIdle()
+            RaiseEvent Idle(Nothing, EventArgs.Empty)
+        End Sub
+    End Class
 
 End Namespace
 
@@ -201,6 +280,16 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Sub
         Public Sub UpdateScreen()
         End Sub
+        ''' <summary>Raised when the command line is back to waiting for a command.</summary>
+        Public Event EnteringQuiescentState As EventHandler
+        Friend Sub OnQuiescent()
+            RaiseEvent EnteringQuiescentState(Me, EventArgs.Empty)
+        End Sub
+        ''' <summary>The objects the next command finds selected (the pickfirst selection).</summary>
+        Public Sub SetImpliedSelection(selectedObjects As DatabaseServices.ObjectId())
+            ImpliedSelection = selectedObjects
+        End Sub
+        Friend ImpliedSelection As DatabaseServices.ObjectId() = {}
         Public Property CurrentUserCoordinateSystem As Matrix3d = Matrix3d.Identity
     End Class
 

@@ -121,6 +121,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                         db.AddObject(o, table)
                     End If
                     If TypeOf o Is BlockTableRecord Then block = o
+                ElseIf t Is GetType(MLeaderStyle) Then
+                    Dim dict = DirectCast(db.MLeaderStyleDictionaryId.Obj, DBDictionary)
+                    If dict.Contains(name) Then o = dict.GetAt(name).Obj Else o = New MLeaderStyle With {.Name = name} : dict.SetAt(name, o)
                 ElseIf t Is GetType(AttributeReference) Then
                     o = Activator.CreateInstance(t)
                     db.AddObject(o, lastRef)
@@ -164,7 +167,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Private Shared Function ObjectLine(db As Database, o As Object) As String
             Dim sb As New Text.StringBuilder(If(TypeOf o Is Database, "Database Version=" & DirectCast(o, Database).Version.ToString(), o.GetType().Name))
-            If TypeOf o Is SymbolTableRecord Then sb.Append(" Name=" & Quote(DirectCast(o, SymbolTableRecord).Name))
+            If TypeOf o Is SymbolTableRecord OrElse TypeOf o Is MLeaderStyle Then sb.Append(" Name=" & Quote(CallByName(o, "Name", CallType.Get)))
             If TypeOf o Is DBObject Then sb.Append(" Handle=" & DirectCast(o, DBObject).Handle.ToString())
             For Each p In Props(o.GetType()).Where(Function(x) x.Name <> "Name")
                 Dim key = If(p.Name.EndsWith("Id") AndAlso p.GetCustomAttribute(Of DwgAttribute)(True).Table <> "", p.Name.Substring(0, p.Name.Length - 2), p.Name)
@@ -182,6 +185,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim live = Function(o As DBObject) Not o.ErasedFlag
             For Each table In {"LinetypeTableId", "LayerTableId", "TextStyleTableId", "DimStyleTableId", "RegAppTableId"}
                 For Each id In db.TableOf(table) : lines.Add(ObjectLine(db, id.Obj)) : Next
+            Next
+            For Each kv In DirectCast(db.MLeaderStyleDictionaryId.Obj, DBDictionary).Entries.Where(Function(x) Not x.Value.IsErased)
+                lines.Add(ObjectLine(db, kv.Value.Obj))
             Next
             For Each id In db.TableOf("BlockTableId")
                 Dim btr = DirectCast(id.Obj, BlockTableRecord)

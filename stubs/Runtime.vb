@@ -70,6 +70,15 @@ Namespace Autodesk.AutoCAD.Runtime
         End Function
     End Class
 
+    ''' <summary>Names the class of an assembly that holds its command methods.</summary>
+    <AttributeUsage(AttributeTargets.Assembly, AllowMultiple:=True)> Public Class CommandClassAttribute
+        Inherits Attribute
+        Public ReadOnly Property Type As Type
+        Public Sub New(type As Type)
+            Me.Type = type
+        End Sub
+    End Class
+
     Public Class RXObject
         Public Shared Function GetClass(t As Type) As RXClass
             Return RXClass.GetClass(t)
@@ -90,7 +99,18 @@ Namespace Autodesk.AutoCAD.Colors
     End Enum
 
     ''' <summary>A colour: ByLayer, ByBlock, an index colour (1-255) or true colour.</summary>
-    <Serializable()> Public Class Color
+    ''' <summary>Reads a colour from its text ("ByLayer", "ByBlock", "1".."255", "r,g,b").</summary>
+    Public Class ColorTextConverter
+        Inherits ComponentModel.TypeConverter
+        Public Overrides Function CanConvertFrom(context As ComponentModel.ITypeDescriptorContext, sourceType As Type) As Boolean
+            Return sourceType Is GetType(String) OrElse MyBase.CanConvertFrom(context, sourceType)
+        End Function
+        Public Overrides Function ConvertFrom(context As ComponentModel.ITypeDescriptorContext, culture As Globalization.CultureInfo, value As Object) As Object
+            Return If(TypeOf value Is String, Color.Parse(value), MyBase.ConvertFrom(context, culture, value))
+        End Function
+    End Class
+
+    <Serializable(), ComponentModel.TypeConverter(GetType(ColorTextConverter))> Public Class Color
         Public ReadOnly Property ColorMethod As ColorMethod
         Public ReadOnly Property ColorIndex As Short
         Public ReadOnly Property Red As Byte
@@ -161,6 +181,12 @@ Namespace Autodesk.AutoCAD.Colors
         Public Overrides Function GetHashCode() As Integer
             Return ToString().GetHashCode()
         End Function
+        Public Shared Operator =(a As Color, b As Color) As Boolean
+            Return If(a Is Nothing, b Is Nothing, a.Equals(b))
+        End Operator
+        Public Shared Operator <>(a As Color, b As Color) As Boolean
+            Return Not a = b
+        End Operator
     End Class
 
 End Namespace

@@ -14,6 +14,17 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
     End Structure
 
+    ''' <summary>A list of typed values, as a selection filter is built from.</summary>
+    Public Class ResultBuffer
+        Inherits List(Of TypedValue)
+        Implements IDisposable
+        Public Function AsArray() As TypedValue()
+            Return ToArray()
+        End Function
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
 End Namespace
 
 Namespace Autodesk.AutoCAD.EditorInput

@@ -12,7 +12,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend NextHandle As Long = 1
         Private pTm As TransactionManager
         Private pBlockTable, pLayerTable, pTextStyleTable, pDimStyleTable, pLinetypeTable, pRegAppTable As ObjectId
-        Private pClayer, pTextstyle, pDimstyle, pCeltype As ObjectId
+        Private pClayer, pTextstyle, pDimstyle, pCeltype, pMLeaderStyleDict, pMLStyleDict, pMLeaderstyle As ObjectId
         Friend FilePath As String = ""
         Friend Version As DwgVersion = DwgVersion.Current
 
@@ -44,6 +44,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             pTextstyle = AddObject(New TextStyleTableRecord With {.Name = "Standard", .FileName = "txt"}, pTextStyleTable.Obj)
             pDimstyle = AddObject(New DimStyleTableRecord With {.Name = "Standard"}, pDimStyleTable.Obj)
             AddObject(New RegAppTableRecord With {.Name = "ACAD"}, pRegAppTable.Obj)
+            pMLeaderStyleDict = AddObject(New DBDictionary, Nothing)
+            pMLStyleDict = AddObject(New DBDictionary, Nothing)
+            pMLeaderstyle = DirectCast(pMLeaderStyleDict.Obj, DBDictionary).SetAt("Standard", New MLeaderStyle With {.Name = "Standard"})
             AddObject(New BlockTableRecord With {.Name = BlockTableRecord.ModelSpace}, pBlockTable.Obj)
             AddObject(New BlockTableRecord With {.Name = BlockTableRecord.PaperSpace}, pBlockTable.Obj)
         End Sub
@@ -144,6 +147,28 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
         <Dwg> Public Property Cecolor As Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
+        <Dwg> Public Property Celweight As LineWeight = LineWeight.ByLayer
+        ''' <summary>The current MLeader style, a style of the MLeader style dictionary.</summary>
+        <Dwg> Public Property MLeaderstyle As ObjectId
+            Get
+                Return pMLeaderstyle
+            End Get
+            Set(value As ObjectId)
+                If Not TypeOf value.Obj Is MLeaderStyle Then Throw New Exception(ErrorStatus.InvalidInput)
+                pMLeaderstyle = value
+            End Set
+        End Property
+        Public ReadOnly Property MLeaderStyleDictionaryId As ObjectId
+            Get
+                Return pMLeaderStyleDict
+            End Get
+        End Property
+        ''' <summary>The dictionary of the MLINE styles (not the MLeader styles).</summary>
+        Public ReadOnly Property MLStyleDictionaryId As ObjectId
+            Get
+                Return pMLStyleDict
+            End Get
+        End Property
         ''' <summary>The current dimension settings, copied from a style by SetDimstyleData.</summary>
         <Dwg> Public Property Dimtxt As Double = 2.5
         <Dwg> Public Property Dimasz As Double = 2.5
@@ -317,6 +342,37 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         <Dwg> Public Property Dimscale As Double = 1
         <Dwg> Public Property Dimdec As Integer = 2
         <Dwg(Table:="TextStyleTableId")> Public Property Dimtxsty As ObjectId
+    End Class
+
+    ''' <summary>A dictionary of named objects (MLeader styles, MLINE styles), names ignoring case.</summary>
+    Public Class DBDictionary
+        Inherits DBObject
+        Friend Entries As New List(Of KeyValuePair(Of String, ObjectId))
+
+        Private Function Find(name As String) As ObjectId
+            Return Entries.FirstOrDefault(Function(x) Not x.Value.IsErased AndAlso x.Key.Equals(name, StringComparison.OrdinalIgnoreCase)).Value
+        End Function
+        Public Function Contains(name As String) As Boolean
+            Return Not Find(name).IsNull
+        End Function
+        Public Function GetAt(name As String) As ObjectId
+            If Not Contains(name) Then Throw New Exception(ErrorStatus.KeyNotFound, name)
+            Return Find(name)
+        End Function
+        ''' <summary>Puts the object under that name; a new object becomes database-resident.</summary>
+        Public Function SetAt(name As String, value As DBObject) As ObjectId
+            CheckWrite()
+            If value.Db Is Nothing Then Db.AddObject(value, Me)
+            Entries.RemoveAll(Function(x) x.Key.Equals(name, StringComparison.OrdinalIgnoreCase))
+            Entries.Add(New KeyValuePair(Of String, ObjectId)(name, value.ObjectId))
+            Return value.ObjectId
+        End Function
+    End Class
+
+    ''' <summary>An MLeader style; its name is its key in the MLeader style dictionary.</summary>
+    Public Class MLeaderStyle
+        Inherits DBObject
+        <Dwg> Public Property Name As String = ""
     End Class
 
 End Namespace

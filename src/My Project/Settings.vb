@@ -8,6 +8,8 @@ Namespace My
 
         ''' <summary>The template drawing that layers, styles and blocks are brought in from ("" = none).</summary>
         Public Property TemplateDWG As String = If(Global.System.Configuration.ConfigurationManager.AppSettings("TemplateDWG"), "")
+        ''' <summary>The folder of block drawings (one drawing a block, named like it; "" = none).</summary>
+        Public Property BlockFolder As String = If(Global.System.Configuration.ConfigurationManager.AppSettings("BlockFolder"), "")
 
     End Class
 
