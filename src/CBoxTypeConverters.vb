@@ -21,6 +21,19 @@ Partial Public Module CBoxToolsCAD
             End Function
         End Class
 
+        ''' <summary>Editor of a file name: an open-file dialog for drawings (*.dwg).</summary>
+        Public Class FileSelectTypeEditor_DWG_OPEN
+            Inherits UITypeEditor
+            Public Overrides Function GetEditStyle(ByVal context As ITypeDescriptorContext) As UITypeEditorEditStyle
+                Return UITypeEditorEditStyle.Modal
+            End Function
+            Public Overrides Function EditValue(ByVal context As ITypeDescriptorContext, ByVal provider As IServiceProvider, ByVal value As Object) As Object
+                Using dlg As New OpenFileDialog With {.Filter = "DWG (*.dwg)|*.dwg", .FileName = CStr(value)}
+                    Return If(dlg.ShowDialog() = DialogResult.OK, dlg.FileName, value)
+                End Using
+            End Function
+        End Class
+
         ''' <summary>Editor of a longer text: a dialog with a multi-line text box.</summary>
         Public Class FTextEditor
             Inherits UITypeEditor
@@ -34,19 +47,6 @@ Partial Public Module CBoxToolsCAD
                     frm.Controls.Add(txt)
                     frm.Controls.Add(ok)
                     Return If(frm.ShowDialog() = DialogResult.OK, txt.Text, value)
-                End Using
-            End Function
-        End Class
-
-        ''' <summary>Editor of a drawing file name: an open-file dialog for drawings (*.dwg).</summary>
-        Public Class FileSelectTypeEditor_DWG_OPEN
-            Inherits UITypeEditor
-            Public Overrides Function GetEditStyle(ByVal context As ITypeDescriptorContext) As UITypeEditorEditStyle
-                Return UITypeEditorEditStyle.Modal
-            End Function
-            Public Overrides Function EditValue(ByVal context As ITypeDescriptorContext, ByVal provider As IServiceProvider, ByVal value As Object) As Object
-                Using dlg As New OpenFileDialog With {.Filter = "DWG (*.dwg)|*.dwg", .FileName = CStr(value)}
-                    Return If(dlg.ShowDialog() = DialogResult.OK, dlg.FileName, value)
                 End Using
             End Function
         End Class
@@ -140,6 +140,18 @@ Partial Public Module CBoxToolsCAD
                     Return (CInt(lw) / 100).ToString("0.00", Globalization.CultureInfo.InvariantCulture) & " mm"
                 End If
                 Return MyBase.ConvertTo(context, culture, value, destinationType)
+            End Function
+        End Class
+
+        ''' <summary>Text alignment codes for a String property: vertical L(ower)/M(iddle)/U(pper), then
+        ''' horizontal L(eft)/C(entre)/R(ight), chosen from a list.</summary>
+        Public Class AcTextAlignmentConverter
+            Inherits StringConverter
+            Public Overrides Function GetStandardValuesSupported(ByVal context As ITypeDescriptorContext) As Boolean
+                Return True
+            End Function
+            Public Overrides Function GetStandardValues(ByVal context As ITypeDescriptorContext) As StandardValuesCollection
+                Return New StandardValuesCollection({"LL", "LC", "LR", "ML", "MC", "MR", "UL", "UC", "UR"})
             End Function
         End Class
 

@@ -236,18 +236,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
 
 End Namespace
 
-Namespace Autodesk.AutoCAD.ApplicationServices.Core
-
-    Public NotInheritable Class Application
-        ''' <summary>Raised each time the host has run the queued command-line input and waits.</summary>
-        Public Shared Event Idle As EventHandler
-        Friend Shared Sub OnIdle()
-            RaiseEvent Idle(Nothing, EventArgs.Empty)
-        End Sub
-    End Class
-
-End Namespace
-
 Namespace Autodesk.AutoCAD.EditorInput
 
     Public Enum PromptStatus
@@ -291,6 +279,24 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Sub
         Friend ImpliedSelection As DatabaseServices.ObjectId() = {}
         Public Property CurrentUserCoordinateSystem As Matrix3d = Matrix3d.Identity
+    End Class
+
+End Namespace
+
+Namespace Autodesk.AutoCAD.ApplicationServices.Core
+
+    ''' <summary>The application as the core library names it: the same documents.</summary>
+    Public NotInheritable Class Application
+        ''' <summary>Raised each time the host has run the queued command-line input and waits.</summary>
+        Public Shared Event Idle As EventHandler
+        Friend Shared Sub OnIdle()
+            RaiseEvent Idle(Nothing, EventArgs.Empty)
+        End Sub
+        Public Shared ReadOnly Property DocumentManager As DocumentCollection
+            Get
+                Return ApplicationServices.Application.DocumentManager
+            End Get
+        End Property
     End Class
 
 End Namespace
