@@ -46,6 +46,8 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     Public Class PromptPointOptions
         Inherits PromptOptions
+        Public Property UseBasePoint As Boolean
+        Public Property BasePoint As Point3d
         Public Sub New(message As String)
             MyBase.New(message)
         End Sub
