@@ -30,6 +30,17 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             AcadDocument_Current.SendStringToExecute(Command, True, False, True)
         End Sub
 
+        ''' <summary>The application's COM object (an IAcadApplication).</summary>
+        Public Shared ReadOnly Property AcadAppCOM As Object
+            Get
+                Return Application.AcadApplication
+            End Get
+        End Property
+
+        ''' <summary>Gives the drawing window the focus before the user picks; the batch has no window.</summary>
+        Public Shared Sub AcSetFocus()
+        End Sub
+
     End Class
 
     ''' <summary>Lookups and helpers on the drawing database.</summary>

@@ -34,6 +34,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Core.Application.OnIdle()
             Return ran
         End Function
+        ''' <summary>The COM application object; the stand-in has none (stubs/Interop.vb).</summary>
+        Public Shared ReadOnly Property AcadApplication As Object = Nothing
         Public Shared Sub ShowAlertDialog(message As String)
             Console.Out.WriteLine("[alert] " & message)
         End Sub
@@ -130,6 +132,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                 Return pDb.TransactionManager
             End Get
         End Property
+        ''' <summary>The COM document object; the stand-in has none (stubs/Interop.vb).</summary>
+        Public ReadOnly Property AcadDocument As Object = Nothing
         Public Function LockDocument() As DocumentLock
             Return New DocumentLock
         End Function
