@@ -70,6 +70,12 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             End Try
         End Function
 
+        ''' <summary>BlockRefInsert in the other order of arguments; LayerId Nothing: the current layer.
+        ''' The last flag is not used here.</summary>
+        Public Shared Function insertBlockRef(ByVal BlockName As String, ByVal Space As BlockTableRecord, ByVal Position As Point3d, ByVal Rotation As Double, ByVal Scale As Scale3d, ByVal LayerId As Object, ByVal WithAttributes As Boolean, ByVal Flag As Boolean, ByVal db As Database, ByVal tr As Transaction) As ObjectId
+            Return BlockRefInsert(tr, Space, BlockName, Position, If(LayerId, ObjectId.Null), Scale, Rotation, WithAttributes)
+        End Function
+
         ''' <summary>Sets the reference's scale to Scale on every axis; its attributes scale with it.</summary>
         Public Shared Sub BlockRefScale(ByVal tr As Transaction, ByVal BlkRef As BlockReference, ByVal Scale As Double)
             BlockRefScaleCOM(BlkRef, New Scale3d(Scale))
@@ -102,6 +108,10 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
         ''' <summary>The point a text is placed by: its position when left-aligned, else its alignment point.</summary>
         Public Shared Function getTextPositionPoint2(ByVal txt As DBText) As Point3d
             Return If(txt.IsDefaultAlignment, txt.Position, txt.AlignmentPoint)
+        End Function
+
+        Public Shared Function getTextPositionPoint(ByVal txt As DBText) As Point3d
+            Return getTextPositionPoint2(txt)
         End Function
 
     End Class

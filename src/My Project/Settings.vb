@@ -11,6 +11,10 @@ Namespace My
         ''' <summary>The folder of block drawings (one drawing a block, named like it; "" = none).</summary>
         Public Property BlockFolder As String = If(Global.System.Configuration.ConfigurationManager.AppSettings("BlockFolder"), "")
 
+        ''' <summary>Nothing to write: the settings come from the host program's .config file.</summary>
+        Public Sub Save()
+        End Sub
+
     End Class
 
     Friend Module MySettingsProperty
