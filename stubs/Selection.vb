@@ -94,6 +94,10 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return New PromptSelectionResult(If(ids.Count = 0, PromptStatus.Error, PromptStatus.OK), If(ids.Count = 0, Nothing, New SelectionSet(ids)))
         End Function
 
+        ''' <summary>The pickfirst selection, shown on the command line by handle (AutoCAD shows its grips).</summary>
+        Public Sub SetImpliedSelection(selectedObjects As ObjectId())
+            Console.Out.WriteLine("Selected: " & String.Join(",", selectedObjects.Select(Function(id) id.Handle.ToString())))
+        End Sub
         ''' <summary>The user's selection: the handles of the picked entities on one line (separated by
         ''' spaces or commas), in the order picked; those that fail the filter are left out. Enter, or
         ''' nothing left: Status Error; cancel: Status Cancel.</summary>
