@@ -292,11 +292,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Friend Sub OnQuiescent()
             RaiseEvent EnteringQuiescentState(Me, EventArgs.Empty)
         End Sub
-        ''' <summary>The objects the next command finds selected (the pickfirst selection).</summary>
-        Public Sub SetImpliedSelection(selectedObjects As DatabaseServices.ObjectId())
-            ImpliedSelection = selectedObjects
-        End Sub
-        Friend ImpliedSelection As DatabaseServices.ObjectId() = {}
         Public Property CurrentUserCoordinateSystem As Matrix3d = Matrix3d.Identity
     End Class
 
