@@ -369,31 +369,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         <Dwg(Table:="TextStyleTableId")> Public Property Dimtxsty As ObjectId
     End Class
 
-    ''' <summary>A dictionary of named objects (MLeader styles, MLINE styles), names ignoring case.</summary>
-    Public Class DBDictionary
-        Inherits DBObject
-        Friend Entries As New List(Of KeyValuePair(Of String, ObjectId))
-
-        Private Function Find(name As String) As ObjectId
-            Return Entries.FirstOrDefault(Function(x) Not x.Value.IsErased AndAlso x.Key.Equals(name, StringComparison.OrdinalIgnoreCase)).Value
-        End Function
-        Public Function Contains(name As String) As Boolean
-            Return Not Find(name).IsNull
-        End Function
-        Public Function GetAt(name As String) As ObjectId
-            If Not Contains(name) Then Throw New Exception(ErrorStatus.KeyNotFound, name)
-            Return Find(name)
-        End Function
-        ''' <summary>Puts the object under that name; a new object becomes database-resident.</summary>
-        Public Function SetAt(name As String, value As DBObject) As ObjectId
-            CheckWrite()
-            If value.Db Is Nothing Then Db.AddObject(value, Me)
-            Entries.RemoveAll(Function(x) x.Key.Equals(name, StringComparison.OrdinalIgnoreCase))
-            Entries.Add(New KeyValuePair(Of String, ObjectId)(name, value.ObjectId))
-            Return value.ObjectId
-        End Function
-    End Class
-
     ''' <summary>An MLeader style; its name is its key in the MLeader style dictionary.</summary>
     Public Class MLeaderStyle
         Inherits DBObject
