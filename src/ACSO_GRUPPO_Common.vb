@@ -306,8 +306,7 @@ Public Class AcScriptObjects_SaveAs
                     ' Each %BLOCK|ATTR% token is replaced by that attribute's value, with dots
                     ' turned into "_". For example, "%TITLE|NO%" with value "A.12" becomes
                     ' "A_12". A token that finds no block becomes empty. A single unmatched
-                    ' "%" makes Substring throw, which leaves the rest unreplaced and the
-                    ' result False.
+                    ' "%" makes Substring throw: the result is False and nothing is saved.
                     While newstr.Contains("%")
                         attblock = newstr.Substring(newstr.IndexOf("%") + 1)
                         attblock = attblock.Substring(0, attblock.IndexOf("%"))
@@ -329,6 +328,7 @@ Public Class AcScriptObjects_SaveAs
                         acLockDoc.Dispose()
                     End If
                 End Try
+                If Not TMP Then Return TMP
             End If
             ' The target folder is created if it does not exist, so SaveAs does not fail on a
             ' new subfolder.

@@ -96,6 +96,7 @@ Public Class AcScriptObjects_FindBlockDefIrregularBasepoint
                     ' are not checked.
                     If BtRcAct.IsAnonymous OrElse BtRcAct.IsAProxy OrElse BtRcAct.IsFromExternalReference OrElse BtRcAct.IsFromOverlayReference OrElse BtRcAct.IsLayout Then Continue For
                     Dim BlkExt As New Autodesk.AutoCAD.DatabaseServices.Extents3d
+                    Dim bFirstExtents As Boolean = True
                     Dim tmpBlkName As String = BtRcAct.Name
                     For Each EntId As Autodesk.AutoCAD.DatabaseServices.ObjectId In BtRcAct
                         If Not EntId.IsValid OrElse EntId.IsErased Then Continue For
@@ -105,7 +106,7 @@ Public Class AcScriptObjects_FindBlockDefIrregularBasepoint
                         Dim EntAct As Autodesk.AutoCAD.DatabaseServices.Entity = TrAct.GetObject(EntId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                         ' If GeometricExtents throws for any entity, the whole search stops in the
                         ' Catch below.
-                        BlkExt.AddExtents(EntAct.GeometricExtents)
+                        If bFirstExtents Then BlkExt = EntAct.GeometricExtents : bFirstExtents = False Else BlkExt.AddExtents(EntAct.GeometricExtents)
                     Next
                     ' A definition is listed when 0 lies outside the collected X range or the Y
                     ' range; Z is not tested.
