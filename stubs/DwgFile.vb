@@ -123,6 +123,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                         db.AddObject(o, table)
                     End If
                     If TypeOf o Is BlockTableRecord Then block = o
+                ElseIf t Is GetType(MLeaderStyle) Then
+                    Dim dict = DirectCast(db.MLeaderStyleDictionaryId.Obj, DBDictionary)
+                    If dict.Contains(name) Then o = dict.GetAt(name).Obj Else o = New MLeaderStyle With {.Name = name} : dict.SetAt(name, o)
                 ElseIf t Is GetType(Layout) Then
                     ' a layout of the same name, or the one of the same block, is changed
                     o = db.Objects.OfType(Of Layout).FirstOrDefault(Function(l) l.LayoutName.Equals(get1("LayoutName"), StringComparison.OrdinalIgnoreCase) OrElse DirectCast(l.BlockTableRecordId.Obj, BlockTableRecord).Name.Equals(get1("BlockTableRecord"), StringComparison.OrdinalIgnoreCase))
@@ -171,7 +174,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Private Shared Function ObjectLine(db As Database, o As Object) As String
             Dim sb As New Text.StringBuilder(If(TypeOf o Is Database, "Database Version=" & DirectCast(o, Database).Version.ToString(), o.GetType().Name))
-            If TypeOf o Is SymbolTableRecord Then sb.Append(" Name=" & Quote(DirectCast(o, SymbolTableRecord).Name))
+            If TypeOf o Is SymbolTableRecord OrElse TypeOf o Is MLeaderStyle Then sb.Append(" Name=" & Quote(CallByName(o, "Name", CallType.Get)))
             If TypeOf o Is DBObject Then sb.Append(" Handle=" & DirectCast(o, DBObject).Handle.ToString())
             For Each p In Props(o.GetType()).Where(Function(x) x.Name <> "Name")
                 Dim key = If(p.Name.EndsWith("Id") AndAlso p.GetCustomAttribute(Of DwgAttribute)(True).Table <> "", p.Name.Substring(0, p.Name.Length - 2), p.Name)
@@ -189,6 +192,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim live = Function(o As DBObject) Not o.ErasedFlag
             For Each table In {"LinetypeTableId", "LayerTableId", "TextStyleTableId", "DimStyleTableId", "RegAppTableId"}
                 For Each id In db.TableOf(table) : lines.Add(ObjectLine(db, id.Obj)) : Next
+            Next
+            For Each kv In DirectCast(db.MLeaderStyleDictionaryId.Obj, DBDictionary).Entries.Where(Function(x) Not x.Value.IsErased)
+                lines.Add(ObjectLine(db, kv.Value.Obj))
             Next
             For Each id In db.TableOf("BlockTableId")
                 Dim btr = DirectCast(id.Obj, BlockTableRecord)
