@@ -16,6 +16,11 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return Nothing
         End Function
 
+        ''' <summary>The attribute with that tag of the block reference BlkRefId.</summary>
+        Public Shared Function BlockRefGetAttRef(ByVal tr As Transaction, ByVal BlkRefId As ObjectId, ByVal Tag As String, Optional ByVal Mode As OpenMode = OpenMode.ForRead) As AttributeReference
+            Return BlockRefGetAttRef(tr, CType(tr.GetObject(BlkRefId, OpenMode.ForRead), BlockReference).AttributeCollection, Tag, Mode)
+        End Function
+
         ''' <summary>The text of the attribute Tag; "" when the block has none.</summary>
         Public Shared Function BlockRefGetAttValue(ByVal tr As Transaction, ByVal AttColl As AttributeCollection, ByVal Tag As String) As String
             Dim att As AttributeReference = BlockRefGetAttRef(tr, AttColl, Tag)
@@ -32,10 +37,16 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
         End Function
 
         ''' <summary>The block definition of the reference opened in Mode; with Dynamic, a dynamic
-        ''' reference's own block rather than its anonymous copy (the stand-in has no dynamic blocks,
-        ''' so both are the same).</summary>
+        ''' reference's own block rather than its anonymous copy.</summary>
         Public Shared Function getBlockDef(ByVal tr As Transaction, ByVal BlkRef As BlockReference, ByVal Mode As OpenMode, ByVal Dynamic As Boolean) As BlockTableRecord
-            Return tr.GetObject(BlkRef.BlockTableRecord, Mode)
+            Return tr.GetObject(If(Dynamic, BlkRef.DynamicBlockTableRecord, BlkRef.BlockTableRecord), Mode)
+        End Function
+
+        ''' <summary>The block definition of that name, or Nothing when the drawing has none.</summary>
+        Public Shared Function getBlockDef(ByVal tr As Transaction, ByVal db As Database, ByVal BlockName As String, ByVal Mode As OpenMode) As BlockTableRecord
+            Dim bt As BlockTable = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
+            If Not bt.Has(BlockName) Then Return Nothing
+            Return tr.GetObject(bt(BlockName), Mode)
         End Function
 
         ''' <summary>Puts the text's justification point at Pt: the position of a left-aligned text,

@@ -16,6 +16,17 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             If toLog Then TORTERIOTools.TORTERIOMessaging.MessageAdd2(Message, Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.LogOnly)
         End Sub
 
+        ''' <summary>The application's COM object (an IAcadApplication).</summary>
+        Public Shared ReadOnly Property AcadAppCOM As Object
+            Get
+                Return Application.AcadApplication
+            End Get
+        End Property
+
+        ''' <summary>Gives the drawing window the focus before the user picks; the batch has no window.</summary>
+        Public Shared Sub AcSetFocus()
+        End Sub
+
     End Class
 
     ''' <summary>Lookups and helpers on the drawing database.</summary>
@@ -31,6 +42,11 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
         Public Shared Function getModelSpace(ByVal tr As Transaction, ByVal db As Database, ByVal mode As OpenMode) As BlockTableRecord
             Dim bt As BlockTable = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
             Return tr.GetObject(bt(BlockTableRecord.ModelSpace), mode)
+        End Function
+
+        ''' <summary>The id of the drawing's model space (read in the drawing's top transaction).</summary>
+        Public Shared Function getModelSpaceID(ByVal db As Database) As ObjectId
+            Return CType(db.BlockTableId.GetObject(OpenMode.ForRead), BlockTable)(BlockTableRecord.ModelSpace)
         End Function
 
     End Class

@@ -6,6 +6,13 @@ Imports Autodesk.AutoCAD.Geometry
 
 Namespace Autodesk.AutoCAD.DatabaseServices
 
+    Public Enum FileOpenMode
+        OpenForReadAndReadShare = 1
+        OpenForReadAndWriteNoShare = 2
+        OpenForReadAndAllShare = 3
+        OpenTryForReadShare = 4
+    End Enum
+
     Partial Public Class Database
         Implements IDisposable
         Friend ReadOnly Objects As New List(Of DBObject)
@@ -46,6 +53,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             AddObject(New RegAppTableRecord With {.Name = "ACAD"}, pRegAppTable.Obj)
             AddObject(New BlockTableRecord With {.Name = BlockTableRecord.ModelSpace}, pBlockTable.Obj)
             AddObject(New BlockTableRecord With {.Name = BlockTableRecord.PaperSpace}, pBlockTable.Obj)
+            AddDefaultLayouts()
         End Sub
 
         ''' <summary>Makes an object database-resident with a new handle and puts it into its owner.</summary>
@@ -166,6 +174,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Public Sub ReadDwgFile(path As String, mode As IO.FileShare, allowCPConversion As Boolean, password As String)
+            DwgFile.Read(Me, path)
+        End Sub
+        Public Sub ReadDwgFile(path As String, mode As FileOpenMode, allowCPConversion As Boolean, password As String)
             DwgFile.Read(Me, path)
         End Sub
         Public Sub SaveAs(path As String, version As DwgVersion)
@@ -293,6 +304,20 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         <Dwg(Table:="LinetypeTableId")> Public Property LinetypeObjectId As ObjectId
         <Dwg> Public Property Description As String = ""
         Public Property IsHidden As Boolean
+        ''' <summary>The layer's colour per viewport (LayerViewportProperties).</summary>
+        Friend VpColors As New List(Of KeyValuePair(Of ObjectId, Color))
+        Public Function GetViewportOverrides(viewportId As ObjectId) As LayerViewportProperties
+            Return New LayerViewportProperties(Me, viewportId)
+        End Function
+        ''' <summary>VpColors in the drawing file's form: "#viewport handle:colour", separated by ';'.</summary>
+        <Dwg> Friend Property ViewportColors As String
+            Get
+                Return String.Join(";", VpColors.Where(Function(kv) Not kv.Key.IsErased).Select(Function(kv) "#" & kv.Key.Handle.ToString() & ":" & kv.Value.ToString()))
+            End Get
+            Set(value As String)
+                VpColors = value.Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(x) New KeyValuePair(Of ObjectId, Color)(Db.GetObjectId(False, New Handle(Convert.ToInt64(x.Split(":"c)(0).TrimStart("#"c), 16)), 0), Color.Parse(x.Split(":"c)(1)))).ToList()
+            End Set
+        End Property
         ''' <summary>Layer "0", the current layer and a layer that a live entity or attribute uses (in
         ''' any space or block definition) cannot be erased.</summary>
         Friend Overrides Sub CheckCanErase()
