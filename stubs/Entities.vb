@@ -206,6 +206,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             d.AddObject(ent, Me)
             ent.FillDefaults(d)
             Entities.Add(ent.ObjectId)
+            Dim br = TryCast(ent, BlockReference)
+            If br IsNot Nothing Then
+                For Each a In br.NewAttributes : br.AttributeCollection.AppendAttribute(a) : Next
+                br.NewAttributes.Clear()
+            End If
             Return ent.ObjectId
         End Function
 
@@ -733,6 +738,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Class BlockReference
         Inherits Entity
         Friend Attributes As New List(Of ObjectId)
+        ''' <summary>The attributes of a copy made by Explode, until the copy is appended.</summary>
+        Friend NewAttributes As New List(Of AttributeReference)
         Private pBlock As ObjectId
         <Dwg> Public Property Position As Point3d
         <Dwg> Public Property Rotation As Double
@@ -845,7 +852,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' reference's attributes) in world coordinates, in no database.</summary>
         Public Sub Explode(entitySet As DBObjectCollection)
             For Each entId As ObjectId In DirectCast(pBlock.Obj, BlockTableRecord)
-                entitySet.Add(DirectCast(entId.Obj, Entity).GetTransformedCopy(BlockTransform))
+                Dim piece = DirectCast(entId.Obj.Clone(), Entity)
+                Dim nested = TryCast(piece, BlockReference)
+                If nested IsNot Nothing Then
+                    ' A nested reference's copy gets copies of its attributes, which go into the database with it.
+                    nested.Attributes = New List(Of ObjectId)
+                    nested.NewAttributes = DirectCast(entId.Obj, BlockReference).Attributes.Where(Function(a) Not a.IsErased).Select(Function(a) DirectCast(a.Obj.Clone(), AttributeReference)).ToList()
+                End If
+                piece.TransformBy(BlockTransform)
+                entitySet.Add(piece)
             Next
         End Sub
 
@@ -855,6 +870,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             For Each a In Attributes
                 DirectCast(a.Obj, Entity).TransformBy(m)
             Next
+            For Each a In NewAttributes : a.TransformBy(m) : Next
         End Sub
 
         Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)

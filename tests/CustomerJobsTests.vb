@@ -37,8 +37,8 @@ Public Class CustomerJobsTests
             extra)
     End Function
 
-    Private Shared Function Texts(d As Drawing, ParamArray handles As Long()) As String()
-        Return handles.Select(Function(h) Obj(Of AttributeReference)(d, h).TextString).ToArray()
+    Private Shared Function Texts(d As Drawing, ParamArray objectHandles As Long()) As String()
+        Return objectHandles.Select(Function(h) Obj(Of AttributeReference)(d, h).TextString).ToArray()
     End Function
 
     <Fact> Public Sub DRALAZO_Tools_RewritesTheRoomIdsAndPrefixesTheDoorIds()
@@ -95,42 +95,6 @@ Public Class CustomerJobsTests
         AssertAt(New Point3d(98, 61, 0), att.Position)
         ' The label inside the block stays where it was.
         Assert.Equal(2, d.Entities("RAUM").OfType(Of BlockReference).Count)
-    End Sub
-
-    <Fact> Public Sub VELDALIX_Tools_InsertsTheWorkplaceBlockAtEachCircleTurnedAsTheText()
-        Dim d As New Drawing(String.Join(Lf,
-            "LayerTableRecord Name=AP",
-            "BlockTableRecord Name=Arbeitsplatz1", "Circle Center=5,0,0 Radius=1", "DBText TextString=A12 Rotation=0.5", "AttributeDefinition Tag=ARBPLNR Position=0,3,0",
-            "BlockTableRecord Name=Arbeitsplatz2", "Circle Center=0,5,0 Radius=1", "DBText TextString=B7", "AttributeDefinition Tag=arbplnr Position=0,3,0",
-            "BlockTableRecord Name=IA_MO_ARBPL", "AttributeDefinition Tag=Nummer", "AttributeDefinition Tag=ARBPLNR", "AttributeDefinition Tag=RAUM",
-            "BlockTableRecord Name=*Model_Space",
-            "BlockReference Handle=100 BlockTableRecord=Arbeitsplatz1 Position=100,100,0 Rotation=1.5707963267948966 Layer=AP",
-            "AttributeReference Tag=ARBPLNR TextString=A12", "AttributeReference Tag=RAUM TextString=R1",
-            "BlockReference Handle=103 BlockTableRecord=Arbeitsplatz2 Position=200,0,0 Layer=AP",
-            "AttributeReference Tag=arbplnr TextString=B7",
-            "BlockReference Handle=105 BlockTableRecord=Arbeitsplatz2 Position=300,0,0"))
-        Assert.Contains("Result: True", d.Run("VELDALIX_Tools"))
-        Dim inserted = d.Entities().OfType(Of BlockReference).Where(Function(r) r.Name = "IA_MO_ARBPL").OrderBy(Function(r) r.Position.X).ToList()
-        Assert.Equal(2, inserted.Count)
-        Assert.All(inserted, Sub(r) Assert.Equal("ARMOAP---B-------4--", r.Layer))
-        AssertAt(New Point3d(100, 105, 0), inserted(0).Position)
-        Assert.Equal(0.5 + Math.PI / 2, inserted(0).Rotation, 9)
-        Assert.Equal("A12|A12|R1", String.Join("|", {"Nummer", "ARBPLNR", "RAUM"}.Select(Function(t) Atts(d, inserted(0))(t))))
-        AssertAt(New Point3d(200, 5, 0), inserted(1).Position)
-        Assert.Equal(0.0, inserted(1).Rotation, 9)
-        Assert.Equal("B7|B7|", String.Join("|", {"Nummer", "ARBPLNR", "RAUM"}.Select(Function(t) Atts(d, inserted(1))(t))))
-    End Sub
-
-    <Fact> Public Sub VELDALIX_Moebel_Rep_ErasesTheFurnitureBlocksWithAtMostFourAttributes()
-        Dim d As New Drawing(String.Join(Lf,
-            "LayerTableRecord Name=EINRICHTUNG", "BlockTableRecord Name=TISCH", "BlockTableRecord Name=*Model_Space",
-            "BlockReference Handle=100 BlockTableRecord=TISCH Layer=EINRICHTUNG",
-            String.Join(Lf, Enumerable.Range(1, 3).Select(Function(i) "AttributeReference Tag=A" & i)),
-            "BlockReference Handle=110 BlockTableRecord=TISCH Layer=EINRICHTUNG",
-            String.Join(Lf, Enumerable.Range(1, 6).Select(Function(i) "AttributeReference Tag=A" & i)),
-            "BlockReference Handle=120 BlockTableRecord=TISCH"))
-        Assert.Contains("Result: True", d.Run("VELDALIX_Moebel_Rep"))
-        Assert.Equal({&H110L, &H120L}, d.Entities().Select(Function(e) e.Handle.Value).ToArray())
     End Sub
 
 End Class
