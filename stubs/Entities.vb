@@ -136,6 +136,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Overridable Sub TransformBy(m As Matrix3d)
             CheckWrite()
         End Sub
+        ''' <summary>Redraws the entity; the stand-in draws nothing.</summary>
+        Public Sub Draw()
+        End Sub
         Public Function GetTransformedCopy(m As Matrix3d) As Entity
             Dim c = DirectCast(Clone(), Entity)
             c.TransformBy(m)
@@ -342,6 +345,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
             Return {pStart, pEnd}
         End Function
+        Friend Overrides Function Segs() As List(Of Seg)
+            Return New List(Of Seg) From {New Seg(pStart, pEnd, 0, 0, Length)}
+        End Function
+        Friend Overrides Function Piece(a As Double, b As Double) As Curve
+            Dim r = DirectCast(Clone(), Line)
+            r.pStart = GetPointAtParameter(a) : r.pEnd = GetPointAtParameter(b)
+            Return r
+        End Function
         Public Overrides Sub TransformBy(m As Matrix3d)
             MyBase.TransformBy(m)
             pStart = pStart.TransformBy(m) : pEnd = pEnd.TransformBy(m)
@@ -352,6 +363,45 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits Curve
         <Dwg> Public Property Center As Point3d
         <Dwg> Public Property Radius As Double
+        <Dwg> Public Property Normal As Vector3d = Vector3d.ZAxis
+        Public Sub New()
+        End Sub
+        Public Sub New(center As Point3d, normal As Vector3d, radius As Double)
+            Me.Center = center : Me.Normal = normal : Me.Radius = radius
+        End Sub
+        Public Overrides Property Closed As Boolean
+            Get
+                Return True
+            End Get
+            Set(value As Boolean)
+            End Set
+        End Property
+        ''' <summary>Two half circles: parameter 0 to π and π to 2π, from the point at angle 0.</summary>
+        Friend Overrides Function Segs() As List(Of Seg)
+            Dim a = Center + Vector3d.XAxis * Radius, b = Center - Vector3d.XAxis * Radius
+            Return New List(Of Seg) From {New Seg(a, b, 1, 0, Math.PI), New Seg(b, a, 1, Math.PI, 2 * Math.PI)}
+        End Function
+        Friend Overrides Function Piece(a As Double, b As Double) As Curve
+            Dim r As New Arc(Center, Radius, a, b)
+            r.pLayer = pLayer : r.pColor = pColor : r.pLinetype = pLinetype : r.LineWeight = LineWeight
+            Return r
+        End Function
+        Public Overrides Property StartPoint As Point3d
+            Get
+                Return Segs()(0).A
+            End Get
+            Set(value As Point3d)
+                Throw New Exception(ErrorStatus.NotApplicable)
+            End Set
+        End Property
+        Public Overrides Property EndPoint As Point3d
+            Get
+                Return StartPoint
+            End Get
+            Set(value As Point3d)
+                Throw New Exception(ErrorStatus.NotApplicable)
+            End Set
+        End Property
         Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
             Return {New Point3d(Center.X - Radius, Center.Y - Radius, Center.Z), New Point3d(Center.X + Radius, Center.Y + Radius, Center.Z)}
         End Function
@@ -369,6 +419,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Structure
         Friend Vertices As New List(Of Vertex)
         Private pClosed As Boolean
+        Public Sub New()
+        End Sub
+        Public Sub New(vertices As Integer)
+        End Sub
         <Dwg> Public Property Elevation As Double
         <Dwg> Public Overrides Property Closed As Boolean
             Get
@@ -412,6 +466,28 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
         Public Function GetBulgeAt(index As Integer) As Double
             Return Vertices(index).Bulge
+        End Function
+        Public Function GetStartWidthAt(index As Integer) As Double
+            Return Vertices(index).StartWidth
+        End Function
+        Public Function GetEndWidthAt(index As Integer) As Double
+            Return Vertices(index).EndWidth
+        End Function
+        Friend Overrides Function Segs() As List(Of Seg)
+            Dim n = Vertices.Count
+            Return Enumerable.Range(0, If(pClosed, n, n - 1)).Select(Function(i) New Seg(GetPoint3dAt(i), GetPoint3dAt((i + 1) Mod n), Vertices(i).Bulge, i, i + 1)).ToList()
+        End Function
+        Friend Overrides Function Piece(a As Double, b As Double) As Curve
+            Dim r = DirectCast(Clone(), Polyline), s = Segs(), p = a
+            r.Vertices.Clear() : r.pClosed = False
+            While p < b - 0.000000001
+                Dim i = CInt(Math.Floor(p + 0.000000001)), sg = s(i Mod s.Count), nxt = Math.Min(i + 1, b)
+                r.Vertices.Add(New Vertex With {.P = New Point2d(sg.PointAt(p - i).X, sg.PointAt(p - i).Y), .Bulge = Math.Tan(sg.Theta * (nxt - p) / 4), .StartWidth = Vertices(i Mod s.Count).StartWidth, .EndWidth = Vertices(i Mod s.Count).EndWidth})
+                p = nxt
+            End While
+            Dim e = GetPointAtParameter(If(b > EndParam + 0.000000001, b - EndParam, b))
+            r.Vertices.Add(New Vertex With {.P = New Point2d(e.X, e.Y)})
+            Return r
         End Function
         Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
             Return Enumerable.Range(0, Vertices.Count).Select(Function(i) GetPoint3dAt(i))
@@ -474,6 +550,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
         Friend Overrides Function ExtentPoints() As IEnumerable(Of Point3d)
             Return Points
+        End Function
+        Friend Overrides Function Segs() As List(Of Seg)
+            Dim n = Points.Count
+            Return Enumerable.Range(0, If(pClosed, n, n - 1)).Select(Function(i) New Seg(Points(i), Points((i + 1) Mod n), 0, i, i + 1)).ToList()
+        End Function
+        Friend Overrides Function Piece(a As Double, b As Double) As Curve
+            Throw New Exception(ErrorStatus.NotApplicable)
         End Function
         Public Overrides Sub TransformBy(m As Matrix3d)
             MyBase.TransformBy(m)
