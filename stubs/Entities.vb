@@ -952,6 +952,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             MyBase.TransformBy(m)
             BlockTransform = m * BlockTransform
             For Each a In Attributes
+                a.Obj.WriteEnabled = True
                 DirectCast(a.Obj, Entity).TransformBy(m)
             Next
             For Each a In NewAttributes : a.TransformBy(m) : Next
