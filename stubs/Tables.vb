@@ -19,7 +19,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend NextHandle As Long = 1
         Private pTm As TransactionManager
         Private pBlockTable, pLayerTable, pTextStyleTable, pDimStyleTable, pLinetypeTable, pRegAppTable As ObjectId
-        Private pClayer, pTextstyle, pDimstyle, pCeltype As ObjectId
+        Private pClayer, pTextstyle, pDimstyle, pCeltype, pMLeaderStyleDict, pMLStyleDict, pMLeaderstyle As ObjectId
         Friend FilePath As String = ""
         Friend Version As DwgVersion = DwgVersion.Current
 
@@ -51,6 +51,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             pTextstyle = AddObject(New TextStyleTableRecord With {.Name = "Standard", .FileName = "txt"}, pTextStyleTable.Obj)
             pDimstyle = AddObject(New DimStyleTableRecord With {.Name = "Standard"}, pDimStyleTable.Obj)
             AddObject(New RegAppTableRecord With {.Name = "ACAD"}, pRegAppTable.Obj)
+            pMLeaderStyleDict = AddObject(New DBDictionary, Nothing)
+            pMLStyleDict = AddObject(New DBDictionary, Nothing)
+            pMLeaderstyle = DirectCast(pMLeaderStyleDict.Obj, DBDictionary).SetAt("Standard", New MLeaderStyle With {.Name = "Standard"})
             AddObject(New BlockTableRecord With {.Name = BlockTableRecord.ModelSpace}, pBlockTable.Obj)
             AddObject(New BlockTableRecord With {.Name = BlockTableRecord.PaperSpace}, pBlockTable.Obj)
             AddDefaultLayouts()
@@ -152,6 +155,28 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
         <Dwg> Public Property Cecolor As Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
+        <Dwg> Public Property Celweight As LineWeight = LineWeight.ByLayer
+        ''' <summary>The current MLeader style, a style of the MLeader style dictionary.</summary>
+        <Dwg> Public Property MLeaderstyle As ObjectId
+            Get
+                Return pMLeaderstyle
+            End Get
+            Set(value As ObjectId)
+                If Not TypeOf value.Obj Is MLeaderStyle Then Throw New Exception(ErrorStatus.InvalidInput)
+                pMLeaderstyle = value
+            End Set
+        End Property
+        Public ReadOnly Property MLeaderStyleDictionaryId As ObjectId
+            Get
+                Return pMLeaderStyleDict
+            End Get
+        End Property
+        ''' <summary>The dictionary of the MLINE styles (not the MLeader styles).</summary>
+        Public ReadOnly Property MLStyleDictionaryId As ObjectId
+            Get
+                Return pMLStyleDict
+            End Get
+        End Property
         ''' <summary>The current dimension settings, copied from a style by SetDimstyleData.</summary>
         <Dwg> Public Property Dimtxt As Double = 2.5
         <Dwg> Public Property Dimasz As Double = 2.5
@@ -342,6 +367,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         <Dwg> Public Property Dimscale As Double = 1
         <Dwg> Public Property Dimdec As Integer = 2
         <Dwg(Table:="TextStyleTableId")> Public Property Dimtxsty As ObjectId
+    End Class
+
+    ''' <summary>An MLeader style; its name is its key in the MLeader style dictionary.</summary>
+    Public Class MLeaderStyle
+        Inherits DBObject
+        <Dwg> Public Property Name As String = ""
     End Class
 
 End Namespace
