@@ -476,6 +476,8 @@ Public Class AcScriptObjects_BreakCrossingLines
                                                             ' list, so it is never tested again.
                                                             ObjInner.Erase()
                                                             ColObjects.Remove(ObjInner)
+                                                            ' Also when the gap took the whole curve: the scan restarts without it.
+                                                            isBroken = True
                                                         Else
                                                             'Obj needs to be broken
                                                             Dim ColCurves As DBObjectCollection = breakObjectAtPoint(Obj, IPt, Me.BreakDistance)
@@ -493,6 +495,7 @@ Public Class AcScriptObjects_BreakCrossingLines
                                                             Next CrvNNew
                                                             Obj.Erase()
                                                             ColObjects.Remove(Obj)
+                                                            isBroken = True
                                                         End If
                                                         isInner = True
                                                     End If
@@ -587,11 +590,17 @@ Public Class AcScriptObjects_BreakCrossingLines
             ptCollection.Add(pEndNew)
             '
             Dim tmpColCrv As DBObjectCollection = DbCurve.GetSplitCurves(ptCollection)
+            ' A closed curve gives two pieces: the gap, then the rest running round its start.
+            If DbCurve.Closed Then
+                newCreatedCurves.Add(tmpColCrv(1))
+                tmpColCrv(0).Dispose()
+            Else
             newCreatedCurves.Add(tmpColCrv(0))
             ' The middle piece is the gap. It is never added to the database, so it is disposed
             ' here.
             tmpColCrv(1).Dispose()
             newCreatedCurves.Add(tmpColCrv(2))
+            End If
         ElseIf (dStartNew > 0.0) Then
             '
             'New "start-new" point but no "end-new" point

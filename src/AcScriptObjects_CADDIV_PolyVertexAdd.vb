@@ -234,7 +234,9 @@ Public Class AcScriptObjects_CADDIV_PolyVertexAdd
                 ' between vertices 2 and 3. Int floors, so a pick exactly on vertex 2 (2.0) also
                 ' gives 3.
                 Dim gripIndex As Integer = CInt(Int(paramStartGrip + 1))
-                Dim BogenAkt = PL.GetEndWidthAt(gripIndex)
+                ' The end width of the segment that is split (gripIndex - 1; gripIndex itself is past the
+                ' last vertex on the closing segment of a closed polyline).
+                Dim BogenAkt = PL.GetEndWidthAt(gripIndex - 1)
 
                 ' Z is dropped; polyline vertices are 2D.
                 Dim PntP2d As New Point2d(PLvor.X, PLvor.Y)

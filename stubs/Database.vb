@@ -223,7 +223,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
         Public Overridable Sub [Erase](erasing As Boolean)
             CheckWrite()
-            If erasing AndAlso Not ErasedFlag Then CheckCanErase()
+            If erasing AndAlso ErasedFlag Then Throw New Exception(ErrorStatus.WasErased)
+            If erasing Then CheckCanErase()
             ErasedFlag = erasing
         End Sub
         ''' <summary>Throws when AutoCAD would refuse to erase the object.</summary>
