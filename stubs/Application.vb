@@ -293,6 +293,11 @@ Namespace Autodesk.AutoCAD.EditorInput
             RaiseEvent EnteringQuiescentState(Me, EventArgs.Empty)
         End Sub
         Public Property CurrentUserCoordinateSystem As Matrix3d = Matrix3d.Identity
+        ''' <summary>The view shown; nothing is drawn, so it is only kept.</summary>
+        Private pView As ViewTableRecord
+        Public Sub SetCurrentView(view As ViewTableRecord)
+            pView = view
+        End Sub
     End Class
 
 End Namespace

@@ -312,6 +312,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits SymbolTableRecord
     End Class
 
+    ''' <summary>A view: its centre and size in display coordinates (Editor.SetCurrentView).</summary>
+    Public Class ViewTableRecord
+        Inherits SymbolTableRecord
+        Public Property CenterPoint As Point2d
+        Public Property Height As Double
+        Public Property Width As Double
+    End Class
+
     Public Class LinetypeTableRecord
         Inherits SymbolTableRecord
         <Dwg> Public Property AsciiDescription As String = ""

@@ -92,4 +92,12 @@ Public Class GeometryJobsTests
         Assert.Equal("0,0;10,0;10,10;0,10;-2,5", Vertices(d.Entities().OfType(Of Polyline).Single()))
     End Sub
 
+    <Fact> Public Sub BoundaryByBlock_IsRefusedByTheLicenceCheck()
+        Dim d As New Drawing("BlockTableRecord Name=ROOM" & Lf & "BlockTableRecord Name=*Model_Space" & Lf & "BlockReference Handle=101 BlockTableRecord=ROOM Position=5,5,0")
+        Dim out = d.Run("_BoundaryByBlock")
+        Assert.Contains("Module not activated (CBox_Advanced/TORTERIOCBox).", out)
+        Assert.Contains("Result: False", out)
+        Assert.True(d.Entities().Single().Visible)
+    End Sub
+
 End Class
