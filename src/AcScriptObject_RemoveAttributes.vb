@@ -129,7 +129,7 @@ Public Class AcScriptObjects_txt2Att
                             If Not sRes Is Nothing AndAlso sRes.Status = EdInput.PromptStatus.OK AndAlso sRes.ObjectId.IsValid AndAlso sRes.ObjectId.ObjectClass.DxfName = "ATTRIB" Then
                                 Dim attRef As BaseObjs.AttributeReference = Trans.GetObject(sRes.ObjectId, BaseObjs.OpenMode.ForWrite)
                                 Dim _attVal As String = ""
-                                If TypeOf selEnt Is BaseObjs.DBText Then
+                                If TypeOf selEnt Is BaseObjs.DBText AndAlso Not TypeOf selEnt Is BaseObjs.AttributeDefinition Then
                                     _attVal = CType(selEnt, BaseObjs.DBText).TextString
                                 ElseIf TypeOf selEnt Is BaseObjs.MText Then
                                     _attVal = CType(selEnt, BaseObjs.MText).Text
@@ -149,7 +149,7 @@ Public Class AcScriptObjects_txt2Att
                                 Dim tarEnt As BaseObjs.Entity = Trans.GetObject(sRes.ObjectId, BaseObjs.OpenMode.ForWrite)
                                 If TypeOf tarEnt Is BaseObjs.BlockReference Then
                                     Dim _attVal As String = ""
-                                    If TypeOf selEnt Is BaseObjs.DBText Then
+                                    If TypeOf selEnt Is BaseObjs.DBText AndAlso Not TypeOf selEnt Is BaseObjs.AttributeDefinition Then
                                         _attVal = CType(selEnt, BaseObjs.DBText).TextString
                                     ElseIf TypeOf selEnt Is BaseObjs.MText Then
                                         _attVal = CType(selEnt, BaseObjs.MText).Text

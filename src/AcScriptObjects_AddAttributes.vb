@@ -437,7 +437,8 @@ Public Class AcScriptObjects_AddAttributes
         Try
             Dim coll As DBObjectCollection = Nothing
             coll = TORTERIOAcadConn.TORTERIOAcTools.BlockRefExplode(ta, acaddoc.Database, blk)
-            Dim geoext As New Autodesk.AutoCAD.DatabaseServices.Extents3d
+            ' Empty extents (minimum above maximum), so only the pieces span them.
+            Dim geoext As New Autodesk.AutoCAD.DatabaseServices.Extents3d(New Point3d(Double.MaxValue, Double.MaxValue, Double.MaxValue), New Point3d(Double.MinValue, Double.MinValue, Double.MinValue))
             For Each ntyobj As Autodesk.AutoCAD.DatabaseServices.Entity In coll
                 ' Text and attribute references are left out of the extents, so the centre
                 ' follows the drawn geometry only and not any labels.

@@ -299,7 +299,8 @@ Public Class AcScriptObjects_AttributeFillWithValue
                                                     ' and ">>" pair is left.
                                                     For ii1 As Integer = 0 To 99
                                                         Dim Pos1 As Integer = tmpNewVal.IndexOf("<<")
-                                                        Dim Pos2 As Integer = tmpNewVal.IndexOf(">>")
+                                                        ' Only a ">>" after the "<<" closes the token.
+                                                        Dim Pos2 As Integer = tmpNewVal.IndexOf(">>", Math.Max(Pos1, 0))
                                                         If Pos1 >= 0 AndAlso Pos2 >= 0 Then
                                                             ' When literal text precedes "<<", it is copied out
                                                             ' and tmpNewVal is cut to start at "<<". Pos1 and

@@ -215,11 +215,11 @@ Public Class AcScriptObjects_RenameAttributesFromPrompt
                                             ' actually changes.
                                             If attDEF.IsWriteEnabled = False Then attDEF.UpgradeOpen()
                                             attDEF.Tag = strNewAttTag
-                                            ' The key is the position among renamed definitions
-                                            ' (0, 1, 2, ...). Definitions whose prompt gives an
-                                            ' empty tag are not added, so they take no position.
-                                            dictAttTagsOld.Add(dictAttTagsOld.Count, strNewAttTag)
                                         End If
+                                        ' The key is the position among the '*' definitions that
+                                        ' insertions carry (0, 1, 2, ...; constant ones have no
+                                        ' attribute there); "" where the prompt gives no tag.
+                                        If Not attDEF.Constant Then dictAttTagsOld.Add(dictAttTagsOld.Count, strNewAttTag)
 
                                     End If
                                 End If
@@ -256,8 +256,8 @@ Public Class AcScriptObjects_RenameAttributesFromPrompt
                                         ' attributes follow the order of the definition's
                                         ' attributes. If a reference has more '*' tags than the
                                         ' list holds, the lookup throws and the whole transaction
-                                        ' is discarded.
-                                        attREF.Tag = dictAttTagsOld(idxArr)
+                                        ' is discarded. A definition without a new tag leaves '*'.
+                                        If dictAttTagsOld(idxArr) <> "" Then attREF.Tag = dictAttTagsOld(idxArr)
                                         idxArr += 1
                                     End If
                                 End If
