@@ -39,6 +39,17 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return objs
         End Function
 
+        ''' <summary>The objects of the ids, opened in the transaction; empty for Nothing.</summary>
+        Public Shared Function DBObjectIDCollection_to_DBObjectCollection(ByVal ids As ObjectIdCollection, ByVal tr As Transaction, Optional ByVal mode As OpenMode = OpenMode.ForRead) As DBObjectCollection
+            Dim objs As New DBObjectCollection
+            If ids IsNot Nothing Then
+                For Each id As ObjectId In ids
+                    objs.Add(tr.GetObject(id, mode))
+                Next
+            End If
+            Return objs
+        End Function
+
     End Class
 
 End Namespace
