@@ -44,6 +44,11 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return tr.GetObject(bt(BlockTableRecord.ModelSpace), mode)
         End Function
 
+        ''' <summary>The id of the drawing's model space (read in the drawing's top transaction).</summary>
+        Public Shared Function getModelSpaceID(ByVal db As Database) As ObjectId
+            Return CType(db.BlockTableId.GetObject(OpenMode.ForRead), BlockTable)(BlockTableRecord.ModelSpace)
+        End Function
+
     End Class
 
 End Namespace
