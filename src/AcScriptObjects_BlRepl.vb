@@ -306,10 +306,6 @@ Public Class AcScriptObjects_BlRepl
                             Dim blobj As Autodesk.AutoCAD.DatabaseServices.DBObject
 
                             For Each blobj In dbObjColl
-                                ' iCount is raised for every candidate before the
-                                ' MustHaveAttribute check, so blocks skipped at 286 are still
-                                ' included in the reported number.
-                                iCount += 1
                                 ' This is an implicit cast from DBObject. A selected object that
                                 ' is not a BlockReference throws, and the Catch then rolls back
                                 ' the whole run.
@@ -326,6 +322,7 @@ Public Class AcScriptObjects_BlRepl
                                     End If
                                 End If
                                 If bExec = True Then
+                                    iCount += 1
                                     ' The new reference starts at the old position, layer and
                                     ' rotation with unit scale. Layer, normal, position and scale
                                     ' are then set in that order. The normal matters because

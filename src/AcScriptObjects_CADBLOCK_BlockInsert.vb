@@ -411,12 +411,6 @@ Public Class AcScriptObjects_CADBLOCK_BlockInsert
                                     Next
                                 End If
 
-                                'Rotation auf den Rest schlagen
-                                If Me.pRotationAddValue <> 0.0 Then
-                                    blockRef.UpgradeOpen()
-                                    TORTERIOAcTools.BlockRefRotation(trans, blockRef, blockRef.Rotation + Me.pRotationAddValue / 180 * Math.PI)
-                                End If
-
                             End If
                         End If
 

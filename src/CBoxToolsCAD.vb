@@ -189,7 +189,7 @@ Public Module CBoxToolsCAD
     ''' (SearchBlockFolder) the block folder (BlockFolder, "" = My.Settings.BlockFolder) has that
     ''' drawing; ";" when the name already gives its file ("name=file"); "" when none has it.
     ''' </summary>
-    Public Function findBlockByName(ByVal BlockName As String, ByVal SearchTemplate As Boolean, ByVal SearchBlockFolder As Boolean, ByVal BlockFolder As String) As String
+    Public Function findBlockByName(ByVal BlockName As String, Optional ByVal SearchTemplate As Boolean = True, Optional ByVal SearchBlockFolder As Boolean = True, Optional ByVal BlockFolder As String = "") As String
         If BlockName.Contains("=") Then Return ";"
         Dim doc = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument
         For Each file As String In {"", If(SearchTemplate, My.Settings.TemplateDWG, "")}

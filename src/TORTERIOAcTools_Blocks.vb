@@ -217,10 +217,11 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             End Function
 
             Protected Overrides Function WorldDraw(ByVal draw As WorldDraw) As Boolean
-                Dim t As Matrix3d = Transform
+                draw.Geometry.PushModelTransform(Transform)
                 For Each ent As Entity In pEntities
-                    draw.Geometry.Draw(ent.GetTransformedCopy(t))
+                    draw.Geometry.Draw(ent)
                 Next
+                draw.Geometry.PopModelTransform()
                 Return True
             End Function
         End Class

@@ -151,6 +151,12 @@ Namespace Autodesk.AutoCAD.GraphicsInterface
         Public Function Draw(drawable As DatabaseServices.Entity) As Boolean
             Return True
         End Function
+        Public Function PushModelTransform(m As Geometry.Matrix3d) As Boolean
+            Return True
+        End Function
+        Public Function PopModelTransform() As Boolean
+            Return True
+        End Function
     End Class
 
 End Namespace

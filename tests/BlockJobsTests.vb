@@ -71,4 +71,32 @@ Public Class BlockJobsTests
         Assert.Contains("Result: False", out)
     End Sub
 
+    <Fact> Public Sub BlRepl_ReplacesEachDoorWithTheTemplatesDoor2_CarryingNrToNo_CountingOnlyTheReplaced()
+        ' A second DOOR (103) has no NR, so MustHaveAttribute=NR leaves it; DOOR2 is only in the template.
+        Dim d As New Drawing(Doors.Replace("Layer=DOORS", "Layer=DOORS Rotation=0.5 ScaleFactors=2,2,2") & Lf & "BlockReference Handle=103 BlockTableRecord=DOOR Position=20,0,0",
+                             String.Join(Lf, "BlockTableRecord Name=DOOR2", "AttributeDefinition Tag=NO Position=1,0,0"))
+        Assert.Contains("DOOR - blocks replaced: 1", d.Run("BlRepl OldBlockName=DOOR OldLayerName=* NewBlockName=DOOR2 Attributes=NR|NO MustHaveAttribute=NR"))
+        Dim r = d.Entities().OfType(Of BlockReference).Single(Function(x) x.Name = "DOOR2")
+        Assert.Equal({"DOORS", "10", "0.5", "2"}, {r.Layer, r.Position.X.ToString(), r.Rotation.ToString(), r.ScaleFactors.X.ToString()})
+        Assert.Equal("12", d.Open(Of AttributeReference)(r.AttributeCollection(0)).TextString)
+        Assert.Equal({"DOOR", "DOOR2"}, d.Entities().OfType(Of BlockReference).Select(Function(x) x.Name))
+        Assert.Contains("No (valid) filter", d.Run("BlRepl OldLayerName=* NewBlockName=DOOR2"))
+    End Sub
+
+    <Fact> Public Sub BlockInsert_PlacesTheBlockWhereTheJigIsAnswered_RotationAddedOnce_TextIntoNr()
+        Dim d As New Drawing(Doors & Lf & "DBText Handle=104 TextString=T7")
+        d.Run("CADBLOCK_BlockInsert BlockName=DOOR BlockInsertionTypeNew=True DestBlkLayer=NEWL RotationAddValue=10 AttValuesClear=True AttReq=False AttFromTextList=NR", "20,5" & Lf & "90" & Lf & "2" & Lf & "104" & Lf)
+        Dim r = d.Entities().OfType(Of BlockReference).Last()
+        Assert.Equal({"NEWL", "20", "5"}, {r.Layer, r.Position.X.ToString(), r.Position.Y.ToString()})
+        Assert.Equal(100 * Math.PI / 180, r.Rotation, 9)
+        Assert.Equal(2.0, r.ScaleFactors.Z)
+        Dim nr = d.Open(Of AttributeReference)(r.AttributeCollection(0))
+        Assert.Equal("T7", nr.TextString)
+        Assert.True(nr.Position.IsEqualTo(New Point3d(20 - 2 * Math.Cos(10 * Math.PI / 180), 5 - 2 * Math.Sin(10 * Math.PI / 180), 0)))
+        Assert.Equal("0", Autodesk.AutoCAD.ApplicationServices.Application.GetSystemVariable("ATTREQ").ToString())
+        d.Run("CADBLOCK_BlockInsert BlockName=DOOR BlockInsertionTypeNew=True", "cancel" & Lf)
+        Assert.Single(d.Entities().OfType(Of BlockReference))
+        Assert.Contains("(command ""_INSERT""  ""DOOR""  ""_SCALE"" 2 )", d.Run("CADBLOCK_BlockInsert BlockName=DOOR Scale=2 ScaleRequest=False"))
+    End Sub
+
 End Class
