@@ -595,13 +595,12 @@ Public Class AcScriptObjects_VELDALIX_LockerExpl
                         ' 1.5708 gives 3.1416.
                         Dim dDrehwinkel As Double = BlockRefGetDynamicPropValue(oEnt, "Locker drehen")
 
-                        ' If this lookup returns Nothing, reading TextString below throws and the
-                        ' whole run is rolled back.
+                        ' A missing tag, as an empty one, gives no block for that side.
                         Dim oAttRefArbPlNrL As AttributeReference = BlockRefGetAttRef(ts, oEnt.AttributeCollection, "A-FACHNR", OpenMode.ForRead)
 
                         ' An empty compartment number means that side gets no block, so a locker
                         ' can yield zero, one or two new blocks.
-                        If Not CType(oAttRefArbPlNrL, DBText).TextString = String.Empty Then
+                        If oAttRefArbPlNrL IsNot Nothing AndAlso Not CType(oAttRefArbPlNrL, DBText).TextString = String.Empty Then
 
                             Dim oIDDummy As ObjectId
                             ' The new block is placed at the attribute's AlignmentPoint. This
@@ -624,7 +623,7 @@ Public Class AcScriptObjects_VELDALIX_LockerExpl
 
                         Dim oAttRefArbPlNrR As AttributeReference = BlockRefGetAttRef(ts, oEnt.AttributeCollection, "B-FACHNR", OpenMode.ForRead)
 
-                        If Not CType(oAttRefArbPlNrR, DBText).TextString = String.Empty Then
+                        If oAttRefArbPlNrR IsNot Nothing AndAlso Not CType(oAttRefArbPlNrR, DBText).TextString = String.Empty Then
                             Dim oIDDummy As ObjectId
                             oIDDummy = insertBlockRef("LOCKER_B", btrModelSpace, CType(oAttRefArbPlNrR, DBText).AlignmentPoint, oEnt.Rotation + dDrehwinkel, New Scale3d(1, 1, 1), oLayer, True, False, AcadDoc.Database, ts)
                             Dim oBrefDummy As BlockReference = ts.GetObject(oIDDummy, OpenMode.ForWrite)

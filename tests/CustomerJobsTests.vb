@@ -97,4 +97,65 @@ Public Class CustomerJobsTests
         Assert.Equal(2, d.Entities("RAUM").OfType(Of BlockReference).Count)
     End Sub
 
+    <Fact> Public Sub VELDALIX_Tools_InsertsTheWorkplaceBlockAtEachCircleTurnedAsTheText()
+        Dim d As New Drawing(String.Join(Lf,
+            "LayerTableRecord Name=AP",
+            "BlockTableRecord Name=Arbeitsplatz1", "Circle Center=5,0,0 Radius=1", "DBText TextString=A12 Rotation=0.5", "AttributeDefinition Tag=ARBPLNR Position=0,3,0",
+            "BlockTableRecord Name=Arbeitsplatz2", "Circle Center=0,5,0 Radius=1", "DBText TextString=B7", "AttributeDefinition Tag=arbplnr Position=0,3,0",
+            "BlockTableRecord Name=IA_MO_ARBPL", "AttributeDefinition Tag=Nummer", "AttributeDefinition Tag=ARBPLNR", "AttributeDefinition Tag=RAUM",
+            "BlockTableRecord Name=*Model_Space",
+            "BlockReference Handle=100 BlockTableRecord=Arbeitsplatz1 Position=100,100,0 Rotation=1.5707963267948966 Layer=AP",
+            "AttributeReference Tag=ARBPLNR TextString=A12", "AttributeReference Tag=RAUM TextString=R1",
+            "BlockReference Handle=103 BlockTableRecord=Arbeitsplatz2 Position=200,0,0 Layer=AP",
+            "AttributeReference Tag=arbplnr TextString=B7",
+            "BlockReference Handle=105 BlockTableRecord=Arbeitsplatz2 Position=300,0,0"))
+        Assert.Contains("Result: True", d.Run("VELDALIX_Tools"))
+        Dim inserted = d.Entities().OfType(Of BlockReference).Where(Function(r) r.Name = "IA_MO_ARBPL").OrderBy(Function(r) r.Position.X).ToList()
+        Assert.Equal(2, inserted.Count)
+        Assert.All(inserted, Sub(r) Assert.Equal("ARMOAP---B-------4--", r.Layer))
+        AssertAt(New Point3d(100, 105, 0), inserted(0).Position)
+        Assert.Equal(0.5 + Math.PI / 2, inserted(0).Rotation, 9)
+        Assert.Equal("A12|A12|R1", String.Join("|", {"Nummer", "ARBPLNR", "RAUM"}.Select(Function(t) Atts(d, inserted(0))(t))))
+        AssertAt(New Point3d(200, 5, 0), inserted(1).Position)
+        Assert.Equal(0.0, inserted(1).Rotation, 9)
+        Assert.Equal("B7|B7|", String.Join("|", {"Nummer", "ARBPLNR", "RAUM"}.Select(Function(t) Atts(d, inserted(1))(t))))
+    End Sub
+
+    <Fact> Public Sub VELDALIX_Moebel_Rep_ErasesTheFurnitureBlocksWithAtMostFourAttributes()
+        Dim d As New Drawing(String.Join(Lf,
+            "LayerTableRecord Name=EINRICHTUNG", "BlockTableRecord Name=TISCH", "BlockTableRecord Name=*Model_Space",
+            "BlockReference Handle=100 BlockTableRecord=TISCH Layer=EINRICHTUNG",
+            String.Join(Lf, Enumerable.Range(1, 3).Select(Function(i) "AttributeReference Tag=A" & i)),
+            "BlockReference Handle=110 BlockTableRecord=TISCH Layer=EINRICHTUNG",
+            String.Join(Lf, Enumerable.Range(1, 6).Select(Function(i) "AttributeReference Tag=A" & i)),
+            "BlockReference Handle=120 BlockTableRecord=TISCH"))
+        Assert.Contains("Result: True", d.Run("VELDALIX_Moebel_Rep"))
+        Assert.Equal({&H110L, &H120L}, d.Entities().Select(Function(e) e.Handle.Value).ToArray())
+    End Sub
+
+    ' Locker 100 (A side filled, B side empty), turned 0.5 plus the dynamic 90°; locker 110 has no B-FACHNR tag.
+    Private Shared ReadOnly Lockers As String = String.Join(Lf,
+        "LayerTableRecord Name=Locker", "BlockTableRecord Name=LOCKER Dynamic=True", "Line StartPoint=0,0,0 EndPoint=4,0,0",
+        "BlockTableRecord Name=LOCKER_A", "AttributeDefinition Tag=FACHNR", "AttributeDefinition Tag=MC", "AttributeDefinition Tag=SC", "AttributeDefinition Tag=AVASYS_ID",
+        "BlockTableRecord Name=LOCKER_B", "AttributeDefinition Tag=FACHNR",
+        "BlockTableRecord Name=*Model_Space",
+        "BlockReference Handle=100 BlockTableRecord=LOCKER Position=50,50,0 Rotation=0.5 Layer=Locker DynamicProperties=""Locker drehen=1.5707963267948966""",
+        "AttributeReference Tag=A-FACHNR TextString=A07 Justify=MiddleCenter AlignmentPoint=52,51,0", "AttributeReference Tag=B-FACHNR",
+        "AttributeReference Tag=AVASYS_MC TextString=12", "AttributeReference Tag=AVASYS_SC TextString=3",
+        "BlockReference Handle=110 BlockTableRecord=LOCKER Position=80,50,0 Layer=Locker DynamicProperties=""Locker drehen=0""",
+        "AttributeReference Tag=A-FACHNR TextString=A08 Justify=MiddleCenter AlignmentPoint=82,51,0",
+        "AttributeReference Tag=AVASYS_MC TextString=12", "AttributeReference Tag=AVASYS_SC TextString=4")
+
+    <Fact> Public Sub VELDALIX_LockerExpl_AddsABlockForEachFilledCompartment()
+        Dim d As New Drawing(Lockers)
+        Assert.Contains("Result: True", d.Run("VELDALIX_LockerExpl"))
+        Dim added = d.Entities().OfType(Of BlockReference).Where(Function(r) r.Name.StartsWith("LOCKER_")).OrderBy(Function(r) r.Position.X).ToList()
+        Assert.Equal({"LOCKER_A", "LOCKER_A"}, added.Select(Function(r) r.Name).ToArray())
+        Assert.All(added, Sub(r) Assert.Equal("Locker_Exp", r.Layer))
+        AssertAt(New Point3d(52, 51, 0), added(0).Position)
+        Assert.Equal(0.5 + Math.PI / 2, added(0).Rotation, 9)
+        Assert.Equal("A07|12|3|12/3/A07", String.Join("|", {"FACHNR", "MC", "SC", "AVASYS_ID"}.Select(Function(t) Atts(d, added(0))(t))))
+        Assert.Equal("12/4/A08", Atts(d, added(1))("AVASYS_ID"))
+    End Sub
+
 End Class
