@@ -155,6 +155,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Partial Public MustInherit Class DBObject
+        Inherits RXObject
         Implements IDisposable
         Friend Db As Database
         Friend HandleValue As Long
@@ -232,7 +233,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
 
         ''' <summary>A copy that is not in any database; lists are copied, references shared.</summary>
-        Public Overridable Function Clone() As Object
+        Public Overrides Function Clone() As Object
             Dim c = DirectCast(MemberwiseClone(), DBObject)
             StateCopy.Restore(c, StateCopy.Capture(Me))
             c.Db = Nothing : c.HandleValue = 0 : c.OwnerObj = Nothing : c.ErasedFlag = False : c.WriteEnabled = False : c.ExtDict = ObjectId.Null

@@ -93,6 +93,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
         <Dwg> Public Property LineWeight As LineWeight = LineWeight.ByLayer
         <Dwg> Public Property Visible As Boolean = True
+        Public Property Transparency As Transparency
 
         Public ReadOnly Property BlockId As ObjectId
             Get
@@ -603,6 +604,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits Entity
         Private pTextStyle As ObjectId
         <Dwg> Public Property TextString As String = ""
+        <Dwg> Public Property Thickness As Double
+        <Dwg> Public Property Oblique As Double
+        <Dwg> Public Property IsMirroredInX As Boolean
+        <Dwg> Public Property IsMirroredInY As Boolean
         <Dwg> Public Property Position As Point3d
         <Dwg> Public Property AlignmentPoint As Point3d
         <Dwg> Public Property Height As Double = 2.5
@@ -742,6 +747,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Class AttributeReference
         Inherits DBText
+        ''' <summary>The stand-in's attributes are single-line texts: no multiline attribute.</summary>
+        Public ReadOnly Property IsMTextAttribute As Boolean = False
+        Public ReadOnly Property MTextAttribute As MText = Nothing
         <Dwg> Public Property Tag As String = ""
         <Dwg> Public Property Invisible As Boolean
         <Dwg> Public Property LockPositionInBlock As Boolean

@@ -83,11 +83,21 @@ Namespace Autodesk.AutoCAD.Runtime
         Public Shared Function GetClass(t As Type) As RXClass
             Return RXClass.GetClass(t)
         End Function
+        Public Overridable Function Clone() As Object
+            Return MemberwiseClone()
+        End Function
     End Class
 
 End Namespace
 
 Namespace Autodesk.AutoCAD.Colors
+
+    Public Structure Transparency
+        Public ReadOnly Alpha As Byte
+        Public Sub New(alpha As Byte)
+            Me.Alpha = alpha
+        End Sub
+    End Structure
 
     Public Enum ColorMethod
         ByBlock = 193

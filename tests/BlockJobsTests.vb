@@ -99,4 +99,16 @@ Public Class BlockJobsTests
         Assert.Contains("(command ""_INSERT""  ""DOOR""  ""_SCALE"" 2 )", d.Run("CADBLOCK_BlockInsert BlockName=DOOR Scale=2 ScaleRequest=False"))
     End Sub
 
+    <Fact> Public Sub BlockExplodeLayer_PutsThePiecesInWorldCoordinatesOnTheReferencesLayer_NrAsText()
+        Dim d As New Drawing(Doors)
+        Assert.Contains("Blocks exploded: 1", d.Run("BlockExplodeLayer OldBlockName=DOOR OldLayerName=* SetLayerFromBlk=True ConvAttToText=True"))
+        Dim ents = d.Entities()
+        Assert.Empty(ents.OfType(Of BlockReference))
+        Dim l = ents.OfType(Of Line).Single(Function(x) x.Layer = "DOORS")
+        Assert.Equal({10.0, 11.0}, {l.StartPoint.X, l.EndPoint.X})
+        Dim t = ents.OfType(Of DBText).Single()
+        Assert.Equal({"12", "DOORS"}, {t.TextString, t.Layer})
+        Assert.True(t.Position.IsEqualTo(New Point3d(10, 1, 0)))
+    End Sub
+
 End Class
