@@ -15,14 +15,6 @@ Public Class AttributeJobsIITests
         "BlockReference Handle=102 BlockTableRecord=DOOR Position=5,5,0", "AttributeReference Handle=115 Tag=NR TextString=3 Position=5,6,0",
         "BlockReference Handle=103 BlockTableRecord=DOOR Position=20,5,0", "AttributeReference Handle=116 Tag=NR Position=20,6,0")
 
-    Private Shared Function Obj(Of T As DBObject)(d As Drawing, handle As Long) As T
-        Return d.Open(Of T)(d.Saved.GetObjectId(False, New Handle(handle), 0))
-    End Function
-
-    Private Shared Function Texts(d As Drawing, ParamArray handleValues As Long()) As String()
-        Return handleValues.Select(Function(h) Obj(Of AttributeReference)(d, h).TextString).ToArray()
-    End Function
-
     Private Shared Function Refs(d As Drawing) As Long()
         Return d.Entities().OfType(Of BlockReference).Select(Function(r) r.Handle.Value).ToArray()
     End Function

@@ -19,14 +19,6 @@ Public Class AttributeJobsITests
         "BlockReference Handle=103 BlockTableRecord=WIN Position=40,10,0",
         "DBText Handle=200 TextString=""Room 12""", "MText Handle=201 Contents=Memo", "AttributeDefinition Handle=202 Tag=SRC TextString=default")
 
-    Private Shared Function Obj(Of T As DBObject)(d As Drawing, handle As Long) As T
-        Return d.Open(Of T)(d.Saved.GetObjectId(False, New Handle(handle), 0))
-    End Function
-
-    Private Shared Function Texts(d As Drawing, ParamArray handleValues As Long()) As String()
-        Return handleValues.Select(Function(h) Obj(Of AttributeReference)(d, h).TextString).ToArray()
-    End Function
-
     Private Shared Function Tags(d As Drawing, handle As Long) As String()
         Return Obj(Of BlockReference)(d, handle).AttributeCollection.Cast(Of ObjectId).Select(Function(i) d.Open(Of AttributeReference)(i).Tag).ToArray()
     End Function

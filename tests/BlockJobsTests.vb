@@ -10,10 +10,6 @@ Public Class BlockJobsTests
         "BlockReference Handle=100 BlockTableRecord=DOOR Position=10,0,0 Layer=DOORS", "AttributeReference Tag=NR TextString=12 Position=10,1,0",
         "Line Handle=102 StartPoint=0,0,0 EndPoint=5,5,0")
 
-    Private Shared Function Obj(Of T As DBObject)(d As Drawing, handle As Long) As T
-        Return d.Open(Of T)(d.Saved.GetObjectId(False, New Handle(handle), 0))
-    End Function
-
     <Fact> Public Sub Blockstretch_ScalesEachAxisByTheRatioOfTheDistancesFromTheInsertionPoint()
         Dim d As New Drawing(Doors)
         Assert.Contains("Result: True", d.Run("CADBLOCK_Blockstretch", "100" & Lf & "11,0" & Lf & "12,2" & Lf & "cancel" & Lf))

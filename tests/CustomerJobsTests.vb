@@ -4,10 +4,6 @@ Public Class CustomerJobsTests
 
     Private Shared ReadOnly Lf As String = vbLf
 
-    Private Shared Function Obj(Of T As DBObject)(d As Drawing, handle As Long) As T
-        Return d.Open(Of T)(d.Saved.GetObjectId(False, New Handle(handle), 0))
-    End Function
-
     ''' <summary>The text of each attribute of the reference, by tag.</summary>
     Private Shared Function Atts(d As Drawing, ref As BlockReference) As Dictionary(Of String, String)
         Return ref.AttributeCollection.Cast(Of ObjectId).Select(Function(i) d.Open(Of AttributeReference)(i)).ToDictionary(Function(a) a.Tag, Function(a) a.TextString)
@@ -35,10 +31,6 @@ Public Class CustomerJobsTests
             "AttributeReference Handle=10C Tag=TUER_ID TextString=8", "AttributeReference Handle=10D Tag=ZUS_1",
             "AttributeReference Handle=10E Tag=RA_RAUM_ID TextString="" """, "AttributeReference Handle=10F Tag=RA_RAUM_ID_MANUELL TextString=M-9",
             extra)
-    End Function
-
-    Private Shared Function Texts(d As Drawing, ParamArray objectHandles As Long()) As String()
-        Return objectHandles.Select(Function(h) Obj(Of AttributeReference)(d, h).TextString).ToArray()
     End Function
 
     <Fact> Public Sub DRALAZO_Tools_RewritesTheRoomIdsAndPrefixesTheDoorIds()

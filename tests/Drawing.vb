@@ -56,3 +56,15 @@ Public Class Drawing
         Return btr.Cast(Of ObjectId).Select(Function(i) Open(Of Entity)(i)).ToList()
     End Function
 End Class
+
+''' <summary>Objects of the saved drawing by handle.</summary>
+Public Module SavedObjects
+    Public Function Obj(Of T As DBObject)(d As Drawing, handle As Long) As T
+        Return d.Open(Of T)(d.Saved.GetObjectId(False, New Handle(handle), 0))
+    End Function
+
+    ''' <summary>The values of these attribute references.</summary>
+    Public Function Texts(d As Drawing, ParamArray handleValues As Long()) As String()
+        Return handleValues.Select(Function(h) Obj(Of AttributeReference)(d, h).TextString).ToArray()
+    End Function
+End Module

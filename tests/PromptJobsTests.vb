@@ -15,10 +15,6 @@ Public Class PromptJobsTests
         "AttributeReference Tag=NR Position=200,10,0 Handle=107",
         "Line StartPoint=0,0,0 EndPoint=1,1,0 Handle=108")
 
-    Private Shared Function Obj(Of T As DBObject)(d As Drawing, handle As Long) As T
-        Return d.Open(Of T)(d.Saved.GetObjectId(False, New Handle(handle), 0))
-    End Function
-
     Private Shared Function Hidden(d As Drawing) As Boolean()
         Return {&H103, &H104, &H107}.Select(Function(h) Obj(Of AttributeReference)(d, h).Invisible).ToArray()
     End Function
