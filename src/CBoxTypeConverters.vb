@@ -8,30 +8,30 @@ Partial Public Module CBoxToolsCAD
     ''' <summary>The property grid's converters and editors named in the script objects' attributes.</summary>
     Partial Public Class CBoxTypeConverters
 
-        ''' <summary>Editor of a file name: an open-file dialog for configuration lists (*.cfg, *.txt, *.csv).</summary>
-        Public Class FileSelectTypeEditor_CFG_OPEN
+        ''' <summary>Editor of a file name: an open-file dialog with the Filter of the kind of file.</summary>
+        Public MustInherit Class FileSelectTypeEditor
             Inherits UITypeEditor
+            Protected MustOverride ReadOnly Property Filter As String
             Public Overrides Function GetEditStyle(ByVal context As ITypeDescriptorContext) As UITypeEditorEditStyle
                 Return UITypeEditorEditStyle.Modal
             End Function
             Public Overrides Function EditValue(ByVal context As ITypeDescriptorContext, ByVal provider As IServiceProvider, ByVal value As Object) As Object
-                Using dlg As New OpenFileDialog With {.Filter = "CFG (*.cfg;*.txt;*.csv)|*.cfg;*.txt;*.csv", .FileName = CStr(value)}
+                Using dlg As New OpenFileDialog With {.Filter = Filter, .FileName = CStr(value)}
                     Return If(dlg.ShowDialog() = DialogResult.OK, dlg.FileName, value)
                 End Using
             End Function
         End Class
 
-        ''' <summary>Editor of a file name: an open-file dialog for drawings (*.dwg).</summary>
+        ''' <summary>Configuration lists (*.cfg, *.txt, *.csv).</summary>
+        Public Class FileSelectTypeEditor_CFG_OPEN
+            Inherits FileSelectTypeEditor
+            Protected Overrides ReadOnly Property Filter As String = "CFG (*.cfg;*.txt;*.csv)|*.cfg;*.txt;*.csv"
+        End Class
+
+        ''' <summary>Drawings (*.dwg).</summary>
         Public Class FileSelectTypeEditor_DWG_OPEN
-            Inherits UITypeEditor
-            Public Overrides Function GetEditStyle(ByVal context As ITypeDescriptorContext) As UITypeEditorEditStyle
-                Return UITypeEditorEditStyle.Modal
-            End Function
-            Public Overrides Function EditValue(ByVal context As ITypeDescriptorContext, ByVal provider As IServiceProvider, ByVal value As Object) As Object
-                Using dlg As New OpenFileDialog With {.Filter = "DWG (*.dwg)|*.dwg", .FileName = CStr(value)}
-                    Return If(dlg.ShowDialog() = DialogResult.OK, dlg.FileName, value)
-                End Using
-            End Function
+            Inherits FileSelectTypeEditor
+            Protected Overrides ReadOnly Property Filter As String = "DWG (*.dwg)|*.dwg"
         End Class
 
         ''' <summary>The drawing file versions by the names a user picks ("AutoCAD 2018", ...); the
