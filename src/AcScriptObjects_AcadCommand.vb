@@ -177,7 +177,7 @@ Imports Autodesk.AutoCAD.EditorInput
 
             pEntTextStyleID_saved = AcadDoc.Database.Textstyle
             pEntDimStyleID_saved = AcadDoc.Database.Dimstyle
-            pEntMLeaderStyleID_saved = AcadDoc.Database.MLStyleDictionaryId
+            pEntMLeaderStyleID_saved = AcadDoc.Database.MLeaderstyle
 
 
             Using acDocLock As DocumentLock = AcadDoc.LockDocument()

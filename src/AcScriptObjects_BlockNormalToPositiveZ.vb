@@ -188,7 +188,7 @@ Public Class AcScriptObjects_BlockNormalToPositiveZ
                     If bOK Then
                         If btr_layout.Name.ToUpper Like "*MODEL_SPACE" Then
                             bOK = pScanModelSpace
-                        ElseIf btr_layout.Name.ToUpper Like "*PAPER_SPACE" Then
+                        ElseIf btr_layout.Name.ToUpper Like "*PAPER_SPACE*" Then
                             bOK = pScanLayouts
                         End If
                     End If

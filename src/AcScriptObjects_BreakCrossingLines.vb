@@ -568,6 +568,9 @@ Public Class AcScriptObjects_BreakCrossingLines
         ' 0–9 and 11–30.
         Dim dStartNew As Double = dStartOld - Dist / 2.0
         Dim dEndNew As Double = dStartOld + Dist / 2.0
+        ' On a closed curve a gap across the start wraps round it: its start then lies after its end.
+        If DbCurve.Closed AndAlso dStartNew < 0.0 Then dStartNew += DbCurve.GetDistanceAtParameter(DbCurve.EndParam)
+        If DbCurve.Closed AndAlso dEndNew >= DbCurve.GetDistanceAtParameter(DbCurve.EndParam) Then dEndNew -= DbCurve.GetDistanceAtParameter(DbCurve.EndParam)
 
         Dim pStartNew As Point3d
         ' At exactly 0.0 the point is computed, but below it yields no head piece, because that
@@ -583,17 +586,18 @@ Public Class AcScriptObjects_BreakCrossingLines
         'define points for breaking the object, first the "start-new" point, (the "end-new" is automatically defined)
         Dim ptCollection As New Point3dCollection()
         ' Both cut points lie inside the curve, so GetSplitCurves returns three pieces.
-        If ((dStartNew > 0.0) AndAlso (dEndNew < DbCurve.GetDistanceAtParameter(DbCurve.EndParam))) Then
+        If ((dStartNew > 0.0 OrElse DbCurve.Closed) AndAlso (dEndNew < DbCurve.GetDistanceAtParameter(DbCurve.EndParam))) Then
             '
             'New "start-new" and "end-new" points
             ptCollection.Add(pStartNew)
             ptCollection.Add(pEndNew)
             '
             Dim tmpColCrv As DBObjectCollection = DbCurve.GetSplitCurves(ptCollection)
-            ' A closed curve gives two pieces: the gap, then the rest running round its start.
+            ' A closed curve gives two pieces: the gap, then the rest running round its start; for a
+            ' gap that wraps round the start, the rest first.
             If DbCurve.Closed Then
-                newCreatedCurves.Add(tmpColCrv(1))
-                tmpColCrv(0).Dispose()
+                newCreatedCurves.Add(tmpColCrv(If(dStartNew > dEndNew, 0, 1)))
+                tmpColCrv(If(dStartNew > dEndNew, 1, 0)).Dispose()
             Else
             newCreatedCurves.Add(tmpColCrv(0))
             ' The middle piece is the gap. It is never added to the database, so it is disposed

@@ -377,9 +377,9 @@ Public Class AcScriptObjects_CADBLOCK_BlockInsert
                     Dim scale3dOne As Scale3d = New Scale3d(1.0, 1.0, 1.0)
                     Dim dblRotAdd As Double = Me.pRotationAddValue * Math.PI / 180
                     ' Inserted at the origin on the current layer, which is the target layer
-                    ' set earlier, with RotationAddValue already applied. The jig then moves
-                    ' it to where the user wants it.
-                    Dim blockRefId As ObjectId = TORTERIOAcTools.BlockRefInsert(trans, modelSpace, BlockNameForError, pt3dZero, AcadDoc.Database.Clayer, scale3dOne, dblRotAdd, True, MsgTypes.mtWarning)
+                    ' set earlier, with RotationAddValue already applied, and Rotation and Scale
+                    ' where they are not requested. The jig then moves it to where the user wants it.
+                    Dim blockRefId As ObjectId = TORTERIOAcTools.BlockRefInsert(trans, modelSpace, BlockNameForError, pt3dZero, AcadDoc.Database.Clayer, If(Me.pScaleRequest, scale3dOne, New Scale3d(Me.pScale)), dblRotAdd + If(Me.pRotationRequest, 0.0, Me.pRotation * Math.PI / 180), True, MsgTypes.mtWarning)
 
                     Dim blockRef As BlockReference = trans.GetObject(blockRefId, OpenMode.ForWrite)
 

@@ -129,7 +129,7 @@ Public Class AcScriptObjects_FindBlockDefIrregularBasepoint
                     Dim ssetBlkRef As Autodesk.AutoCAD.EditorInput.SelectionSet = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByBlockNames(AcadDoc.Editor, sAllBlocks)
                     ' The references stay selected after the command so the user can act on them
                     ' directly.
-                    AcadDoc.Editor.SetImpliedSelection(ssetBlkRef.GetObjectIds)
+                    If ssetBlkRef IsNot Nothing Then AcadDoc.Editor.SetImpliedSelection(ssetBlkRef.GetObjectIds)
                 End If
             Else
                 If CBoxBase.LanguageCodeShort().ToUpper().StartsWith("DE") Then

@@ -184,15 +184,17 @@ Public Module CBoxToolsCAD
     End Function
 
     ''' <summary>
-    ''' Where the block BlockName is, as "file;name": ";name" when the active drawing has it,
-    ''' "template;name" when (SearchTemplate) the template drawing has it, "folder\name.dwg;" when
-    ''' (SearchBlockFolder) the block folder (BlockFolder, "" = My.Settings.BlockFolder) has that
+    ''' Where the block BlockName is, as "file;name": "file;" when BlockName is an existing drawing
+    ''' file (*.dwg); ";name" when the active drawing has it, "source;name" when the drawing
+    ''' SourceDwgFile has it, "template;name" when (SearchTemplate) the template drawing has it,
+    ''' "folder\name.dwg;" when (SearchBlockFolder) the block folder (My.Settings.BlockFolder) has that
     ''' drawing; ";" when the name already gives its file ("name=file"); "" when none has it.
     ''' </summary>
-    Public Function findBlockByName(ByVal BlockName As String, Optional ByVal SearchTemplate As Boolean = True, Optional ByVal SearchBlockFolder As Boolean = True, Optional ByVal BlockFolder As String = "") As String
+    Public Function findBlockByName(ByVal BlockName As String, Optional ByVal SearchTemplate As Boolean = True, Optional ByVal SearchBlockFolder As Boolean = True, Optional ByVal SourceDwgFile As String = "") As String
         If BlockName.Contains("=") Then Return ";"
+        If BlockName.EndsWith(".dwg", StringComparison.OrdinalIgnoreCase) AndAlso IO.File.Exists(BlockName) Then Return IO.Path.GetFullPath(BlockName) & ";"
         Dim doc = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument
-        For Each file As String In {"", If(SearchTemplate, My.Settings.TemplateDWG, "")}
+        For Each file As String In {"", SourceDwgFile, If(SearchTemplate, My.Settings.TemplateDWG, "")}.Distinct
             Dim db As Database = If(file = "", doc?.Database, Nothing)
             If db Is Nothing AndAlso file <> "" AndAlso IO.File.Exists(file) Then
                 db = New Database(False, True)
@@ -204,7 +206,7 @@ Public Module CBoxToolsCAD
                 If bt.Has(BlockName) Then Return file & ";" & CType(tr.GetObject(bt(BlockName), OpenMode.ForRead), BlockTableRecord).Name
             End Using
         Next
-        Dim folder As String = If(BlockFolder <> "", BlockFolder, My.Settings.BlockFolder)
+        Dim folder As String = My.Settings.BlockFolder
         If SearchBlockFolder AndAlso folder <> "" AndAlso IO.File.Exists(IO.Path.Combine(folder, BlockName & ".dwg")) Then
             Return IO.Path.GetFullPath(IO.Path.Combine(folder, BlockName & ".dwg")) & ";"
         End If

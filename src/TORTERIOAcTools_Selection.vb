@@ -16,10 +16,10 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
         End Function
 
         ''' <summary>The block references whose block name matches BlockNames and whose layer matches
-        ''' LayerFilter (wild-cards, ',' lists), or with ManualSelection of those the user selects; Nothing
+        ''' LayerFilter (wild-cards, ',' or ';' lists), or with ManualSelection of those the user selects; Nothing
         ''' when none match.</summary>
         Public Shared Function getSelectionSet_ByBlockNames(ByVal ed As Editor, ByVal BlockNames As String, Optional ByVal LayerFilter As String = "*", Optional ByVal ModelSpaceOnly As Boolean = False, Optional ByVal ManualSelection As Boolean = False, Optional ByVal SelectMessage As String = "") As SelectionSet
-            Return SelectFiltered(ed, ModelSpaceOnly, ManualSelection, SelectMessage, New TypedValue(0, "INSERT"), New TypedValue(2, BlockNames), New TypedValue(8, LayerFilter))
+            Return SelectFiltered(ed, ModelSpaceOnly, ManualSelection, SelectMessage, New TypedValue(0, "INSERT"), New TypedValue(2, BlockNames.Replace(";", ",")), New TypedValue(8, LayerFilter.Replace(";", ",")))
         End Function
 
         ''' <summary>The entities whose DXF name matches ObjectType and whose layer matches LayerFilter

@@ -19,7 +19,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend NextHandle As Long = 1
         Private pTm As TransactionManager
         Private pBlockTable, pLayerTable, pTextStyleTable, pDimStyleTable, pLinetypeTable, pRegAppTable As ObjectId
-        Private pClayer, pTextstyle, pDimstyle, pCeltype, pMLeaderStyleDict, pMLStyleDict, pMLeaderstyle As ObjectId
+        Private pClayer, pTextstyle, pDimstyle, pCeltype, pMLeaderStyleDict, pMLeaderstyle As ObjectId
         Friend FilePath As String = ""
         Friend Version As DwgVersion = DwgVersion.Current
 
@@ -52,7 +52,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             pDimstyle = AddObject(New DimStyleTableRecord With {.Name = "Standard"}, pDimStyleTable.Obj)
             AddObject(New RegAppTableRecord With {.Name = "ACAD"}, pRegAppTable.Obj)
             pMLeaderStyleDict = AddObject(New DBDictionary, Nothing)
-            pMLStyleDict = AddObject(New DBDictionary, Nothing)
             pMLeaderstyle = DirectCast(pMLeaderStyleDict.Obj, DBDictionary).SetAt("Standard", New MLeaderStyle With {.Name = "Standard"})
             AddObject(New BlockTableRecord With {.Name = BlockTableRecord.ModelSpace}, pBlockTable.Obj)
             AddObject(New BlockTableRecord With {.Name = BlockTableRecord.PaperSpace}, pBlockTable.Obj)
@@ -169,12 +168,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property MLeaderStyleDictionaryId As ObjectId
             Get
                 Return pMLeaderStyleDict
-            End Get
-        End Property
-        ''' <summary>The dictionary of the MLINE styles (not the MLeader styles).</summary>
-        Public ReadOnly Property MLStyleDictionaryId As ObjectId
-            Get
-                Return pMLStyleDict
             End Get
         End Property
         ''' <summary>The current dimension settings, copied from a style by SetDimstyleData.</summary>

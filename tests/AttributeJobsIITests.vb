@@ -110,4 +110,11 @@ Public Class AttributeJobsIITests
         Assert.Equal({&H100L, &H103L}, Refs(d))
     End Sub
 
+    <Fact> Public Sub BlockNameAndLayerLists_TakeSemicolonsAsSeparators()
+        Dim d As New Drawing(Doors)
+        Assert.Contains("Blocks erased: 2", d.Run("DelDoubleBlks BlockName=WIN;DOOR LayerName=X;0"))
+        d.Run("AttributeMoveValue BlkNameFilter=WIN;DOOR AttTagSource=A AttTagDestination=B")
+        Assert.Equal({"", "alpha"}, Texts(d, &H111, &H112))
+    End Sub
+
 End Class

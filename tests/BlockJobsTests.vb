@@ -43,6 +43,15 @@ Public Class BlockJobsTests
         Assert.Equal(0.5, Obj(Of BlockReference)(d, &H103).Rotation)
     End Sub
 
+    <Fact> Public Sub BlockNormalToPositiveZ_KeepsTheReferencesOfEveryLayoutUnlessScanLayouts()
+        Dim d As New Drawing(String.Join(Lf, "BlockTableRecord Name=DOOR", "Line EndPoint=1,0,0", "BlockTableRecord Name=*Paper_Space0",
+                                         "Layout LayoutName=Sheet2 BlockTableRecord=*Paper_Space0", "BlockReference Handle=100 BlockTableRecord=DOOR Normal=0,0,-1"))
+        d.Run("BlockNormalToPositiveZ")
+        Assert.Equal(-1.0, Obj(Of BlockReference)(d, &H100).Normal.Z, 9)
+        d.Run("BlockNormalToPositiveZ ScanLayouts=True")
+        Assert.Equal(1.0, Obj(Of BlockReference)(d, &H100).Normal.Z, 9)
+    End Sub
+
     <Fact> Public Sub DOORReplace_PutsTheNewDoorInTurnedAndFlippedWithSizesAndNumber_OnTheOldLayerWhenNoneIsNamed()
         ' T_OLD at 10,0 (100, NR A1) and mirrored at 20,0 turned 0.5 (102, NR A2); T_NEW starts at width 800.
         Dim d As New Drawing(String.Join(Lf, "LayerTableRecord Name=OLDL", "BlockTableRecord Name=T_OLD Dynamic=True", "AttributeDefinition Tag=NR",
@@ -93,6 +102,25 @@ Public Class BlockJobsTests
         d.Run("CADBLOCK_BlockInsert BlockName=DOOR BlockInsertionTypeNew=True", "cancel" & Lf)
         Assert.Single(d.Entities().OfType(Of BlockReference))
         Assert.Contains("(command ""_INSERT""  ""DOOR""  ""_SCALE"" 2 )", d.Run("CADBLOCK_BlockInsert BlockName=DOOR Scale=2 ScaleRequest=False"))
+    End Sub
+
+    <Fact> Public Sub BlockInsert_Jig_TheRotationAndScaleNotRequestedAreTheGivenOnes()
+        Dim d As New Drawing(Doors)
+        d.Run("CADBLOCK_BlockInsert BlockName=DOOR BlockInsertionTypeNew=True RotationRequest=False Rotation=45 RotationAddValue=10 ScaleRequest=False Scale=3", "20,5" & Lf)
+        Dim r = d.Entities().OfType(Of BlockReference).Last()
+        Assert.Equal(55 * Math.PI / 180, r.Rotation, 9)
+        Assert.Equal(3.0, r.ScaleFactors.X)
+    End Sub
+
+    <Fact> Public Sub BlockInsert_ADrawingFile_OrABlockOfTheSourceDrawing()
+        Dim d As New Drawing(Doors)
+        File.WriteAllText(d.FilePath("DOOR4.dwg"), "Line EndPoint=4,0,0")
+        File.WriteAllText(d.FilePath("lib.dwg"), "BlockTableRecord Name=DOOR5" & Lf & "Circle Radius=2")
+        d.Run("CADBLOCK_BlockInsert BlockInsertionTypeNew=True BlockName=" & d.FilePath("DOOR4.dwg"), "1,1" & Lf & Lf & Lf)
+        Assert.Equal(New Point3d(4, 0, 0), DirectCast(d.Entities("DOOR4").Single(), Line).EndPoint)
+        Assert.Equal(New Point3d(1, 1, 0), d.Entities().OfType(Of BlockReference).Last().Position)
+        d.Run("CADBLOCK_BlockInsert BlockInsertionTypeNew=True BlockName=DOOR5 BlockSourceDwgFile=" & d.FilePath("lib.dwg"), "1,1" & Lf & Lf & Lf)
+        Assert.Equal("DOOR5", d.Entities().OfType(Of BlockReference).Last().Name)
     End Sub
 
     <Fact> Public Sub BlockExplodeLayer_PutsThePiecesInWorldCoordinatesOnTheReferencesLayer_NrAsText()

@@ -53,6 +53,14 @@ Public Class CommandLineJobsTests
         Assert.Single(d.Entities("DOOR"))
     End Sub
 
+    <Fact> Public Sub AcadCommand_ABrokenTemplate_EndsInTheErrorMessageWithTheSettingsRestored()
+        Dim d As New Drawing(DrawingText, "not a drawing")
+        Dim out = d.Run("AcadCommand CommandStr=_INSERT;DOOR;0,0;; LayerName=WALL EntColor=1")
+        Assert.Contains("Error occured during 'executeFunction'", out)
+        Assert.Contains("Result: False", out)
+        Assert.Equal({"AB-WALL", "ByLayer"}, {Name(d, d.Saved.Clayer), d.Saved.Cecolor.ToString()})
+    End Sub
+
     <Fact> Public Sub AcadCommandExtended_LayerNameFromTheCurrentLayerByRegex_BadRegexGivesUnderscores()
         Dim d As New Drawing(DrawingText)
         d.Run("AcadCommandExtended CommandStr=_LINE;0,0;1,1;; CommandRestoreProperties=False LayerName=<^(..)>_NEW")

@@ -53,6 +53,13 @@ Public Class DrawingJobsTests
         Assert.DoesNotContain("NEAR", out)
     End Sub
 
+    <Fact> Public Sub FindBlockDefIrregularBasepoint_AFarBlockWithoutReferences_IsListedWithNothingSelected()
+        Dim out = New Drawing("BlockTableRecord Name=FAR" & Lf & "Line StartPoint=100,100,0 EndPoint=110,110,0").Run("FindBlockDefIrregularBasepoint")
+        Assert.Contains("FAR", out)
+        Assert.DoesNotContain("Selected:", out)
+        Assert.Contains("Result: True", out)
+    End Sub
+
     <Fact> Public Sub BlockDefCopy_CopiesWithoutTheDeletedAttributesPlusTheTemplates_OrStopsOnAMissingBlock()
         Dim d As New Drawing(String.Join(Lf, "BlockTableRecord Name=DOOR", "Line EndPoint=10,0,0", "AttributeDefinition Tag=NR", "AttributeDefinition Tag=TYPE"))
         File.WriteAllText(d.FilePath("atts.dwg"), String.Join(Lf, "LayerTableRecord Name=ATT", "AttributeDefinition Tag=ROOM Layer=ATT", "AttributeDefinition Tag=TYPE TextString=other", "Line EndPoint=1,0,0"))

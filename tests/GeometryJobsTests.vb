@@ -43,6 +43,17 @@ Public Class GeometryJobsTests
         Assert.DoesNotContain("DUCT:4.5,-3-5.5,-3", Lines(d))
     End Sub
 
+    <Fact> Public Sub BreakCrossingLines_AGapAcrossTheStartOfAClosedPolylineWrapsRoundIt()
+        ' Crossings 0.5 after and 0.5 before the start vertex.
+        For Each x In {"4.5", "5.5"}
+            Dim d As New Drawing(String.Join(Lf, "LayerTableRecord Name=WALL", "LayerTableRecord Name=DUCT", "Line StartPoint=5,-10,0 EndPoint=5,10,0 Layer=WALL",
+                                             "Polyline VertexList=" & x & ",-2;8,-2;8,2;2,2;2,-2 Closed=True Layer=DUCT"))
+            Assert.Contains("Result: True", d.Run("BreakCrossingLines " & Hierarchy & " BreakDistance=2"))
+            Dim pieces = d.Entities().OfType(Of Polyline).Select(Function(p) String.Join(";", Enumerable.Range(0, p.NumberOfVertices).Select(Function(i) Math.Round(p.GetPoint2dAt(i).X, 6) & "," & Math.Round(p.GetPoint2dAt(i).Y, 6))))
+            Assert.Equal({"4,2;2,2;2,-2;4,-2", "6,-2;8,-2;8,2;6,2"}, pieces.OrderBy(Function(s) s, StringComparer.Ordinal))
+        Next
+    End Sub
+
     ' An outer square on OUT with an island of area 6 and one of area 1 on IN.
     Private Shared ReadOnly Islands As String = String.Join(Lf, "LayerTableRecord Name=OUT", "LayerTableRecord Name=IN",
         "Polyline Handle=100 VertexList=0,0;20,0;20,20;0,20 Closed=True Layer=OUT",
