@@ -146,26 +146,30 @@ Imports Autodesk.AutoCAD.ApplicationServices.Core.Application
                     Dim strNewFNam As String = System.IO.Path.Combine(pExportFolder, btr.Name & ".dwg")
 
                     ' True builds the default tables, so model space exists to receive the clones.
-                    Dim blDwg_new As New Autodesk.AutoCAD.DatabaseServices.Database(True, False)
+                    Using blDwg_new As New Autodesk.AutoCAD.DatabaseServices.Database(True, False)
 
-                    Using Trans_InNewFile As Autodesk.AutoCAD.DatabaseServices.Transaction = blDwg_new.TransactionManager.StartTransaction()
+                        Using Trans_InNewFile As Autodesk.AutoCAD.DatabaseServices.Transaction = blDwg_new.TransactionManager.StartTransaction()
 
-                        Dim objIDc_ToCopy As New ObjectIdCollection
-                        For Each ent_id In btr
-                            objIDc_ToCopy.Add(ent_id)
-                        Next
+                            Dim objIDc_ToCopy As New ObjectIdCollection
+                            For Each ent_id In btr
+                                objIDc_ToCopy.Add(ent_id)
+                            Next
 
-                        Dim mapping As New Autodesk.AutoCAD.DatabaseServices.IdMapping
-                        ' Wblock cloning also brings the layers, linetypes and nested block
-                        ' definitions the entities refer to. MangleName gives clashing records a
-                        ' new name instead of merging them.
-                        blDwg_new.WblockCloneObjects(objIDc_ToCopy, TORTERIOAcadConn.TORTERIOAcTools.getModelSpaceID(blDwg_new), mapping, Autodesk.AutoCAD.DatabaseServices.DuplicateRecordCloning.MangleName, False)
+                            Dim mapping As New Autodesk.AutoCAD.DatabaseServices.IdMapping
+                            ' Wblock cloning also brings the layers, linetypes and nested block
+                            ' definitions the entities refer to. MangleName gives clashing records a
+                            ' new name instead of merging them.
+                            blDwg_new.WblockCloneObjects(objIDc_ToCopy, TORTERIOAcadConn.TORTERIOAcTools.getModelSpaceID(blDwg_new), mapping, Autodesk.AutoCAD.DatabaseServices.DuplicateRecordCloning.MangleName, False)
+                            ' Without the commit, leaving the Using aborts the transaction and the
+                            ' clones are rolled back.
+                            Trans_InNewFile.Commit()
 
+                        End Using
+
+                        ' DwgVersion.Newest writes the newest format the running host supports. Each
+                        ' block is saved as soon as it is copied.
+                        blDwg_new.SaveAs(strNewFNam, DwgVersion.Newest)
                     End Using
-
-                    ' DwgVersion.Newest writes the newest format the running host supports. Each
-                    ' block is saved as soon as it is copied.
-                    blDwg_new.SaveAs(strNewFNam, DwgVersion.Newest)
 
                 Next
 
@@ -201,11 +205,10 @@ Imports Autodesk.AutoCAD.ApplicationServices.Core.Application
     Private pExportFolder As String = ""
     <Browsable(True),
     DisplayName("ExportFolder"),
-    Description("Name of the block to insert, if it's a dwg-file then full path (incl. folder & extension)" & vbCrLf &
-                "Blockname des einzufügenden Blocks, wenn eine DWG-Datei einzufügen ist, " &
-                "dann bitte vollständingen Dateinamen angeben (incl. Verzeichnis & Extension)."),
+    Description("Folder the block definitions are written to, one <blockname>.dwg each" & vbCrLf &
+                "Verzeichnis, in das jede Blockdefinition als <Blockname>.dwg geschrieben wird."),
     Category("Function-Details"),
-    System.ComponentModel.Editor(GetType(CBoxToolsCAD.CBoxTypeConverters.FileSelectTypeEditor_DWG_OPEN), GetType(System.Drawing.Design.UITypeEditor))>
+    System.ComponentModel.Editor("System.Windows.Forms.Design.FolderNameEditor, System.Design, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a", GetType(System.Drawing.Design.UITypeEditor))>
     Public Property ExportFolder() As String
         Get
             Return pExportFolder

@@ -254,6 +254,7 @@ Public Class AcScriptObjects_CADBLOCK_BlockInsert
                         Else
                             MessageAdd2("Layer could not be created, current layer will be used instead, function cancelled.", Nothing, MsgTypes.mtWarning, False, Nothing)
                         End If
+                        FunctionSuccessful = False
                     End If
                 End If
 
@@ -492,6 +493,7 @@ Public Class AcScriptObjects_CADBLOCK_BlockInsert
 
                 Catch ex As Exception
                     MessageAdd2("Error occured during 'executeFunction' / Fehler bei der Durchführung von 'executeFunction'", ex, MsgTypes.mtWarning, False, Nothing)
+                    FunctionSuccessful = False
                 Finally
                     If trans IsNot Nothing Then trans.Dispose() : trans = Nothing
                     If acadDocLock IsNot Nothing Then acadDocLock.Dispose() : acadDocLock = Nothing
@@ -499,7 +501,8 @@ Public Class AcScriptObjects_CADBLOCK_BlockInsert
             End If
         End If
 
-        If FunctionSuccessful = False Then resetSettings()
+        ' The new path has no handler, so the layer, ATTREQ and ATTDIA go back here after it too.
+        If FunctionSuccessful = False OrElse Me.pBlockInsertionTypeNEW = True Then resetSettings()
         Return FunctionSuccessful
 
     End Function

@@ -104,8 +104,9 @@ Public Class AcScriptObjects_FindBlockDefIrregularBasepoint
                         ' extents.
                         If EntId.ObjectClass.DxfName = "ATTDEF" Then Continue For
                         Dim EntAct As Autodesk.AutoCAD.DatabaseServices.Entity = TrAct.GetObject(EntId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
-                        ' If GeometricExtents throws for any entity, the whole search stops in the
-                        ' Catch below.
+                        ' An entity without extents (GeometricExtents would throw), such as an
+                        ' empty text, adds nothing.
+                        If EntAct.Bounds.HasValue = False Then Continue For
                         If bFirstExtents Then BlkExt = EntAct.GeometricExtents : bFirstExtents = False Else BlkExt.AddExtents(EntAct.GeometricExtents)
                     Next
                     ' A definition is listed when 0 lies outside the collected X range or the Y

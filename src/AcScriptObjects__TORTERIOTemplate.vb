@@ -185,6 +185,7 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools_Ext
                 End If
 
                 MsgBox("Es ist ein Fehler aufgetreten." & vbCrLf & ex.ToString)
+                mRetBoolean = False
             End Try
 
         Else 'dll is not activated

@@ -228,6 +228,8 @@ Public Class AcScriptObjects_VELDALIX_Tools
                             ' up in "Nummer", even if the source block carries a "Nummer" tag of
                             ' its own.
                             BlockRefSetAttValue(ts, oBRefArbPL.AttributeCollection, "Nummer", BlockRefGetAttValue(ts, oEnt.AttributeCollection, "arbplnr"), False, False)
+                            ' The new block replaces the original reference.
+                            oEnt.Erase()
 
                         End If
                     Next

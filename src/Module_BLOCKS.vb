@@ -136,6 +136,7 @@ Public Class AcScriptObjects_BlockDefCopy
 
             Dim TrAct As Transaction = Nothing
             Dim TrAct_Source As Transaction = Nothing
+            Dim db_musterdatei As Database = Nothing
 
             Dim lck As DocumentLock = Nothing
             Try
@@ -192,7 +193,7 @@ Public Class AcScriptObjects_BlockDefCopy
                             End If
                         Next
                         'ein paar Attribute hinzufügen
-                        Dim db_musterdatei = New Database(False, True)
+                        db_musterdatei = New Database(False, True)
                         db_musterdatei.ReadDwgFile(pNewAttMusterFile, FileOpenMode.OpenForReadAndAllShare, False, "")
                         ' The copied block is committed here, before WblockCloneObjects writes
                         ' into it. From here on TrAct is Nothing, so the commit further down only
@@ -225,11 +226,18 @@ Public Class AcScriptObjects_BlockDefCopy
                                 End If
                             End If
                         Next
+                    Else
+                        If LanguageCodeShort.ToUpper.StartsWith("DE") = True Then
+                            TORTERIOAcConn.AcSendMessage("Block " & pNewBlockName & " existiert bereits in der aktuellen DWG-Datei.", True, False, True)
+                        Else
+                            TORTERIOAcConn.AcSendMessage("Block " & pNewBlockName & " already exists in current drawing.", True, False, True)
+                        End If
                     End If
                     ' Reached with an open transaction only when the copy branch above was
-                    ' skipped, for example because the new name already exists.
+                    ' skipped because the new name already exists; nothing was copied then, so
+                    ' the run reports failure.
                     If Not TrAct Is Nothing AndAlso TrAct.IsDisposed = False Then TrAct.Commit()
-                    RetBool = True
+                    RetBool = TrAct Is Nothing
 
                 Else
                     If LanguageCodeShort.ToUpper.StartsWith("DE") = True Then
@@ -246,11 +254,13 @@ Public Class AcScriptObjects_BlockDefCopy
                 Else
                     TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error copying block-definition", ex)
                 End If
+                RetBool = False
             Finally
                 ' Disposes whatever is still open after an early exception. A transaction disposed
                 ' without Commit discards its changes.
                 If Not TrAct Is Nothing AndAlso TrAct.IsDisposed = False Then TrAct.Dispose()
                 If Not TrAct_Source Is Nothing AndAlso TrAct_Source.IsDisposed = False Then TrAct_Source.Dispose()
+                If Not db_musterdatei Is Nothing Then db_musterdatei.Dispose()
                 ' The lock is released last, after both transactions.
                 If Not lck Is Nothing Then lck.Dispose()
             End Try

@@ -133,6 +133,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return Extents3d.Of3d(ExtentPoints())
             End Get
         End Property
+        ''' <summary>The extents; Nothing where the entity has none (GeometricExtents throws there).</summary>
+        Public ReadOnly Property Bounds As Extents3d?
+            Get
+                If Not ExtentPoints().Any() Then Return Nothing
+                Return GeometricExtents
+            End Get
+        End Property
         ''' <summary>Applies a transformation to the entity's geometry.</summary>
         Public Overridable Sub TransformBy(m As Matrix3d)
             CheckWrite()

@@ -98,7 +98,7 @@ Public Class BlockJobsTests
         Dim nr = d.Open(Of AttributeReference)(r.AttributeCollection(0))
         Assert.Equal("T7", nr.TextString)
         Assert.True(nr.Position.IsEqualTo(New Point3d(20 - 2 * Math.Cos(10 * Math.PI / 180), 5 - 2 * Math.Sin(10 * Math.PI / 180), 0)))
-        Assert.Equal("0", Autodesk.AutoCAD.ApplicationServices.Application.GetSystemVariable("ATTREQ").ToString())
+        Assert.Equal("1", Autodesk.AutoCAD.ApplicationServices.Application.GetSystemVariable("ATTREQ").ToString()) ' back as it was
         d.Run("CADBLOCK_BlockInsert BlockName=DOOR BlockInsertionTypeNew=True", "cancel" & Lf)
         Assert.Single(d.Entities().OfType(Of BlockReference))
         Assert.Contains("(command ""_INSERT""  ""DOOR""  ""_SCALE"" 2 )", d.Run("CADBLOCK_BlockInsert BlockName=DOOR Scale=2 ScaleRequest=False"))
@@ -121,6 +121,12 @@ Public Class BlockJobsTests
         Assert.Equal(New Point3d(1, 1, 0), d.Entities().OfType(Of BlockReference).Last().Position)
         d.Run("CADBLOCK_BlockInsert BlockInsertionTypeNew=True BlockName=DOOR5 BlockSourceDwgFile=" & d.FilePath("lib.dwg"), "1,1" & Lf & Lf & Lf)
         Assert.Equal("DOOR5", d.Entities().OfType(Of BlockReference).Last().Name)
+    End Sub
+
+    <Fact> Public Sub BlockInsert_Jig_OnALockedLayer_FailsAndTheCurrentLayerGoesBack()
+        Dim d As New Drawing("LayerTableRecord Name=LOCKED IsLocked=True" & Lf & Doors)
+        Assert.Contains("Result: False", d.Run("CADBLOCK_BlockInsert BlockName=DOOR BlockInsertionTypeNew=True DestBlkLayer=LOCKED", "20,5" & Lf & Lf & Lf))
+        Assert.Equal("0", d.Open(Of LayerTableRecord)(d.Saved.Clayer).Name)
     End Sub
 
     <Fact> Public Sub BlockExplodeLayer_PutsThePiecesInWorldCoordinatesOnTheReferencesLayer_NrAsText()

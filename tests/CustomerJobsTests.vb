@@ -111,6 +111,8 @@ Public Class CustomerJobsTests
         AssertAt(New Point3d(200, 5, 0), inserted(1).Position)
         Assert.Equal(0.0, inserted(1).Rotation, 9)
         Assert.Equal("B7|B7|", String.Join("|", {"Nummer", "ARBPLNR", "RAUM"}.Select(Function(t) Atts(d, inserted(1))(t))))
+        ' The workplace blocks on AP are replaced; 105 (on layer 0) stays.
+        Assert.Equal({&H105L}, d.Entities().OfType(Of BlockReference).Where(Function(r) r.Name <> "IA_MO_ARBPL").Select(Function(r) r.Handle.Value))
     End Sub
 
     <Fact> Public Sub VELDALIX_Moebel_Rep_ErasesTheFurnitureBlocksWithAtMostFourAttributes()

@@ -70,6 +70,8 @@ Public Class DrawingJobsTests
         Dim out = d.Run("BlockDefCopy OldBlockName=GATE NewBlockName=GATE2 NewAttMusterFile=" & d.FilePath("atts.dwg"))
         Assert.Contains("Block GATE does not exist in current drawing.", out)
         Assert.Contains("Result: False", out)
+        File.WriteAllText(d.FilePath("bad.dwg"), "not a drawing")
+        Assert.Contains("Result: False", d.Run("BlockDefCopy OldBlockName=DOOR NewBlockName=DOOR2 NewAttMusterFile=" & d.FilePath("bad.dwg")))
     End Sub
 
     <Fact> Public Sub LicensedJobs_AreRefused()
