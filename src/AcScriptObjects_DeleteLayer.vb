@@ -118,9 +118,9 @@ Public Class AcScriptObjects_DeleteLayer
         Dim fOK As Boolean = True
         ' Comma or semicolon lists are wrapped so that matches are on whole names only, e.g. "A,B"
         ' becomes ";A;B;" and ";A;" then does not match layer "AB".
-        pLayerName = ";" & pLayerName.Replace(",", ";") & ";"
-        If Not pLayerName.StartsWith(";") Then pLayerName = ";" & pLayerName
-        If Not pLayerName.EndsWith(";") Then pLayerName = pLayerName & ";"
+        Dim sLayerNames As String = ";" & pLayerName.Replace(",", ";") & ";"
+        If Not sLayerNames.StartsWith(";") Then sLayerNames = ";" & sLayerNames
+        If Not sLayerNames.EndsWith(";") Then sLayerNames = sLayerNames & ";"
 
         Dim ta As Transaction = Nothing
         Dim dl As DocumentLock = Nothing
@@ -128,7 +128,7 @@ Public Class AcScriptObjects_DeleteLayer
             ta = AcadDoc.TransactionManager.StartTransaction
             dl = AcadDoc.LockDocument
             'include all ents in Layer
-            Dim ss As SelectionSet = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet(AcadDoc.Editor, pLayerName.Replace(";", ","), False, False, "")
+            Dim ss As SelectionSet = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet(AcadDoc.Editor, sLayerNames.Replace(";", ","), False, False, "")
             If Not ss Is Nothing AndAlso ss.GetObjectIds().Length > 0 Then
                 Dim doccol As DBObjectCollection = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.SelectionSet_to_DBObjectCollection(ss, ta, OpenMode.ForWrite)
                 For Each adbent As Entity In doccol
@@ -140,12 +140,13 @@ Public Class AcScriptObjects_DeleteLayer
             Dim bt As BlockTable = CType(ta.GetObject(AcadDoc.Database.BlockTableId, OpenMode.ForWrite), BlockTable)
             For Each bid As ObjectId In bt
                 Dim btr As BlockTableRecord = CType(ta.GetObject(bid, OpenMode.ForWrite), BlockTableRecord)
-                CleanLayersByBTR(AcadDoc, ta, btr, pLayerName)
+                CleanLayersByBTR(AcadDoc, ta, btr, sLayerNames)
             Next
             'Check Attributes of Blockreferences
             ss = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByBlockNames(AcadDoc.Editor, "*", "*", False, False, "")
             If Not ss Is Nothing AndAlso ss.GetObjectIds().Length > 0 Then
-                Dim doccol As DBObjectCollection = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.SelectionSet_to_DBObjectCollection(ss, ta, OpenMode.ForWrite)
+                ' Read only: each attribute is opened below, so a block on a locked layer does not abort the run.
+                Dim doccol As DBObjectCollection = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.SelectionSet_to_DBObjectCollection(ss, ta, OpenMode.ForRead)
                 For Each brefdb As BlockReference In doccol
                     ' Attribute references belong to the block reference, not to a block table
                     ' record, so the scan above never reaches them.
@@ -155,7 +156,7 @@ Public Class AcScriptObjects_DeleteLayer
                         ' openErased False.
                         If brefatt.IsErased Then Continue For
                         Dim attrefdb As AttributeReference = CType(ta.GetObject(brefatt, OpenMode.ForWrite, False, True), AttributeReference)
-                        If Layername.ToLower.Contains(";" & attrefdb.Layer.ToLower & ";") Then
+                        If sLayerNames.ToLower.Contains(";" & attrefdb.Layer.ToLower & ";") Then
                             attrefdb.Erase()
                         End If
                     Next
@@ -169,7 +170,7 @@ Public Class AcScriptObjects_DeleteLayer
                     If orgid.IsValid AndAlso Not orgid.IsErased Then
                         Dim alt As LayerTableRecord = CType(ta.GetObject(orgid, OpenMode.ForWrite), LayerTableRecord)
                         If Not alt Is Nothing Then
-                            If pLayerName.ToLower.Contains(";" & alt.Name.ToLower & ";") Then
+                            If sLayerNames.ToLower.Contains(";" & alt.Name.ToLower & ";") Then
                                 ' A layer whose erase throws is only skipped; the remaining layers
                                 ' and all object erasures still commit.
                                 Try

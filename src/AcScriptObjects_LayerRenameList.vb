@@ -262,7 +262,11 @@ Public Class AcScriptObjects_LayerRenameList
                                 End If
                             End If
                         Else
-                            TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Zeile ungültig/ignoriert: " & iLineCount.ToString, True, False, True)
+                            If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                                TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Zeile ungültig/ignoriert: " & iLineCount.ToString, True, False, True)
+                            Else
+                                TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Line invalid/ignored: " & iLineCount.ToString, True, False, True)
+                            End If
                         End If
                     Else
                         If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
@@ -313,7 +317,8 @@ Public Class AcScriptObjects_LayerRenameList
                 objID = ModelSpace.Current
                 If objID.IsValid AndAlso objID.IsErased = False Then
                     Dim ent As Entity
-                    ent = ta.GetObject(objID, OpenMode.ForWrite)
+                    ' Read only: SetLayID upgrades just the entities it moves.
+                    ent = ta.GetObject(objID, OpenMode.ForRead)
 
                     'Layername setzen
                     Call SetLayID(ta, ent, OldLayName, newLayID)

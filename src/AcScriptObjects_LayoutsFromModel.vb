@@ -497,7 +497,7 @@ Public Class AcScriptObjects_LayoutsFromModel
                                         If BlockLayerName.Contains("|") Then BlockLayerName = Split(BlockLayerName, "|")(1)
 
                                         ' store name of blockreference if BlockName fits criteria
-                                        If CBoxToolsCAD.isStringPartOfList(BlRef.Layer, LayerNames, False) Then
+                                        If CBoxToolsCAD.isStringPartOfList(BlockLayerName, LayerNames, False) Then
                                             Dim BlockRefName As String = getBlockName(XRefTransact, BlRef, True)
                                             ' Xref-dependent names carry an "XREF|" prefix; only
                                             ' the part after the first bar is compared, e.g.
@@ -512,6 +512,7 @@ Public Class AcScriptObjects_LayoutsFromModel
                             Next
 
                         Catch ex As Exception
+                            TORTERIOMessaging.MessageAdd2("Error occured during scan of XRef '" & BlockTableEntryData.Name & "' / Fehler beim Durchsuchen der XRef", ex, CType(160, TORTERIOMessaging.MsgTypes), False, Nothing)
                         Finally
                             ' ensure transaction is disposed
                             If XRefTransact IsNot Nothing Then
@@ -832,6 +833,8 @@ Public Class AcScriptObjects_LayoutsFromModel
                                         End Try
                                     End If
                                 End If
+                                PaperFormatSet = True
+                                Exit For
                             End If
 
                         Next
@@ -1020,6 +1023,8 @@ Public Class AcScriptObjects_LayoutsFromModel
 
                         ' Use standard zoom to set the viewports' outer rectangle to these points
                         Acad.ZoomWindow(pExtents.MinPoint.ToArray, pExtents.MaxPoint.ToArray)
+                        ' A scale formula from the title block sets the viewport's scale.
+                        If pFormula_Scale.Trim.Length > 0 Then PViewport.CustomScale = getScale(AcadDoc.Database, LayoutCOM)
 
                         ' set scale to adjusted paperformat
                         Try

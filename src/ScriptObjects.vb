@@ -532,31 +532,32 @@ End Class
         Dim ObjID As ObjectId
         For Each ObjID In btr
 
-            Dim EntAct As Entity = ttrAct.GetObject(ObjID, OpenMode.ForWrite)
+            ' Read only; an entity is reopened for write when its style changes.
+            Dim EntAct As Entity = ttrAct.GetObject(ObjID, OpenMode.ForRead)
 
             If TypeOf EntAct Is DBText Then
 
                 Dim txt = CType(EntAct, DBText)
                 ' Only the style id is compared and replaced. Text height, width factor and other
                 ' per-entity values stay as they are.
-                If txt.TextStyleId = oldTextStyleID Then txt.TextStyleId = newTextStyleID
+                If txt.TextStyleId = oldTextStyleID Then ttrAct.GetObject(ObjID, OpenMode.ForWrite) : txt.TextStyleId = newTextStyleID
 
             ElseIf TypeOf EntAct Is AttributeDefinition Then
 
                 Dim att = CType(EntAct, AttributeDefinition)
-                If att.TextStyleId = oldTextStyleID Then att.TextStyleId = newTextStyleID
+                If att.TextStyleId = oldTextStyleID Then ttrAct.GetObject(ObjID, OpenMode.ForWrite) : att.TextStyleId = newTextStyleID
 
             ElseIf TypeOf EntAct Is AttributeReference Then
 
                 Dim attRef = CType(EntAct, AttributeReference)
-                If attRef.TextStyleId = oldTextStyleID Then attRef.TextStyleId = newTextStyleID
+                If attRef.TextStyleId = oldTextStyleID Then ttrAct.GetObject(ObjID, OpenMode.ForWrite) : attRef.TextStyleId = newTextStyleID
 
             ElseIf TypeOf EntAct Is MText Then
 
                 Dim mtxt = CType(EntAct, MText)
                 ' Only the style id changes. Font or formatting codes embedded in the MText
                 ' contents are not touched and still override the style where present.
-                If mtxt.TextStyleId = oldTextStyleID Then mtxt.TextStyleId = newTextStyleID
+                If mtxt.TextStyleId = oldTextStyleID Then ttrAct.GetObject(ObjID, OpenMode.ForWrite) : mtxt.TextStyleId = newTextStyleID
 
             ElseIf TypeOf EntAct Is BlockReference Then
 
@@ -567,10 +568,10 @@ End Class
                 If Not blRef.AttributeCollection Is Nothing Then
                     If blRef.AttributeCollection.Count > 0 Then
                         For Each AttID As ObjectId In blRef.AttributeCollection
-                            ' Each attribute is opened ForWrite in the same transaction. It is
-                            ' changed only when its own style id matches the old style.
-                            Dim attRef As AttributeReference = ttrAct.GetObject(AttID, OpenMode.ForWrite)
-                            If attRef.TextStyleId = oldTextStyleID Then attRef.TextStyleId = newTextStyleID
+                            ' Each attribute is opened ForRead in the same transaction and reopened
+                            ' ForWrite only when its own style id matches the old style.
+                            Dim attRef As AttributeReference = ttrAct.GetObject(AttID, OpenMode.ForRead)
+                            If attRef.TextStyleId = oldTextStyleID Then ttrAct.GetObject(AttID, OpenMode.ForWrite) : attRef.TextStyleId = newTextStyleID
                         Next
                     End If
                 End If

@@ -55,6 +55,7 @@ Namespace Autodesk.AutoCAD.Interop.Common
         Sub Display(bStatus As Boolean)
         Property ViewportOn As Boolean
         Property DisplayLocked As Boolean
+        Property CustomScale As Double
         ReadOnly Property Handle As String
     End Interface
 

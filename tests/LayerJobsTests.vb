@@ -53,7 +53,7 @@ Public Class LayerJobsTests
     End Sub
 
     <Fact> Public Sub DeleteLayer_ErasesTheLayersAndTheirObjects_AlsoInBlocksAndAttributes()
-        Dim d As New Drawing("LayerTableRecord Name=X2" & vbLf & Wall & vbLf & "BlockTableRecord Name=*Paper_Space" & vbLf & "Line Layer=X2")
+        Dim d As New Drawing("LayerTableRecord Name=X2" & vbLf & Wall & vbLf & "LayerTableRecord Name=X IsLocked=True" & vbLf & "BlockTableRecord Name=*Paper_Space" & vbLf & "Line Layer=X2")
         Assert.Contains("Result: True", d.Run("DeleteLayer Layername=WALL;X2"))
         Assert.False(HasLayer(d, "WALL") OrElse HasLayer(d, "X2"))
         Assert.Equal("WALLS,X", LayersLeft(d))
@@ -78,13 +78,13 @@ Public Class LayerJobsTests
     End Sub
 
     <Fact> Public Sub LayerRenameList_RenamesOrMergesEachLine_ACaseOnlyLineRenames()
-        Dim d As New Drawing(Wall & vbLf & "LayerTableRecord Name=old")
+        Dim d As New Drawing(Wall & vbLf & "LayerTableRecord Name=old" & vbLf & "LayerTableRecord Name=LK IsLocked=True" & vbLf & "Line Layer=LK")
         File.WriteAllText(d.FilePath("layers.cfg"), "WALL|WALLS" & vbLf & "X,Y" & vbLf & "bad line" & vbLf & "old;OLD")
         Dim out = d.Run("LayerRenameList CFGFile=" & d.FilePath("layers.cfg"))
         Assert.Contains("Line invalid/ignored: 3", out)
         Assert.Contains("Result: True", out)
         Assert.False(HasLayer(d, "WALL"))
-        Assert.Equal("WALLS,WALLS,Y,WALLS", LayersLeft(d))
+        Assert.Equal("WALLS,WALLS,Y,WALLS,LK", LayersLeft(d))
         Assert.Equal("OLD", d.Layer("old").Name)
     End Sub
 

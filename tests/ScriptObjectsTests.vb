@@ -56,7 +56,7 @@ Public Class ScriptObjectsTests
     End Sub
 
     <Fact> Public Sub ChangeTextstyle_ReplacesTheOldStyleEverywhere()
-        Dim d As New Drawing(Base &
+        Dim d As New Drawing(Base & "LayerTableRecord Name=LOCKED IsLocked=True" & vbLf &
             "BlockTableRecord Name=TAG" & vbLf &
             "AttributeDefinition Tag=NR TextStyle=Notes" & vbLf &
             "DBText TextString=inner TextStyle=Notes" & vbLf &
@@ -64,8 +64,8 @@ Public Class ScriptObjectsTests
             "DBText TextString=a TextStyle=Notes" & vbLf &
             "DBText TextString=b TextStyle=Standard" & vbLf &
             "MText Contents=c TextStyle=Notes" & vbLf &
-            "BlockReference BlockTableRecord=TAG" & vbLf &
-            "AttributeReference Tag=NR TextStyle=Notes",
+            "BlockReference BlockTableRecord=TAG Layer=LOCKED" & vbLf &
+            "AttributeReference Tag=NR TextStyle=Notes Layer=0",
             "TextStyleTableRecord Name=ISO FileName=isocp.shx")
         Assert.Contains("Result: True", d.Run("ChangeTextstyle TextstyleNameOLD=Notes TextstyleNameNEW=ISO"))
         Dim style = Function(e As Entity) d.Open(Of TextStyleTableRecord)(If(TypeOf e Is MText, DirectCast(e, MText).TextStyleId, DirectCast(e, DBText).TextStyleId)).Name
