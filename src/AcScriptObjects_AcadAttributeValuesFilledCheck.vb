@@ -248,9 +248,10 @@ Imports System.Reflection
 
                 Try
                     myDocLock = AcadDoc.LockDocument
-                    ' An open/close transaction. Objects opened through it are used only within
-                    ' this Try, and the marker lines are added through it.
-                    trA = AcadDoc.Database.TransactionManager.StartOpenCloseTransaction
+                    ' Objects opened through it are used only within this Try, and the marker
+                    ' lines are added through it. A plain transaction, so the owner record and the
+                    ' layer table can be opened for write again for each failing block.
+                    trA = AcadDoc.Database.TransactionManager.StartTransaction
 
                     ' Selects all block references. Name filtering is done afterwards in
                     ' doesBlockNameMatch so dynamic blocks can be matched by their definition
@@ -446,7 +447,7 @@ Imports System.Reflection
         End If
 
         ' The owner record is opened ForWrite on every call because AppendEntity needs write
-        ' access.
+        ' access; the transaction gives back the same record each time.
         Dim btr As BlockTableRecord = CType(TrAct.GetObject(BlRef.BlockId, OpenMode.ForWrite), BlockTableRecord)
         btr.AppendEntity(lRay)
         ' Must follow AppendEntity so the transaction takes over the new line. Without a later

@@ -397,7 +397,7 @@ Public Class AcScriptObjects_AttributeMoveValue
 	''' field name, is what the property grid and serializers see.
 	''' </summary>
 	<Browsable(True)> _
-	<DefaultValue(True)> _
+	<DefaultValue(False)> _
 	<DisplayName("Exchange Attriute values")> _
 	<Description("True if values should be exchanged in both directions (source to dest and dest to source).")> _
 	<Category("Function-Details")> _

@@ -395,7 +395,7 @@ Imports Autodesk.AutoCAD.Colors
 	Private pLayNameDestFilter As String = "*"
 
 
-	<Browsable(True), DefaultValue(""), DisplayName("AttributeName(s)"), Description("Name of the Attributes to be copied."), CategoryAttribute("Function-Details")> _
+	<Browsable(True), DefaultValue("*"), DisplayName("AttributeName(s)"), Description("Name of the Attributes to be copied."), CategoryAttribute("Function-Details")> _
 	Public Property AttNameFilter() As String
 		Get
 			Return pAttNameFilter
@@ -406,7 +406,7 @@ Imports Autodesk.AutoCAD.Colors
 	End Property
 	Private pAttNameFilter As String = "*"
 
-	<Browsable(True), DefaultValue(True), DisplayName("Att-Values overwrite"), Description("If destination attribute has a different value (and is not empty) then this flag defines it it should be overwritten." & vbCrLf & "Bestimmt, ob bestehende Attributwerte überschrieben werden sollen, wenn Ziel und Quelle ungleich sind (und Ziel nicht leer ist)"), CategoryAttribute("Function-Details")> _
+	<Browsable(True), DefaultValue(False), DisplayName("Att-Values overwrite"), Description("If destination attribute has a different value (and is not empty) then this flag defines it it should be overwritten." & vbCrLf & "Bestimmt, ob bestehende Attributwerte überschrieben werden sollen, wenn Ziel und Quelle ungleich sind (und Ziel nicht leer ist)"), CategoryAttribute("Function-Details")> _
 	Public Property AttValOverwrite() As Boolean
 		Get
 			Return pAttValOverwrite
@@ -421,7 +421,7 @@ Imports Autodesk.AutoCAD.Colors
 	''' </summary>
 	Private pAttValOverwrite As Boolean = False
 
-	<Browsable(True), DefaultValue(True), DisplayName("Att-Values overwrite warning"), Description("If flag for overwrite is false, this this flag here is set to get a warning symbol (red circle)." & vbCrLf & "Wenn Attribute nicht überschrieben werden dürfen, dann bestimmt dieses Flag, ob ein Warnsymbol zu zeichnen ist (roter Kreis)"), CategoryAttribute("Function-Details")> _
+	<Browsable(True), DefaultValue(False), DisplayName("Att-Values overwrite warning"), Description("If flag for overwrite is false, this this flag here is set to get a warning symbol (red circle)." & vbCrLf & "Wenn Attribute nicht überschrieben werden dürfen, dann bestimmt dieses Flag, ob ein Warnsymbol zu zeichnen ist (roter Kreis)"), CategoryAttribute("Function-Details")> _
 	Public Property AttValWarning() As Boolean
 		Get
 			Return pAttValWarning

@@ -187,12 +187,12 @@ Public Class AcScriptObjects_CADBLOCKATT_ExchangeAttributeReference
         Dim myDescriptionsLong As String = ""
         If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
             myDescriptionsLong = "Diese Funktion tauscht für gewählte Blockdefinition(en) die Attributspoitionen 2er Attribute."
-            myDescriptionsLong = ""
-            myDescriptionsLong = "Die Attributwerte werden nicht angetastet, nur die Positionen werden getauscht."
+            myDescriptionsLong &= vbNewLine
+            myDescriptionsLong &= vbNewLine & "Die Attributwerte werden nicht angetastet, nur die Positionen werden getauscht."
         Else
             myDescriptionsLong = "This function exchange for block-insertions 2 attributes by position."
-            myDescriptionsLong = ""
-            myDescriptionsLong = "The attribute values are not touched, just the positions are exchanged."
+            myDescriptionsLong &= vbNewLine
+            myDescriptionsLong &= vbNewLine & "The attribute values are not touched, just the positions are exchanged."
         End If
         Return myDescriptionsLong
     End Function

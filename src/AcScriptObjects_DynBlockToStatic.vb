@@ -230,9 +230,9 @@ Imports ISHM = TORTERIO.TORTERIOTools.TORTERIOMessaging
                             '-- Create new static bloc definition
                             Dim acBlkTblRecNewStaticBlk As BlockTableRecord = Nothing
                             Try
-                                ' A failure here does not abort the run. The catch looks the
-                                ' name up instead, e.g. when an earlier pass already created a
-                                ' definition with these values.
+                                ' A failure here does not abort the run when a definition of
+                                ' that name exists. The catch looks the name up instead, e.g.
+                                ' when an earlier pass already created one with these values.
                                 acBlkRef.ConvertToStaticBlock(sBlockNameFullNew)
                                 ' After the conversion the reference points at the new static
                                 ' definition, so its BlockTableRecord is read again.
@@ -252,14 +252,16 @@ Imports ISHM = TORTERIO.TORTERIOTools.TORTERIOMessaging
                             Catch ex As System.Exception
                                 '-- If the static block cannot be created, then get the existing one with that name.
                                 acBlkTblRecNewStaticBlk = TORTERIOAcT.getBlockDef(acTrans, AcadDoc.Database, sBlockNameFullNew, OpenMode.ForRead)
+                                '-- No block of that name: the conversion's own error goes to the outer handler.
+                                If acBlkTblRecNewStaticBlk Is Nothing Then Throw
                             End Try
 
                             '-- Change BlockDefinition of each reference
                             If vBlkRefIds IsNot Nothing AndAlso vBlkRefIds.Count > 0 Then
                                 ' Every reference of the old anonymous definition, acBlkRef
                                 ' included, is switched to the static one. If no definition
-                                ' was obtained above, the error reaches the outer handler and
-                                ' nothing is committed.
+                                ' was obtained above, the conversion's error has reached the
+                                ' outer handler and nothing is committed.
                                 For Each acObjId3 As ObjectId In vBlkRefIds
                                     Dim acBlkRef3 As BlockReference = acTrans.GetObject(acObjId3, OpenMode.ForWrite)
                                     acBlkRef3.BlockTableRecord = acBlkTblRecNewStaticBlk.ObjectId

@@ -312,7 +312,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return t
         End Function
         Public Function StartOpenCloseTransaction() As Transaction
-            Return StartTransaction()
+            Dim t = StartTransaction()
+            t.OpenClose = True
+            Return t
         End Function
         Public ReadOnly Property TopTransaction As Transaction
             Get
@@ -359,6 +361,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private ReadOnly Saved As List(Of Tuple(Of Object, Object()))
         Private Done As Boolean
         Private pDisposed As Boolean
+        ''' <summary>Opens objects as ObjectId.Open does: one already open for write cannot be opened again.</summary>
+        Friend OpenClose As Boolean
 
         Friend Sub New(tm As TransactionManager)
             Me.Tm = tm
@@ -374,12 +378,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
         Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
-            Return Tm.GetObject(id, mode, False, False)
+            Return GetObject(id, mode, False, False)
         End Function
         Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
-            Return Tm.GetObject(id, mode, openErased, False)
+            Return GetObject(id, mode, openErased, False)
         End Function
         Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean, forceOpenOnLockedLayer As Boolean) As DBObject
+            If OpenClose AndAlso Not id.IsNull AndAlso id.Obj.WriteEnabled Then Throw New Exception(ErrorStatus.WasOpenedForWrite)
             Return Tm.GetObject(id, mode, openErased, forceOpenOnLockedLayer)
         End Function
         Public Sub AddNewlyCreatedDBObject(obj As DBObject, add As Boolean)

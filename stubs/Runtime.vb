@@ -17,6 +17,7 @@ Namespace Autodesk.AutoCAD.Runtime
         LayerGroupCodeMissing
         NotInDatabase
         BadDxfSequence
+        WasOpenedForWrite
     End Enum
 
     Public Class Exception

@@ -75,6 +75,15 @@ Public Class AttributeJobsIITests
         Assert.Equal(New Point3d(12, 8, 0), area.Position)
         Assert.Equal({&H100L, &H101L}, Refs(d))
         Assert.Contains("CSV Datei nicht gefunden(none.csv)", d.Run("FillAttsFromCSV csvFile=none.csv"))
+        ' Rows shorter than the header: one without AREA, one without even the ID column.
+        File.WriteAllText(d.FilePath("short.csv"), "ROOM;ID;AREA" & Lf & "Hall;R9" & Lf & "X" & Lf)
+        Assert.Contains("Result: True", d.Run("FillAttsFromCSV SearchBlockname=RB Delimiter=; CSVFileIDColumn=2 csvFile=" & d.FilePath("short.csv")))
+        Assert.Equal({"", "Hall"}, Texts(d, &H110, &H111))
+        ' Run twice, the generated attribute is filled again and not added a second time.
+        File.WriteAllText(d.FilePath("gen.csv"), "ID;Room No." & Lf & "R2;B1" & Lf)
+        Dim gen = "FillAttsFromCSV SearchBlockname=RB Delimiter=; GenerateAttsFromColumn=True GenerateAttsFromColumnLayer=CSV csvFile=" & d.FilePath("gen.csv")
+        d.Run(gen & " " & gen)
+        Assert.Equal({"B1"}, Obj(Of BlockReference)(d, &H100).AttributeCollection.Cast(Of ObjectId).Select(Function(i) d.Open(Of AttributeReference)(i)).Where(Function(a) a.Tag = "ROOM_NO").Select(Function(a) a.TextString))
     End Sub
 
     <Fact> Public Sub ExchangeAttributeReference_SwapsThePositionsOfThePickedBlocksTags()
