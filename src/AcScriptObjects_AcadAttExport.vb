@@ -253,11 +253,12 @@ Imports TORTERIO.TORTERIOAcadConn
                                 ' create path for dwg+attributeTable naming
                                 Dim mPath As String = pFileName.ToUpper
                                 ' The name was upper-cased first, so "<dwgname>" in any case
-                                ' is found. The placeholder is replaced by the drawing's Name.
+                                ' is found. The placeholder is replaced by the drawing's Name
+                                ' without its extension.
                                 If mPath.Contains("<DWGNAME>") Then
-                                    mPath = mPath.Replace("<DWGNAME>", AcadDoc.Name)
+                                    mPath = mPath.Replace("<DWGNAME>", IO.Path.ChangeExtension(AcadDoc.Name, Nothing))
                                 End If
-                                If mPath.ToUpper.EndsWith(".DWG") Then mPath = mPath.Substring(1, mPath.Length - 4)
+                                If mPath.ToUpper.EndsWith(".DWG") Then mPath = mPath.Substring(0, mPath.Length - 4)
 
                                 If My.Computer.FileSystem.FileExists(mPath & ".xml") Then My.Computer.FileSystem.DeleteFile(mPath & ".xml")
                                 If My.Computer.FileSystem.FileExists(mPath & "_Schema.xml") Then My.Computer.FileSystem.DeleteFile(mPath & "_Schema.xml")
@@ -277,9 +278,9 @@ Imports TORTERIO.TORTERIOAcadConn
 
                                 Dim mPath As String = pFileName.ToUpper
                                 If mPath.Contains("<DWGNAME>") Then
-                                    mPath = mPath.Replace("<DWGNAME>", AcadDoc.Name)
+                                    mPath = mPath.Replace("<DWGNAME>", IO.Path.ChangeExtension(AcadDoc.Name, Nothing))
                                 End If
-                                If mPath.ToUpper.EndsWith(".DWG") Then mPath = mPath.Substring(1, mPath.Length - 4) & mEXT
+                                If mPath.ToUpper.EndsWith(".DWG") Then mPath = mPath.Substring(0, mPath.Length - 4) & mEXT
 
                                 ' killMdbBefore is False, so an existing database file is
                                 ' reused. Only the table named pTableName is dropped and
@@ -409,7 +410,7 @@ Imports TORTERIO.TORTERIOAcadConn
     End Function
 
     ''' <summary>
-    ''' Built on the first call to isToExport and reused for all later calls of this instance.
+    ''' Built on the first call to isToExport and reused until AttributeNames is set again.
     ''' </summary>
     Private pAttNameListWithWildChar As String() = Nothing
     Private Function isToExport(ByVal AttName As String) As Boolean
@@ -679,6 +680,7 @@ Imports TORTERIO.TORTERIOAcadConn
             ' Same rule as ExportFileName: blank input keeps the previous filter.
             If value.Trim.Length > 0 Then
                 pAttNames = value.Trim
+                pAttNameListWithWildChar = Nothing
             Else
                 MsgBox("Das Feld für AttributName(n) darf nicht leer sein")
             End If

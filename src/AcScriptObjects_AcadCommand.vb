@@ -141,6 +141,7 @@ Imports Autodesk.AutoCAD.EditorInput
     <NonSerialized()> Private pEntTransparency_saved As String = ""
     <NonSerialized()> Private pEntTextStyleID_saved As ObjectId
     <NonSerialized()> Private pEntDimStyleID_saved As ObjectId
+    <NonSerialized()> Private pEntDimStyleData_saved As DimStyleTableRecord
     <NonSerialized()> Private pEntMLeaderStyleID_saved As ObjectId
 
     Private pLayerName As String = "0"
@@ -177,6 +178,7 @@ Imports Autodesk.AutoCAD.EditorInput
 
             pEntTextStyleID_saved = AcadDoc.Database.Textstyle
             pEntDimStyleID_saved = AcadDoc.Database.Dimstyle
+            pEntDimStyleData_saved = AcadDoc.Database.GetDimstyleData()
             pEntMLeaderStyleID_saved = AcadDoc.Database.MLeaderstyle
 
 
@@ -329,9 +331,10 @@ Imports Autodesk.AutoCAD.EditorInput
             addEventHandler()
             ' The handlers are attached before the string is sent, so the end of the sent
             ' command cannot pass unseen. Auto-finalize is the only part that depends on
-            ' pCommandAutoFinalize. The restore handlers are attached even when
-            ' CommandRestoreProperties is off, and are then just detached again.
-            If pCommandAutoFinalize Then addEventHandlerQuiescent()
+            ' pCommandAutoFinalize; a LISP statement is left to its own input (e.g. pause), so it
+            ' gets no <ENTER>s while the user is asked. The restore handlers are attached even
+            ' when CommandRestoreProperties is off, and are then just detached again.
+            If pCommandAutoFinalize AndAlso Not isLisp() Then addEventHandlerQuiescent()
 
             ' execute commands in AcadConn using custom function
             TORTERIOAcadConn.TORTERIOAcConn.AcSendCommand(WorkCommandStr)
@@ -347,14 +350,17 @@ Imports Autodesk.AutoCAD.EditorInput
 
             ' reseting system-variables (DIMSTYLE, TEXTSTYLE, LAYER, CECOLOR, CELTIPE, CEWEIGHT)
             If pCommandRestoreProperties Then
-                AcadDoc.Database.Clayer = pLayer_saved
-                AcadDoc.Database.Cecolor = pEntColor_saved
-                AcadDoc.Database.Celweight = pEntLineWeight_saved
-                AcadDoc.Database.Celtype = pEntLineType_saved
+                Using acDocLock As DocumentLock = AcadDoc.LockDocument()
+                    AcadDoc.Database.Clayer = pLayer_saved
+                    AcadDoc.Database.Cecolor = pEntColor_saved
+                    AcadDoc.Database.Celweight = pEntLineWeight_saved
+                    AcadDoc.Database.Celtype = pEntLineType_saved
 
-                AcadDoc.Database.Textstyle = pEntTextStyleID_saved
-                AcadDoc.Database.Dimstyle = pEntDimStyleID_saved
-                AcadDoc.Database.MLeaderstyle = pEntMLeaderStyleID_saved
+                    AcadDoc.Database.Textstyle = pEntTextStyleID_saved
+                    AcadDoc.Database.Dimstyle = pEntDimStyleID_saved
+                    AcadDoc.Database.SetDimstyleData(pEntDimStyleData_saved)
+                    AcadDoc.Database.MLeaderstyle = pEntMLeaderStyleID_saved
+                End Using
             End If
             ret = False
         End Try
@@ -440,9 +446,9 @@ Imports Autodesk.AutoCAD.EditorInput
         ' this handler.
         removeEventHandler()
 
-        ' Restores layer, colour, lineweight and linetype from the values captured at the
-        ' start of executeFunction. The lock is needed because this runs from an event, not
-        ' from inside a command.
+        ' Restores layer, colour, lineweight, linetype and the text, dimension and MLeader
+        ' styles from the values captured at the start of executeFunction. The lock is needed
+        ' because this runs from an event, not from inside a command.
         If pCommandRestoreProperties Then
             Dim CurrAcDoc As Document = TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current
             Using acDocLock As DocumentLock = CurrAcDoc.LockDocument()
@@ -451,6 +457,10 @@ Imports Autodesk.AutoCAD.EditorInput
                     CurrAcDoc.Database.Cecolor = pEntColor_saved
                     CurrAcDoc.Database.Celweight = pEntLineWeight_saved
                     CurrAcDoc.Database.Celtype = pEntLineType_saved
+                    CurrAcDoc.Database.Textstyle = pEntTextStyleID_saved
+                    CurrAcDoc.Database.Dimstyle = pEntDimStyleID_saved
+                    CurrAcDoc.Database.SetDimstyleData(pEntDimStyleData_saved)
+                    CurrAcDoc.Database.MLeaderstyle = pEntMLeaderStyleID_saved
 
                 Catch ex As Exception
                 End Try
@@ -476,9 +486,9 @@ Imports Autodesk.AutoCAD.EditorInput
     End Sub
 
     ''' <summary>
-    ''' Application.Idle fires repeatedly. While a command is still in progress, each idle pass
-    ''' sends one more &lt;ENTER&gt;. The handler detaches on the first idle pass that finds no
-    ''' command running.
+    ''' Attached for a plain command, not a LISP statement. Application.Idle fires repeatedly.
+    ''' While a command is still in progress, each idle pass sends one more &lt;ENTER&gt;. The
+    ''' handler detaches on the first idle pass that finds no command running.
     ''' </summary>
     Private Sub QuiescentStateReached(sender As Object, e As EventArgs)
         Debug.Print("QuiescentReached.")
@@ -688,7 +698,7 @@ Category("Function-Details Styles")>
 
     <Browsable(True), DefaultValue(True)>
     <DisplayName("Command finalize automatically")>
-    <Description("If the current command is not finshed (e.g. waiting for <ENTER>), missing <ENTER> will be sent to the command line.")>
+    <Description("If the current command is not finshed (e.g. waiting for <ENTER>), missing <ENTER> will be sent to the command line (not for a LISP statement, which may wait for the user with pause).")>
     <Category("Function-Details")>
     Public Property CommandAutoFinalize As Boolean
         Get

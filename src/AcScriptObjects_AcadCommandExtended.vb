@@ -49,6 +49,8 @@ Imports Exception = System.Exception
         <NonSerialized()> _
             Private pEntDimStyleID_saved As ObjectId
         <NonSerialized()> _
+            Private pEntDimStyleData_saved As DimStyleTableRecord
+        <NonSerialized()> _
             Private pEntMLeaderStyleID_saved As ObjectId
 
         Private pLayerName As String = ""
@@ -226,6 +228,7 @@ Imports Exception = System.Exception
                 pEntLineType_saved = AcadDoc.Database.Celtype
                 pEntTextStyleID_saved = AcadDoc.Database.Textstyle
                 pEntDimStyleID_saved = AcadDoc.Database.Dimstyle
+                pEntDimStyleData_saved = AcadDoc.Database.GetDimstyleData()
                 pEntMLeaderStyleID_saved = AcadDoc.Database.MLeaderstyle
 
                 'changes in database
@@ -416,21 +419,24 @@ Imports Exception = System.Exception
             Catch ex As Exception
                 MessageAdd2("Error occured during 'executeFunction' / Fehler bei der Durchführung von 'executeFunction'", ex, MsgTypes.ApplicationError, False, Nothing)
                 ' No end event will follow on this path, so the handlers are detached and the
-                ' saved settings are written back here. Unlike CommandEndReached, this path also
-                ' restores the three styles.
+                ' saved settings are written back here, under a document lock of its own (the
+                ' one above is released by now).
                 removeEventHandler()
 
                 ' The settings are written back only when CommandRestoreProperties is on.
                 ' Otherwise they stay as set for the next command.
                 If pCommandRestoreProperties Then
                     'Restoring of the drawing properties
-                    AcadDoc.Database.Clayer = pLayer_saved
-                    AcadDoc.Database.Cecolor = pEntColor_saved
-                    AcadDoc.Database.Celweight = pEntLineWeight_saved
-                    AcadDoc.Database.Celtype = pEntLineType_saved
-                    AcadDoc.Database.Textstyle = pEntTextStyleID_saved
-                    AcadDoc.Database.Dimstyle = pEntDimStyleID_saved
-                    AcadDoc.Database.MLeaderstyle = pEntMLeaderStyleID_saved
+                    Using l_restoreLock As DocumentLock = AcadDoc.LockDocument
+                        AcadDoc.Database.Clayer = pLayer_saved
+                        AcadDoc.Database.Cecolor = pEntColor_saved
+                        AcadDoc.Database.Celweight = pEntLineWeight_saved
+                        AcadDoc.Database.Celtype = pEntLineType_saved
+                        AcadDoc.Database.Textstyle = pEntTextStyleID_saved
+                        AcadDoc.Database.Dimstyle = pEntDimStyleID_saved
+                        AcadDoc.Database.SetDimstyleData(pEntDimStyleData_saved)
+                        AcadDoc.Database.MLeaderstyle = pEntMLeaderStyleID_saved
+                    End Using
                 End If
 
                 retVal = False
@@ -500,8 +506,8 @@ Imports Exception = System.Exception
             ' fire.
             removeEventHandler()
 
-            ' Only layer, colour, lineweight and linetype are restored here. The text, dimension
-            ' and MLeader styles set above stay current after the command ends.
+            ' Layer, colour, lineweight, linetype and the text, dimension and MLeader styles are
+            ' restored here, as on the error path.
             If pCommandRestoreProperties = True Then
                 'Restoring of the drawing properties
                 Dim l_doc As Document = TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current
@@ -514,6 +520,10 @@ Imports Exception = System.Exception
                     l_doc.Database.Cecolor = pEntColor_saved
                     l_doc.Database.Celweight = pEntLineWeight_saved
                     l_doc.Database.Celtype = pEntLineType_saved
+                    l_doc.Database.Textstyle = pEntTextStyleID_saved
+                    l_doc.Database.Dimstyle = pEntDimStyleID_saved
+                    l_doc.Database.SetDimstyleData(pEntDimStyleData_saved)
+                    l_doc.Database.MLeaderstyle = pEntMLeaderStyleID_saved
                 Catch ex As Exception
                 Finally
                     If Not Acadlock Is Nothing Then

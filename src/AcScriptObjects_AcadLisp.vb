@@ -17,6 +17,8 @@ Public Class AcScriptObjects_AcadLisp
 
     Private pLispStr As String = ""
     Private pEventHandlerActive As Boolean = False
+    ' The document whose LispEnded the handler is attached to, so it is removed there.
+    <NonSerialized()> Private pEventHandlerDoc As Document
 
     Public Overrides ReadOnly Property AcScriptItemName() As String
         Get
@@ -153,14 +155,15 @@ Public Class AcScriptObjects_AcadLisp
     Private Sub addEventHandler()
         ' The flag keeps a repeated executeFunction from attaching the same handler twice.
         If Not pEventHandlerActive Then
-            AddHandler TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current.LispEnded, AddressOf Me.CommandEndReached
+            pEventHandlerDoc = TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current
+            AddHandler pEventHandlerDoc.LispEnded, AddressOf Me.CommandEndReached
             pEventHandlerActive = True
         End If
     End Sub
 
     Private Sub removeEventHandler()
         If pEventHandlerActive Then
-            RemoveHandler TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current.LispEnded, AddressOf Me.CommandEndReached
+            RemoveHandler pEventHandlerDoc.LispEnded, AddressOf Me.CommandEndReached
             pEventHandlerActive = False
         End If
     End Sub

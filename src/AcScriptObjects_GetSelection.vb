@@ -372,8 +372,9 @@ Imports Autodesk.AutoCAD.ApplicationServices.Core.Application
     End Function
 
     ''' <summary>
-    ''' Parses "(code . value)" pairs into a ResultBuffer, and values are always stored as strings.
-    ''' Example: (0 . "*LINE*")(8 . "0,1,2") gives (0, "*LINE*") and (8, "0,1,2").
+    ''' Parses "(code . value)" pairs into a ResultBuffer: a quoted value is stored as a string, an
+    ''' unquoted number as a number, as entget gives them.
+    ''' Example: (0 . "*LINE*")(8 . "0,1,2")(62 . 1) gives (0, "*LINE*"), (8, "0,1,2") and (62, 1).
     ''' </summary>
     Private Function getSSgetFilter() As Autodesk.AutoCAD.DatabaseServices.ResultBuffer
         Dim resBuf As New Autodesk.AutoCAD.DatabaseServices.ResultBuffer
@@ -409,12 +410,20 @@ Imports Autodesk.AutoCAD.ApplicationServices.Core.Application
                     resbuf_value = Mid(resbuf_value, 2).Trim
                 End While
                 ' Surrounding quotes are removed only when the value both starts and ends with
-                ' one; otherwise it is stored as written.
+                ' one; otherwise an integer or a real is stored as that number (colour, flags,
+                ' ...), anything else as written.
                 If resbuf_value.StartsWith("""") AndAlso resbuf_value.EndsWith("""") Then
                     resbuf_value = Mid(resbuf_value, 2, resbuf_value.Length - 2)
                     resBuf.Add(New Autodesk.AutoCAD.DatabaseServices.TypedValue(Convert.ToInt32(resbuf_code), resbuf_value))
                 Else
-                    resBuf.Add(New Autodesk.AutoCAD.DatabaseServices.TypedValue(Convert.ToInt32(resbuf_code), resbuf_value))
+                    Dim resbuf_int As Integer, resbuf_real As Double
+                    If Integer.TryParse(resbuf_value, resbuf_int) Then
+                        resBuf.Add(New Autodesk.AutoCAD.DatabaseServices.TypedValue(Convert.ToInt32(resbuf_code), resbuf_int))
+                    ElseIf Double.TryParse(resbuf_value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, resbuf_real) Then
+                        resBuf.Add(New Autodesk.AutoCAD.DatabaseServices.TypedValue(Convert.ToInt32(resbuf_code), resbuf_real))
+                    Else
+                        resBuf.Add(New Autodesk.AutoCAD.DatabaseServices.TypedValue(Convert.ToInt32(resbuf_code), resbuf_value))
+                    End If
                 End If
                 str = str.Trim
                 ' Consumes the closing parenthesis and any extra ones before the next pair.
@@ -461,8 +470,7 @@ Imports Autodesk.AutoCAD.ApplicationServices.Core.Application
     Description("TRUE ..." &
                 " Start new selection, FALSE ... add new selection to previous selectionset." & vbCrLf &
                 "TRUE ... neue Selektion starten, FALSE ... neue Objekte zu bestehender Selektion hinzufügen."),
-    Category("Function-Details"),
-    System.ComponentModel.Editor(GetType(CBoxToolsCAD.CBoxTypeConverters.FileSelectTypeEditor_DWG_OPEN), GetType(System.Drawing.Design.UITypeEditor))>
+    Category("Function-Details")>
     Public Property SSGetClearBefore() As Boolean
         Get
             Return pSSGetClearBefore
@@ -487,8 +495,7 @@ Imports Autodesk.AutoCAD.ApplicationServices.Core.Application
                 "TRUE ... Selektion nur von Objekten im aktuellen Bereich (z.B. Modellbereich) " &
                 "und auf getauten Layern, FALSE ... Objekte aus anderen Bereichen und auf geforenen Layern " &
                 "können selektiert werden"),
-    Category("Function-Details"),
-    System.ComponentModel.Editor(GetType(CBoxToolsCAD.CBoxTypeConverters.FileSelectTypeEditor_DWG_OPEN), GetType(System.Drawing.Design.UITypeEditor))>
+    Category("Function-Details")>
     Public Property SSGetVisibleObjectsOnly() As Boolean
         Get
             Return pSSGetVisibleObjectsOnly

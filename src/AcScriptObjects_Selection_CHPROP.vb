@@ -203,10 +203,10 @@ Public Class AcScriptObjects_Selection_CHPROP
 
                 'Only collect objects from the same drawing:
                 If Not SelObjs Is Nothing AndAlso SelObjs.Length > 0 Then
-                    ' Only the first id's database is compared with the active drawing. A
-                    ' selection stored from another drawing is treated as no selection. The
-                    ' filename comparison is exact and case-sensitive.
-                    If SelObjs(0).Database.Filename = AcadDoc.Database.Filename Then
+                    ' Only the first id's database is compared with the active drawing's. A
+                    ' selection stored from another drawing (even one of the same file name,
+                    ' such as two unsaved drawings) is treated as no selection.
+                    If SelObjs(0).Database Is AcadDoc.Database Then
                         AllSelObjs = SelObjs
                     End If
                 End If

@@ -179,6 +179,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub SetDimstyleData(style As DimStyleTableRecord)
             Dimtxt = style.Dimtxt : Dimasz = style.Dimasz : Dimscale = style.Dimscale : Dimdec = style.Dimdec
         End Sub
+        ''' <summary>A copy of the current dimension settings, in no database.</summary>
+        Public Function GetDimstyleData() As DimStyleTableRecord
+            Return New DimStyleTableRecord With {.Dimtxt = Dimtxt, .Dimasz = Dimasz, .Dimscale = Dimscale, .Dimdec = Dimdec}
+        End Function
 
         Public ReadOnly Property Filename As String
             Get

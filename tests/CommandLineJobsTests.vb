@@ -5,7 +5,7 @@ Public Class CommandLineJobsTests
     Private Shared ReadOnly Lf As String = vbLf
     Private Const DrawingText As String = "Database Clayer=AB-WALL" & vbLf & "LayerTableRecord Name=AB-WALL Color=3"
     Private Shared ReadOnly Template As String = String.Join(Lf,
-        "LayerTableRecord Name=WALL Color=5", "LinetypeTableRecord Name=DASHED", "TextStyleTableRecord Name=Notes",
+        "LayerTableRecord Name=WALL Color=5", "LinetypeTableRecord Name=DASHED", "TextStyleTableRecord Name=Notes", "DimStyleTableRecord Name=ISO Dimtxt=3.5",
         "MLeaderStyle Name=Arrows", "BlockTableRecord Name=DOOR", "Line StartPoint=0,0,0 EndPoint=1,0,0")
 
     Private Shared Function Name(d As Drawing, id As ObjectId) As String
@@ -22,13 +22,15 @@ Public Class CommandLineJobsTests
 
     <Fact> Public Sub AcadCommand_SetsLayerAndStylesFromTheTemplate_AndRestoresAfterTheCommand()
         Dim d As New Drawing(DrawingText, Template)
-        Dim out = d.Run("AcadCommand CommandStr=_LINE;0,0;10,0;; LayerName=WALL EntColorStr=10,20,30 EntLineweight=0.35 EntLinetypeName=DASHED TextStyleName=Notes MLeaderStyleName=Arrows")
+        Dim out = d.Run("AcadCommand CommandStr=_LINE;0,0;10,0;; LayerName=WALL EntColorStr=10,20,30 EntLineweight=0.35 EntLinetypeName=DASHED TextStyleName=Notes DimStyleName=ISO MLeaderStyleName=Arrows")
         Assert.Contains("Command: _LINE" & Environment.NewLine & "    0,0" & Environment.NewLine & "    10,0" & Environment.NewLine & "    <ENTER>", out)
         Assert.Equal(5, d.Layer("WALL").Color.ColorIndex)
         Assert.Equal({"AB-WALL", "ByLayer", "ByLayer", "ByLayer"}, {Name(d, d.Saved.Clayer), d.Saved.Cecolor.ToString(), d.Saved.Celweight.ToString(), Name(d, d.Saved.Celtype)})
-        ' The styles stay current: the end of the command restores layer, colour, lineweight and linetype only.
-        Assert.Equal("Notes", Name(d, d.Saved.Textstyle))
-        Assert.Equal("Arrows", d.Open(Of MLeaderStyle)(d.Saved.MLeaderstyle).Name)
+        ' The styles came from the template, and the end of the command restores them too.
+        Assert.True(d.Open(Of TextStyleTable)(d.Saved.TextStyleTableId).Has("Notes"))
+        Assert.Equal({"Standard", "Standard"}, {Name(d, d.Saved.Textstyle), Name(d, d.Saved.Dimstyle)})
+        Assert.Equal(2.5, d.Saved.Dimtxt)
+        Assert.Equal("Standard", d.Open(Of MLeaderStyle)(d.Saved.MLeaderstyle).Name)
     End Sub
 
     <Fact> Public Sub AcadCommand_WithoutRestore_KeepsTheSettingsItMadeCurrent()
