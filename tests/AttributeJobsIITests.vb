@@ -42,6 +42,19 @@ Public Class AttributeJobsIITests
         Assert.Equal("K1", Texts(d, &H111)(0))
     End Sub
 
+    <Fact> Public Sub AttributeMoveValue_SettingsSavedAndLoadedAsTheHostDoesComeBackAsSet()
+        Dim Reload = Function(o As Object)
+                         Dim x As New Xml.Serialization.XmlSerializer(o.GetType())
+                         Dim sw As New StringWriter
+                         x.Serialize(sw, o)
+                         Return x.Deserialize(New StringReader(sw.ToString()))
+                     End Function
+        Assert.True(Reload(New TORTERIO.CBox.AcScriptObjects_AttributeMoveValue With {.AttNewVisibility = True}).AttNewVisibility)
+        Dim m2 = Reload(New TORTERIO.CBox.AcScriptObjects_AttributeMoveValue2 With {.AttValOverwrite = True, .AttValWarning = True})
+        Assert.True(m2.AttValOverwrite)
+        Assert.True(m2.AttValWarning)
+    End Sub
+
     <Fact> Public Sub BlDelEmptyAtt_ErasesTheBlocksWithAnEmptyAttributeAndNoneWithoutATag()
         Dim d As New Drawing(Doors)
         Assert.Contains("Result: True", d.Run("BlDelEmptyAtt OldBlockName=DOOR OldLayerName=* AttributeToCheck=NR"))
