@@ -431,9 +431,9 @@ Public Class AcScriptObjects_DRALAZO_TuerBlkinBlk
             AcBlkTblRec = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(actrans, AcadDoc.Database, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
             ' top-level nach Blockreferenzen scannen
             For Each blkID As Autodesk.AutoCAD.DatabaseServices.ObjectId In AcBlkTblRec
-               ' Every model-space entity is opened for write, not only block references, so
-               ' locked-layer entities can raise an exception and cancel the whole run.
-               Dim ent As Autodesk.AutoCAD.DatabaseServices.Entity = DirectCast(actrans.GetObject(blkID, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.Entity)
+               ' Model-space entities are only read (Explode needs no more), so one on a locked
+               ' layer does not stop the run.
+               Dim ent As Autodesk.AutoCAD.DatabaseServices.Entity = DirectCast(actrans.GetObject(blkID, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.Entity)
                If TypeOf (ent) Is Autodesk.AutoCAD.DatabaseServices.BlockReference Then
                   Dim blk As Autodesk.AutoCAD.DatabaseServices.BlockReference = DirectCast(ent, Autodesk.AutoCAD.DatabaseServices.BlockReference)
                   ' exploden
@@ -456,10 +456,11 @@ Public Class AcScriptObjects_DRALAZO_TuerBlkinBlk
                            ' their block, so each run adds another set of copies.
                            actrans.AddNewlyCreatedDBObject(blkent, True)
                         Else
-                           Continue For
+                           ' A copy that is not appended is freed here.
+                           ent2.Dispose()
                         End If
                      Else
-                        Continue For
+                        ent2.Dispose()
                      End If
                   Next
                Else

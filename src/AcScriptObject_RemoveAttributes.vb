@@ -96,7 +96,8 @@ Public Class AcScriptObjects_txt2Att
             AcadDoc = acCore.Application.DocumentManager.MdiActiveDocument
             Do While ContinueSearch
                 Trans = AcadDoc.Database.TransactionManager.StartTransaction
-                lock = AcadDoc.LockDocument
+                ' One lock for all passes, released in Finally.
+                If lock Is Nothing Then lock = AcadDoc.LockDocument
                 Dim selRes As EdInput.PromptNestedEntityResult = AcadDoc.Editor.GetNestedEntity("Quellobjekt wählen")
 
                 If selRes.Status = EdInput.PromptStatus.OK Then
@@ -196,6 +197,7 @@ Public Class AcScriptObjects_txt2Att
 
         Catch ex As Exception
             MsgBox("Es ist ein Fehler beim kopieren des Textes aufgetreten." & vbNewLine & vbNewLine & vbNewLine & ex.Message)
+            Success = False
         Finally
             If Not Trans Is Nothing Then Trans.Dispose()
             If Not lock Is Nothing Then lock.Dispose()
@@ -380,15 +382,18 @@ Public Class AcScriptObjects_RemoveAttributes
                             Next
 
                             ' Each definition is cleaned once per run, keyed by the
-                            ' reference's name. Other insertions of the same definition that
-                            ' the filters did not select keep their attribute references.
+                            ' reference's name (a dynamic one once per anonymous state). Other
+                            ' insertions of the same definition that the filters did not
+                            ' select keep their attribute references.
                             If pDeleteFromDef AndAlso Not BlockTableRecordsDone.Contains(brObj.Name) Then
                                 'Abarbeiten dieser Def nur wenn noch nicht behandelt
                                 Dim alreadyCleaned As Boolean = False
 
                                 ' The definition is opened for write before its entities are
-                                ' scanned, because matching definitions are erased in place.
-                                Dim blockdef As BaseObjs.BlockTableRecord = trans.GetObject(brObj.BlockTableRecord, BaseObjs.OpenMode.ForWrite)
+                                ' scanned, because matching definitions are erased in place; for
+                                ' a dynamic block it is the dynamic definition, not the anonymous
+                                ' state that is rebuilt from it.
+                                Dim blockdef As BaseObjs.BlockTableRecord = trans.GetObject(brObj.DynamicBlockTableRecord, BaseObjs.OpenMode.ForWrite)
                                 For Each ent As BaseObjs.ObjectId In blockdef
                                     Dim tmpEnt As BaseObjs.Entity = trans.GetObject(ent, BaseObjs.OpenMode.ForWrite)
                                     If TypeOf (tmpEnt) Is BaseObjs.AttributeDefinition Then

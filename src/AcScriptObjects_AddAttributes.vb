@@ -257,16 +257,19 @@ Public Class AcScriptObjects_AddAttributes
                                     ' The name is recorded once its definition has been
                                     ' checked, whether or not an attribute was added. This
                                     ' keeps each definition from being handled more than once
-                                    ' per run. The lookup is case-sensitive.
+                                    ' per run (a dynamic one once per anonymous state, whose
+                                    ' check then finds the tag). The lookup is case-sensitive.
                                     If (Not stCol.Contains(blk.Name)) Then 'die Blockdefinition wurde noch nicht bearbeitet
 
                                         'kontrollieren, ob es das entsprechende Attribut bereits gibt, dann müssen wir es hier nicht anlegen
                                         Dim archit As Boolean = False
                                         ' The definition is opened for write because a new
-                                        ' attribute definition may be appended to it.
-                                        Dim tblk As BlockTableRecord = ta.GetObject(blk.BlockTableRecord, OpenMode.ForWrite)
+                                        ' attribute definition may be appended to it; for a
+                                        ' dynamic placement it is the dynamic definition, not
+                                        ' the anonymous state that is rebuilt from it.
+                                        Dim tblk As BlockTableRecord = ta.GetObject(blk.DynamicBlockTableRecord, OpenMode.ForWrite)
                                         For Each bid As ObjectId In tblk
-                                            Dim bobj As Autodesk.AutoCAD.DatabaseServices.Entity = ta.GetObject(bid, OpenMode.ForWrite)
+                                            Dim bobj As Autodesk.AutoCAD.DatabaseServices.Entity = ta.GetObject(bid, OpenMode.ForRead)
                                             If (TypeOf bobj Is Autodesk.AutoCAD.DatabaseServices.AttributeDefinition) Then
                                                 Dim bAtt As AttributeDefinition = CType(bobj, AttributeDefinition)
                                                 ' Tags are compared without regard to case, so "NR"

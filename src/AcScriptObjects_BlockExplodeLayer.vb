@@ -221,6 +221,8 @@ Public Class AcScriptObjects_BlockExplodeLayer
                                     TrAct.AddNewlyCreatedDBObject(oNewText, True)
                                 End If
                             End If
+                            ' The definition's copy is not appended, so it is freed here.
+                            oTestBlkAttDef.Dispose()
                         Else
                             ' konnte kein AttributText sein und wird hinzugefügt
                             If pSetLayerFromBlk Then

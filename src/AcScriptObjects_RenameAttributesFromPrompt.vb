@@ -207,9 +207,14 @@ Public Class AcScriptObjects_RenameAttributesFromPrompt
                                     'Attributname muss sich geändert haben
                                     If attDEF.Tag = "*" Then
                                         strNewAttTag = getAttTagNew(attDEF.Prompt)
+                                        ' A tag the block already has (also one given just before
+                                        ' from the same prompt) is not given again.
+                                        For Each idoTAG As ObjectId In tRec
+                                            If idoTAG.ObjectClass.DxfName = "ATTDEF" AndAlso CType(t.GetObject(idoTAG, OpenMode.ForRead), AttributeDefinition).Tag.ToUpper = strNewAttTag Then strNewAttTag = ""
+                                        Next
 
-                                        ' A prompt that yields no characters leaves the definition
-                                        ' tagged '*'.
+                                        ' A prompt that yields no characters, or a tag that exists,
+                                        ' leaves the definition tagged '*'.
                                         If strNewAttTag.Length > 0 Then
                                             ' The definition is opened for write only when a tag
                                             ' actually changes.
@@ -218,7 +223,7 @@ Public Class AcScriptObjects_RenameAttributesFromPrompt
                                         End If
                                         ' The key is the position among the '*' definitions that
                                         ' insertions carry (0, 1, 2, ...; constant ones have no
-                                        ' attribute there); "" where the prompt gives no tag.
+                                        ' attribute there); "" where the prompt gives no new tag.
                                         If Not attDEF.Constant Then dictAttTagsOld.Add(dictAttTagsOld.Count, strNewAttTag)
 
                                     End If
@@ -314,9 +319,8 @@ Public Class AcScriptObjects_RenameAttributesFromPrompt
                 Case "Ü" : strTMP = strTMP & "UE"
                 Case "ß" : strTMP = strTMP & "SS"
                 Case Else
-                    ' A whitespace character trims to "", so it never matches and is kept as it
-                    ' is.
-                    If strCHAR.Trim.IndexOfAny(CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES) >= 0 Then
+                    ' A whitespace character (trims to "") is not allowed in a tag either.
+                    If strCHAR.Trim = "" OrElse strCHAR.IndexOfAny(CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES) >= 0 Then
                         strTMP = strTMP & "_"
                     Else
                         strTMP = strTMP & strCHAR

@@ -54,6 +54,22 @@ Public Class AttributeJobsITests
         Assert.Empty(d.Entities().OfType(Of Line))
     End Sub
 
+    ' GATE: a dynamic definition with NR and OLD; its state *U1 (the same attributes) at 50,10 (104).
+    Private Shared ReadOnly Gate As String = String.Join(Lf,
+        "BlockTableRecord Name=GATE Dynamic=True", "Line StartPoint=0,0,0 EndPoint=2,0,0", "AttributeDefinition Tag=NR", "AttributeDefinition Tag=OLD",
+        "BlockTableRecord Name=*U1 DynamicBlock=GATE", "Line StartPoint=0,0,0 EndPoint=3,0,0", "AttributeDefinition Tag=NR", "AttributeDefinition Tag=OLD",
+        "BlockTableRecord Name=*Model_Space", "BlockReference Handle=104 BlockTableRecord=*U1 Position=50,10,0 DynamicProperties=""Width=3""",
+        "AttributeReference Handle=140 Tag=NR", "AttributeReference Handle=141 Tag=OLD")
+
+    <Fact> Public Sub AddAttributes_ADefinitionWithAPieceOnALockedLayer_AndTheDynamicDefinitionGetTheTag()
+        Dim d As New Drawing(Unlocked() & Lf & "BlockTableRecord Name=DOOR" & Lf & "Line StartPoint=4,4,0 EndPoint=6,4,0 Layer=LOCKED")
+        Assert.Contains("Result: True", d.Run("AddAttributes SearchBlkName=DOOR SearchLayerName=* AttTag=NO AttLayer=0"))
+        Assert.Equal({"NR", "NOTE", "ROOM", "LABEL", "NO"}, DefTags(d, "DOOR"))
+        d = New Drawing(Gate)
+        Assert.Contains("Result: True", d.Run("AddAttributes SearchBlkName=GATE SearchLayerName=* AttTag=NO AttLayer=0"))
+        Assert.Equal({"NR", "OLD", "NO"}, DefTags(d, "GATE"))
+    End Sub
+
     <Fact> Public Sub Txt2Att_CopiesTextsIntoPickedAttributesUntilCancel_AnAttDefGivesItsTag()
         Dim d As New Drawing(Unlocked())
         Dim out = d.Run("txt2Att TextRemove=True", "200" & Lf & "110" & Lf & "202" & Lf & Lf & "130" & Lf & "cancel")
@@ -70,6 +86,13 @@ Public Class AttributeJobsITests
         Assert.Equal({"ROOM", "LABEL"}, Tags(d, &H101))
         Assert.Equal({"ROOM", "LABEL"}, DefTags(d, "DOOR"))
         Assert.True(d.Layer("LOCKED").IsLocked)
+    End Sub
+
+    <Fact> Public Sub RemoveAttributes_ADynamicBlockLosesTheTagInItsDefinition()
+        Dim d As New Drawing(Gate)
+        Assert.Contains("Result: True", d.Run("RemoveAttributes SearchBlkName=GATE SearchLayerName=* AttTag=OLD"))
+        Assert.Equal({"NR"}, Tags(d, &H104))
+        Assert.Equal({"NR"}, DefTags(d, "GATE"))
     End Sub
 
     <Fact> Public Sub RenameAttributes_RenamesTheTagInTheDefinitionAndEveryReference_EqualNamesAreRefused()
@@ -90,6 +113,16 @@ Public Class AttributeJobsITests
         Assert.Equal({"FIX", "RAUMNUMMER", "*", "GROESSE"}, DefTags(d, "ROOMTAG"))
         Assert.Equal({"RAUMNUMMER", "*", "GROESSE"}, Tags(d, &H100))
         Assert.Equal({"101", "x", "20m2"}, Texts(d, &H110, &H111, &H112))
+    End Sub
+
+    <Fact> Public Sub RenameAttributesFromPrompt_ATagTheBlockHasIsNotGivenAgain_ASpaceBecomesAnUnderscore()
+        Dim d As New Drawing(String.Join(Lf, "BlockTableRecord Name=ROOMTAG",
+            "AttributeDefinition Tag=NR Prompt=x", "AttributeDefinition Tag=* Prompt=Nr", "AttributeDefinition Tag=* Prompt=""Raum Nr""", "AttributeDefinition Tag=* Prompt=""Raum Nr""",
+            "BlockTableRecord Name=*Model_Space", "BlockReference Handle=100 BlockTableRecord=ROOMTAG",
+            "AttributeReference Tag=NR", "AttributeReference Tag=*", "AttributeReference Tag=*", "AttributeReference Tag=*"))
+        Assert.Contains("Result: True", d.Run("RenameAttributesFromPrompt"))
+        Assert.Equal({"NR", "*", "RAUM_NR", "*"}, DefTags(d, "ROOMTAG"))
+        Assert.Equal({"NR", "*", "RAUM_NR", "*"}, Tags(d, &H100))
     End Sub
 
     <Fact> Public Sub AttributeCountValue_NumbersEmptyValuesOrThePickedBlocksInOrder()

@@ -75,7 +75,9 @@ Public Class CustomerJobsTests
             "BlockReference BlockTableRecord=HB_OT_D_LABEL_N Position=20,0,0",
             "AttributeReference Tag=TUER_ID TextString=T2 Position=20,0,0",
             "BlockTableRecord Name=*Model_Space",
-            "BlockReference Handle=100 BlockTableRecord=RAUM Position=100,50,0 Rotation=1.5707963267948966"))
+            "BlockReference Handle=100 BlockTableRecord=RAUM Position=100,50,0 Rotation=1.5707963267948966",
+            "LayerTableRecord Name=LOCKED IsLocked=True", "Line Handle=101 StartPoint=0,0,0 EndPoint=1,1,0 Layer=LOCKED"))
+        ' A line on a locked layer in model space is only read.
         Assert.Contains("Result: True", d.Run("DRALAZO_TuerBlkinBlk"))
         Dim copies = d.Entities().OfType(Of BlockReference).Where(Function(r) r.Name = "HB_OT_D_LABEL_N").ToList()
         Assert.Single(copies)
