@@ -237,6 +237,7 @@ Public Class AcScriptObjects_CADBLOCK_Blockstretch : Inherits CBoxBase
                             ' The commit makes this block's new scale permanent before the
                             ' next pick.
                             trans.Commit()
+                            trans.Dispose()
 
                             'neuen Zeichenvorgang initiieren
                             ret = Nothing

@@ -338,11 +338,10 @@ Imports TORTERIO.CBox.CBoxToolsCAD.CBoxConstants
         If Filterstr <> String.Empty Then
             Dim arr() As String = Filterstr.Split(";".ToCharArray)
             For Each fil As String In arr
-                ' Only the value is upper-cased. Letters in a pattern therefore match only
-                ' when written in upper case. An empty entry, as from ";;", matches only an
-                ' empty code. When no pattern matches, the function ends without Return and
-                ' yields False.
-                If val.ToUpper Like fil Then
+                ' Both sides are upper-cased, so letters in a pattern match in either case.
+                ' An empty entry, as from ";;", matches only an empty code. When no pattern
+                ' matches, the function ends without Return and yields False.
+                If val.ToUpper Like fil.ToUpper Then
                     Return True
                 End If
             Next

@@ -165,8 +165,8 @@ Public Class AcScriptObjects_CADDIV_PolyVertexAdd
 			' vertex.
 			Dim EntID As Curve = TORTERIOAcadConn.TORTERIOAcTools.selectSingleCurve(trAct, AcadDoc, zeilu, OpenMode.ForRead, False)
 			' Each loop pass adds one vertex. The loop ends when VertexAdd returns False because
-			' the point prompt was not accepted or an error was logged. With no selection nothing
-			' is committed and True is still returned.
+			' the point prompt or the drag was not accepted or an error was logged. With no
+			' selection nothing is committed and True is still returned.
 			If EntID IsNot Nothing Then
                 Do While VertexAdd(trAct, AcadDoc, EntID)
                     ' Redraws so the previous insertion is visible before the next pick.
@@ -197,8 +197,8 @@ Public Class AcScriptObjects_CADDIV_PolyVertexAdd
     End Function
 
     ''' <summary>
-    ''' Returns True after inserting one vertex, and False when the point prompt is not accepted or
-    ''' any step throws. Errors are logged, not rethrown.
+    ''' Returns True after inserting one vertex, and False when the point prompt or the drag is not
+    ''' accepted or any step throws. Errors are logged, not rethrown.
     ''' </summary>
     Public Shared Function VertexAdd(ByRef TrAct As Transaction,
                                             ByRef AcadDoc As Document,
@@ -259,7 +259,8 @@ Public Class AcScriptObjects_CADDIV_PolyVertexAdd
 
                 Dim jig As New myJig(PLnew)
 
-                acEd.Drag(jig)
+                ' Escape during the drag inserts nothing and ends the loop.
+                If acEd.Drag(jig).Status <> PromptStatus.OK Then Return False
 
                 ' Needed because the curve was opened ForRead; after the first upgrade it stays
                 ' write-enabled for the rest of the run.
@@ -267,9 +268,10 @@ Public Class AcScriptObjects_CADDIV_PolyVertexAdd
                     PL.UpgradeOpen()
                 End If
 
-                ' Bulge 0 makes both new segments straight; the new vertex takes the segment's end
-                ' width as its start and end width.
+                ' Bulge 0 on the new vertex and on the one before it makes both new segments
+                ' straight; the new vertex takes the segment's end width as its start and end width.
                 PL.AddVertexAt(gripIndex, PntP2d, 0, BogenAkt, BogenAkt)
+                PL.SetBulgeAt(gripIndex - 1, 0)
 
                 ' The vertex is inserted at the picked point, then moved to where the drag left
                 ' vertex 1 of the preview.

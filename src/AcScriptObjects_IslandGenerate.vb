@@ -85,8 +85,8 @@ Public Class AcScriptObjects_IslandGenerate
         Dim editDoc As DocumentLock = Nothing
         Try
             Try
-                ' Errors inside GenIslandByLayers are reported there and not rethrown, so this
-                ' handler sees only failures of the transaction, lock or commit.
+                ' Errors inside GenIslandByLayers are reported there and rethrown, so nothing of
+                ' a failed run is committed.
                 ta = AcadDoc.Database.TransactionManager.StartTransaction
                 editDoc = AcadDoc.LockDocument
                 GenIslandByLayers(AcadDoc, ta, pOuterLayer, pInnerLayer)
@@ -123,7 +123,8 @@ Public Class AcScriptObjects_IslandGenerate
             polyset = getSelectionSet(edit, outerlayer, True, False, "")
             edit = acaddoc.Editor
 
-            boundset = getSelectionSet(edit, innerlayer, True, False, "")
+            ' A blank inner layer takes the curves of every layer.
+            boundset = getSelectionSet(edit, If(innerlayer = "", "*", innerlayer), True, False, "")
 
             ' Opened for write because GenIslands erases the original outlines and small islands.
             Outers = SelectionSet_to_DBObjectCollection(polyset, ta, OpenMode.ForWrite)
@@ -172,9 +173,9 @@ Public Class AcScriptObjects_IslandGenerate
                             If (TypeOf ent Is Curve) Then
                                 Dim newC As New TORTERIOCurve(ent, pSegmentTolerance)
                                 ' Layer names compare case-insensitively; a curve on a layer named
-                                ' for both lists lands in both.
+                                ' for both lists lands in both. A blank inner layer takes every curve.
                                 If ent.Layer.ToLower = outerlayer.ToLower Then OuterCurves.Add(newC)
-                                If ent.Layer.ToLower = innerlayer.ToLower Then InnerCurves.Add(newC)
+                                If innerlayer = "" OrElse ent.Layer.ToLower = innerlayer.ToLower Then InnerCurves.Add(newC)
                             End If
                         Next
 
@@ -198,6 +199,7 @@ Public Class AcScriptObjects_IslandGenerate
 
         Catch ex As System.Exception
             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler beim Insel verbinden", "genIslandByLayers", ex, MsgTypes.Exception, False, Nothing)
+            Throw
         End Try
     End Sub
 
@@ -208,6 +210,8 @@ Public Class AcScriptObjects_IslandGenerate
         ' SortBySize empties the list it is given and returns Nothing for an empty or Nothing
         ' list, so its result must always be assigned back.
         outerents = SortBySize(outerents)
+        ' FilterCurves gives Nothing when the inner layer holds no curves.
+        If innerents Is Nothing Then innerents = New List(Of TORTERIOCurve)
 
         Dim currOuter As TORTERIOCurve
 
@@ -509,7 +513,8 @@ Public Class AcScriptObjects_IslandGenerate
             For Each C As TORTERIOCurve In islands
                 Dim dist As Double = C.tempdouble
 
-                If dist < minDist Then
+                ' An island every connection of which cuts the outline (MaxValue) still comes last.
+                If dist < minDist OrElse shortestCur Is Nothing Then
                     minDist = dist
                     shortestCur = C
                 End If

@@ -505,6 +505,11 @@ Public Class AcScriptObjects__BoundaryByBlock
 
 
                 Catch ex As Exception
+                    If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Flächenfilter der Umgrenzung.", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                    Else
+                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error filtering the boundary by area.", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                    End If
                 Finally
                     If Not AcTrans Is Nothing Then
                         AcTrans.Dispose()

@@ -76,6 +76,21 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             CheckWrite()
             If Not Ids.Contains(id) Then Ids.Add(id)
         End Sub
+        ''' <summary>The group's name: its key in the group dictionary.</summary>
+        Public ReadOnly Property Name As String
+            Get
+                Return DirectCast(OwnerObj, DBDictionary).NameAt(ObjectId)
+            End Get
+        End Property
+        ''' <summary>The entities in the drawing file: their handles, "#100;#101".</summary>
+        <Dwg> Friend Property Entities As String
+            Get
+                Return String.Join(";", GetAllEntityIds().Select(Function(i) "#" & i.Handle.ToString()))
+            End Get
+            Set(value As String)
+                Ids = value.Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(h) Db.GetObjectId(False, New Handle(Convert.ToInt64(h.TrimStart("#"c), 16)), 0)).ToList()
+            End Set
+        End Property
     End Class
 
     Partial Public MustInherit Class DBObject

@@ -126,6 +126,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 ElseIf t Is GetType(MLeaderStyle) Then
                     Dim dict = DirectCast(db.MLeaderStyleDictionaryId.Obj, DBDictionary)
                     If dict.Contains(name) Then o = dict.GetAt(name).Obj Else o = New MLeaderStyle With {.Name = name} : dict.SetAt(name, o)
+                ElseIf t Is GetType(Group) Then
+                    o = New Group : DirectCast(db.GroupDictionaryId.Obj, DBDictionary).SetAt(name, o)
                 ElseIf t Is GetType(Layout) Then
                     ' a layout of the same name, or the one of the same block, is changed
                     o = db.Objects.OfType(Of Layout).FirstOrDefault(Function(l) l.LayoutName.Equals(get1("LayoutName"), StringComparison.OrdinalIgnoreCase) OrElse DirectCast(l.BlockTableRecordId.Obj, BlockTableRecord).Name.Equals(get1("BlockTableRecord"), StringComparison.OrdinalIgnoreCase))
@@ -174,7 +176,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Private Shared Function ObjectLine(db As Database, o As Object) As String
             Dim sb As New Text.StringBuilder(If(TypeOf o Is Database, "Database Version=" & DirectCast(o, Database).Version.ToString(), o.GetType().Name))
-            If TypeOf o Is SymbolTableRecord OrElse TypeOf o Is MLeaderStyle Then sb.Append(" Name=" & Quote(CallByName(o, "Name", CallType.Get)))
+            If TypeOf o Is SymbolTableRecord OrElse TypeOf o Is MLeaderStyle OrElse TypeOf o Is Group Then sb.Append(" Name=" & Quote(CallByName(o, "Name", CallType.Get)))
             If TypeOf o Is DBObject Then sb.Append(" Handle=" & DirectCast(o, DBObject).Handle.ToString())
             For Each p In Props(o.GetType()).Where(Function(x) x.Name <> "Name")
                 Dim key = If(p.Name.EndsWith("Id") AndAlso p.GetCustomAttribute(Of DwgAttribute)(True).Table <> "", p.Name.Substring(0, p.Name.Length - 2), p.Name)
@@ -209,6 +211,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Next
             Next
             For Each l In db.Objects.OfType(Of Layout).Where(live) : lines.Add(ObjectLine(db, l)) : Next
+            For Each g In db.Objects.OfType(Of Group).Where(live) : lines.Add(ObjectLine(db, g)) : Next
             Dim dir = IO.Path.GetDirectoryName(IO.Path.GetFullPath(path))
             If Not IO.Directory.Exists(dir) Then Throw New Exception(ErrorStatus.FileNotFound, dir)
             IO.File.WriteAllLines(path, lines)

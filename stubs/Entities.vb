@@ -470,6 +470,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function GetBulgeAt(index As Integer) As Double
             Return Vertices(index).Bulge
         End Function
+        Public Sub SetBulgeAt(index As Integer, bulge As Double)
+            CheckWrite()
+            Dim v = Vertices(index)
+            v.Bulge = bulge
+            Vertices(index) = v
+        End Sub
         Public Function GetStartWidthAt(index As Integer) As Double
             Return Vertices(index).StartWidth
         End Function

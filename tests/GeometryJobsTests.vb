@@ -71,9 +71,25 @@ Public Class GeometryJobsTests
         Assert.Equal(17, k.NumberOfVertices)
     End Sub
 
+    <Fact> Public Sub IslandGenerate_ABlankInnerLayerJoinsTheIslandsOfEveryLayer()
+        For Each groups In {"", " UseGroups=True"}
+            Dim d As New Drawing(Islands & Lf & "Group Name=G1 Entities=#100;#101;#102")
+            Assert.Contains("Result: True", d.Run("IslandGenerate OuterLayer=OUT InnerLayer= MaxSize_DeleteIsland=2" & groups))
+            Assert.Equal(400 - 6 - 1, d.Entities().OfType(Of Polyline).Single(Function(p) p.Layer = "OUT").Area, 6)
+        Next
+    End Sub
+
+    <Fact> Public Sub IslandGenerate_AnErrorInOneGroupCommitsNothing()
+        ' The second group's one-vertex polyline fails the run after the first group is joined.
+        Dim d As New Drawing(Islands & Lf & "Polyline Handle=104 VertexList=30,0;40,0;40,10;30,10 Closed=True Layer=OUT" & Lf & "Polyline Handle=105 VertexList=35,5 Layer=IN" & Lf &
+                             "Group Name=G1 Entities=#100;#101;#102" & Lf & "Group Name=G2 Entities=#104;#105")
+        Assert.Contains("Result: False", d.Run("IslandGenerate OuterLayer=OUT InnerLayer=IN UseGroups=True MaxSize_DeleteIsland=2"))
+        Assert.Equal(5, d.Entities().Count)
+    End Sub
+
     <Fact> Public Sub IslandGenerate_WithoutInnerCurvesLeavesTheOutline()
         Dim d As New Drawing(Islands)
-        Assert.Contains("Fehler beim Insel verbinden", d.Run("IslandGenerate OuterLayer=OUT InnerLayer=NONE"))
+        Assert.Contains("Result: True", d.Run("IslandGenerate OuterLayer=OUT InnerLayer=NONE"))
         Assert.Equal(3, d.Entities().Count)
     End Sub
 
@@ -94,6 +110,17 @@ Public Class GeometryJobsTests
         Dim d As New Drawing(Square)
         Assert.Contains("Result: True", d.Run("CADDIV_PolyVertexAdd", "100" & Lf & "10,5" & Lf & "12,5" & Lf & Lf))
         Assert.Equal("0,0;10,0;12,5;10,10;0,10", Vertices(d.Entities().OfType(Of Polyline).Single()))
+        ' Escape during the drag adds nothing.
+        d.Run("CADDIV_PolyVertexAdd", "100" & Lf & "10,5" & Lf & "cancel" & Lf)
+        Assert.Equal("0,0;10,0;10,10;0,10", Vertices(d.Entities().OfType(Of Polyline).Single()))
+    End Sub
+
+    <Fact> Public Sub PolyVertexAdd_IntoAnArcSegmentGivesTwoStraightSegments()
+        Dim d As New Drawing("Polyline Handle=100 VertexList=0,0;10,0,1;10,10;0,10")
+        d.Run("CADDIV_PolyVertexAdd", "100" & Lf & "15,5" & Lf & "16,5" & Lf & Lf)
+        Dim p = d.Entities().OfType(Of Polyline).Single()
+        Assert.Equal("0,0;10,0;16,5;10,10;0,10", Vertices(p))
+        Assert.Equal({0.0, 0.0}, {p.GetBulgeAt(1), p.GetBulgeAt(2)})
     End Sub
 
     <Fact> Public Sub PolyVertexAdd_OnTheClosingSegmentOfAClosedPolyline()
