@@ -6,7 +6,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Partial Public Module CBoxToolsCAD
 
     ''' <summary>The property grid's converters and editors named in the script objects' attributes.</summary>
-    Partial Public Class CBoxTypeConverters
+    Public Class CBoxTypeConverters
 
         ''' <summary>Editor of a file name: an open-file dialog with the Filter of the kind of file.</summary>
         Public MustInherit Class FileSelectTypeEditor

@@ -44,7 +44,7 @@ Namespace Global.TORTERIO.TORTERIOTools
     End Class
 
     ''' <summary>String helpers.</summary>
-    Partial Public Class TORTERIOString
+    Public Class TORTERIOString
 
         ''' <summary>How often Part occurs in Text (non-overlapping); 0 for an empty Part.</summary>
         Public Shared Function TORTERIO_CharCount(ByVal Text As String, ByVal Part As String) As Integer
