@@ -122,8 +122,7 @@ Public Class AttributeJobsIITests
         Assert.Equal({"DOOR__$$Width_$_0.9", "DOOR__$$Width_$_1.2", "DOOR__$$Width_$_0.9"}, names)
         Assert.False(Obj(Of BlockReference)(d, &H100).IsDynamicBlock)
         Assert.Equal({New Point3d(0.9, 0, 0)}, d.Entities("DOOR__$$Width_$_0.9").OfType(Of Line).Select(Function(l) l.EndPoint))
-        Dim att = Obj(Of AttributeReference)(d, &H110)
-        Assert.Equal("0.9", att.getTextWithFieldCodes())
+        Assert.Equal("0.9", Obj(Of AttributeReference)(d, &H110).getTextWithFieldCodes())
     End Sub
 
     <Fact> Public Sub DelDoubleBlks_KeepsOneBlockOfEachPoint()
