@@ -95,8 +95,7 @@ Public Class GeometryJobsTests
 
     <Fact> Public Sub CombinePolys_JoinsTheNearestVerticesOuterClockwiseInnerAnticlockwise()
         Dim sq = Function(x As Double, y As Double, s As Double) New Point3dCollection({New Point3d(x, y, 0), New Point3d(x + s, y, 0), New Point3d(x + s, y + s, 0), New Point3d(x, y + s, 0), New Point3d(x, y, 0)})
-        Dim r = TORTERIO.CBox.mmath.CombinePolys(sq(0, 0, 10), sq(6, 6, 2))
-        Dim pts = r.Cast(Of Point3d).Select(Function(p) p.X & "," & p.Y).ToArray()
+        Dim pts = TORTERIO.CBox.mmath.CombinePolys(sq(0, 0, 10), sq(6, 6, 2)).Cast(Of Point3d).Select(Function(p) p.X & "," & p.Y).ToArray()
         Assert.Equal({"0,0", "0,10", "10,10", "8,8", "6,8", "6,6", "8,6", "8,8", "10,10", "10,0", "0,0"}, pts)
     End Sub
 
