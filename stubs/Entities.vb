@@ -237,8 +237,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property DrawOrderTableId As ObjectId
             Get
                 If DrawOrder.IsNull Then
-                    Dim t As New DrawOrderTable
-                    DrawOrder = Db.AddObject(t, Me)
+                    DrawOrder = Db.AddObject(New DrawOrderTable, Me)
                 End If
                 Return DrawOrder
             End Get
