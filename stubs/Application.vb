@@ -162,7 +162,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Friend Function RunInput() As Boolean
             Dim ran = False
             While pInput <> ""
-                Dim i = pInput.IndexOfAny({ChrW(13), ChrW(10), ChrW(3), ChrW(27)})
+                Dim i = pInput.IndexOfAny({ControlChars.Cr, ControlChars.Lf, ChrW(3), ChrW(27)})
                 If i < 0 Then Exit While
                 Dim line = pInput.Substring(0, i), ends = pInput(i)
                 pInput = pInput.Substring(i + 1)
