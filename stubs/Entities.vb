@@ -923,7 +923,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If table.Has(newBlockName) Then Throw New Exception(ErrorStatus.DuplicateRecordName, newBlockName)
             Dim src = DirectCast(pBlock.Obj, BlockTableRecord)
             Dim n = DirectCast(src.Clone(), BlockTableRecord)
-            n.Entities = New List(Of ObjectId) : n.DrawOrder = ObjectId.Null : n.Dynamic = False : n.DynamicBlockId = ObjectId.Null
+            n.Dynamic = False : n.DynamicBlockId = ObjectId.Null
             n.Name = newBlockName
             Db.AddObject(n, table)
             Db.WblockCloneObjects(New ObjectIdCollection(src), n.ObjectId, New IdMapping, DuplicateRecordCloning.Ignore, False)

@@ -109,7 +109,6 @@ Namespace Autodesk.AutoCAD.Colors
         None = 200
     End Enum
 
-    ''' <summary>A colour: ByLayer, ByBlock, an index colour (1-255) or true colour.</summary>
     ''' <summary>Reads a colour from its text ("ByLayer", "ByBlock", "1".."255", "r,g,b").</summary>
     Public Class ColorTextConverter
         Inherits ComponentModel.TypeConverter
@@ -121,6 +120,7 @@ Namespace Autodesk.AutoCAD.Colors
         End Function
     End Class
 
+    ''' <summary>A colour: ByLayer, ByBlock, an index colour (1-255) or true colour.</summary>
     <Serializable(), ComponentModel.TypeConverter(GetType(ColorTextConverter))> Public Class Color
         Public ReadOnly Property ColorMethod As ColorMethod
         Public ReadOnly Property ColorIndex As Short
