@@ -44,8 +44,8 @@ Public Class AcScriptObjects_BreakCrossingLines
             '
             pBreakHierarchieList = New SortedList(Of Integer, BreakHierarchieItem)()
             '
-            Dim abc As Integer = 1
-            Dim kine As Integer, cutConfig As String
+            Dim nextKey As Integer = 1
+            Dim tokIdx As Integer, cutConfig As String
             cutConfig = ConfigStr.Trim()
 
             ' Trailing semicolons are stripped so that "A;H;" does not leave an empty last token
@@ -59,32 +59,31 @@ Public Class AcScriptObjects_BreakCrossingLines
             Dim cfg() As String = cutConfig.ToUpper().Replace(",", ";").Split(";"c)
             ' Tokens are read in fixed pairs of layer and direction. One missing token shifts
             ' every later pair: "A;B;H" gives the pairs (A,B) and (H,""), and both are rejected.
-            For kine = LBound(cfg) To UBound(cfg) Step 2
+            For tokIdx = LBound(cfg) To UBound(cfg) Step 2
                 '
                 Dim Item As New BreakHierarchieItem
-                Item.pID = abc
-                Item.pLayerU = cfg(kine).Trim().ToUpper()
+                Item.pID = nextKey
+                Item.pLayerU = cfg(tokIdx).Trim().ToUpper()
                 ' Only "*" or "?" switches a layer to Like matching. Once it does, "#" and "[...]"
                 ' in the name also act as pattern characters.
                 If (Item.pLayerU.Contains("*") OrElse Item.pLayerU.Contains("?")) Then Item.pLayerContainsWildChar = True
-                Dim horOrVert As String = If(kine + 1 <= UBound(cfg), cfg(kine + 1).Trim(), "")
+                Dim horOrVert As String = If(tokIdx + 1 <= UBound(cfg), cfg(tokIdx + 1).Trim(), "")
                 '
                 Select Case horOrVert
                     Case "H"
                         Item.pVertical = False
-                        ' abc only advances for accepted entries, so keys stay 1..n with no gaps
+                        ' nextKey only advances for accepted entries, so keys stay 1..n with no gaps
                         ' and Add never meets a duplicate key.
-                        pBreakHierarchieList.Add(abc, Item)
-                        abc += 1
+                        pBreakHierarchieList.Add(nextKey, Item)
+                        nextKey += 1
                     Case "V"
                         Item.pVertical = True
-                        pBreakHierarchieList.Add(abc, Item)
-                        abc += 1
+                        pBreakHierarchieList.Add(nextKey, Item)
+                        nextKey += 1
                     ' A bad pair is reported and skipped, and parsing goes on with the next pair.
                     Case Else
                         'ein ERROR
-                        Dim tmp As String = cfg(kine)
-                        TORTERIOMessaging.MessageAdd2("Error in list of Break-LayerHierarchy (near '" & tmp & "') / Fehler in Liste der Bruch-Layer-Hierarchie.", Nothing, TORTERIOMessaging.MsgTypes.Any, False, Nothing)
+                        TORTERIOMessaging.MessageAdd2("Error in list of Break-LayerHierarchy (near '" & cfg(tokIdx) & "') / Fehler in Liste der Bruch-Layer-Hierarchie.", Nothing, TORTERIOMessaging.MsgTypes.Any, False, Nothing)
                 End Select
                 '
             Next
