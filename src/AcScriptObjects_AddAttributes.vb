@@ -262,7 +262,7 @@ Public Class AcScriptObjects_AddAttributes
                                     If (Not stCol.Contains(blk.Name)) Then 'die Blockdefinition wurde noch nicht bearbeitet
 
                                         'kontrollieren, ob es das entsprechende Attribut bereits gibt, dann müssen wir es hier nicht anlegen
-                                        Dim archit As Boolean = False
+                                        Dim attExists As Boolean = False
                                         ' The definition is opened for write because a new
                                         ' attribute definition may be appended to it; for a
                                         ' dynamic placement it is the dynamic definition, not
@@ -276,11 +276,11 @@ Public Class AcScriptObjects_AddAttributes
                                                 ' and "nr" count as the same attribute and no second
                                                 ' definition is created.
                                                 If (bAtt.Tag.ToLower = pAttTag.ToLower) Then
-                                                    archit = True
+                                                    attExists = True
                                                 End If
                                             End If
                                         Next
-                                        If (Not archit) Then 'das Attribut gibt es noch nicht, wir müssen es anlegen
+                                        If (Not attExists) Then 'das Attribut gibt es noch nicht, wir müssen es anlegen
                                             Dim brattdef As New Autodesk.AutoCAD.DatabaseServices.AttributeDefinition()
                                             brattdef.Tag = pAttTag
                                             brattdef.LayerId = neuLayerId
