@@ -294,7 +294,7 @@ Imports TORTERIO.TORTERIOAcadConn
                                         ' read data
                                         mOLEDBCONSTR = pOleDbConnStr & mPath & ";"
                                     Else
-                                        mOLEDBCONSTR = CStr("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=") & mPath & ";Jet OLEDB:Engine Type=4"
+                                        mOLEDBCONSTR = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & mPath & ";Jet OLEDB:Engine Type=4"
                                     End If
 
                                     Dim mConn As ADODB.Connection = Nothing
@@ -463,7 +463,7 @@ Imports TORTERIO.TORTERIOAcadConn
         If mMDBFN.ToUpper.EndsWith("ACCDB") Then
             mCONNSTR = pOleDbConnStr & mMDBFN & ";"
         Else
-            mCONNSTR = CStr("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=") & mMDBFN & ";Jet OLEDB:Engine Type=4"
+            mCONNSTR = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & mMDBFN & ";Jet OLEDB:Engine Type=4"
         End If
 
         ' delete file if desired
