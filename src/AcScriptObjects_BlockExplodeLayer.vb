@@ -298,42 +298,41 @@ Public Class AcScriptObjects_BlockExplodeLayer
 
         If AttRef.IsMTextAttribute Then
             ' MText-Attribut: das MText-Objekt direkt klonen
-            txtEnt = CType(CType(AttRef.MTextAttribute, RXObject).Clone, Entity)
+            txtEnt = CType(AttRef.MTextAttribute.Clone, Entity)
         Else
             ' DBText: Eigenschaften eins nach dem anderen übernehmen
             Dim oNewText As New DBText
-            ' AttributeReference derives from DBText, so these casts always succeed.
-            oNewText.TextString = CType(AttRef, DBText).TextString
+            oNewText.TextString = AttRef.TextString
             ' Defaults are applied before the copies below. Called later, they would reset
             ' layer, color, linetype and the other copied properties to the drawing's current
             ' settings.
             oNewText.SetDatabaseDefaults(AttRef.Database)
-            oNewText.Thickness = CType(AttRef, DBText).Thickness
+            oNewText.Thickness = AttRef.Thickness
             oNewText.LayerId = AttRef.LayerId
             oNewText.Color = AttRef.Color
             oNewText.LinetypeId = AttRef.LinetypeId
             oNewText.LineWeight = AttRef.LineWeight
             oNewText.Transparency = AttRef.Transparency
 
-            oNewText.Height = CType(AttRef, DBText).Height
-            oNewText.Rotation = CType(AttRef, DBText).Rotation
-            oNewText.Oblique = CType(AttRef, DBText).Oblique
-            oNewText.TextStyleId = CType(AttRef, DBText).TextStyleId
-            oNewText.IsMirroredInX = CType(AttRef, DBText).IsMirroredInX
-            oNewText.IsMirroredInY = CType(AttRef, DBText).IsMirroredInY
+            oNewText.Height = AttRef.Height
+            oNewText.Rotation = AttRef.Rotation
+            oNewText.Oblique = AttRef.Oblique
+            oNewText.TextStyleId = AttRef.TextStyleId
+            oNewText.IsMirroredInX = AttRef.IsMirroredInX
+            oNewText.IsMirroredInY = AttRef.IsMirroredInY
 
 
             ' Justification is copied before the position, because for any mode other than
             ' left-baseline a DBText is placed by its alignment point rather than its
             ' position.
-            oNewText.HorizontalMode = CType(AttRef, DBText).HorizontalMode
-            oNewText.VerticalMode = CType(AttRef, DBText).VerticalMode
+            oNewText.HorizontalMode = AttRef.HorizontalMode
+            oNewText.VerticalMode = AttRef.VerticalMode
 
             Dim TextPosPt As Point3d = getTextPositionPoint(AttRef)
             setPositionPoint(oNewText, TextPosPt)
 
-            oNewText.Normal = CType(AttRef, DBText).Normal
-            oNewText.WidthFactor = CType(AttRef, DBText).WidthFactor
+            oNewText.Normal = AttRef.Normal
+            oNewText.WidthFactor = AttRef.WidthFactor
 
             txtEnt = oNewText
         End If
@@ -347,8 +346,7 @@ Public Class AcScriptObjects_BlockExplodeLayer
             txtEnt.LinetypeId = SourceBlkRef.LinetypeId
         End If
 
-        ' -2 is LineWeight.ByBlock.
-        If CInt(AttRef.LineWeight) = -2 Then
+        If AttRef.LineWeight = LineWeight.ByBlock Then
             txtEnt.LineWeight = SourceBlkRef.LineWeight
         End If
 
