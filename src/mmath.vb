@@ -391,8 +391,7 @@ Module mmath
         Next Cnt
         ' Closing step from the last vertex back to the first. For an outline already closed it
         ' adds 0, so open and closed input agree.
-        Dim sum As Double = WinkelS - WinkelN
-        Summand = sum
+        Summand = WinkelS - WinkelN
         If Summand <= PINeg Then
             Summand += PI2
         ElseIf Summand > Math.PI Then
@@ -452,8 +451,7 @@ Module mmath
         Return False
     End Function
     Public Function Polarpoint(ByVal P As Point3d, ByVal w As Double, ByVal d As Double) As Point3d
-        Dim gp As Point3d = New Point3d(P.X + Math.Cos(w) * d, P.Y + Math.Sin(w) * d, 0)
-        Return gp
+        Return New Point3d(P.X + Math.Cos(w) * d, P.Y + Math.Sin(w) * d, 0)
     End Function
     Public Function PointOnLine(ByVal g1 As Point3d, ByVal g2 As Point3d, ByVal Pnt As Point3d) As Boolean
         If CmpBE(g1.X, g2.X, Pnt.X) AndAlso CmpBE(g1.Y, g2.Y, Pnt.Y) Then
