@@ -675,8 +675,7 @@ Public Class AcScriptObjects_LayoutsFromModel
         End Function
 
         Private Function getPaperFormat() As String
-            Dim PaperFormat As String = pFormula_PaperFormat
-            Return PaperFormat
+            Return pFormula_PaperFormat
         End Function
 
         Private Function getScale(ByRef AcadDocDB As Database, ByRef LayoutCOM As AcadLayout) As Double
