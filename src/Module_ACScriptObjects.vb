@@ -219,10 +219,8 @@ Public Class AcScriptObjects_VELDALIX_Tools
 
                             For Each ARefIDApID As ObjectId In oEnt.AttributeCollection
                                 Dim oARefApID As AttributeReference = ts.GetObject(ARefIDApID, OpenMode.ForRead)
-                                ' The reference is cast to DBText because AttributeReference
-                                ' inherits from it; each tag is copied under the same name onto
-                                ' the new block.
-                                BlockRefSetAttValue(ts, oBRefArbPL.AttributeCollection, oARefApID.Tag, CType(oARefApID, DBText).TextString, False, False)
+                                ' Each tag is copied under the same name onto the new block.
+                                BlockRefSetAttValue(ts, oBRefArbPL.AttributeCollection, oARefApID.Tag, oARefApID.TextString, False, False)
                             Next
                             ' Written after the copy loop so that the "arbplnr" value always ends
                             ' up in "Nummer", even if the source block carries a "Nummer" tag of
@@ -602,14 +600,14 @@ Public Class AcScriptObjects_VELDALIX_LockerExpl
 
                         ' An empty compartment number means that side gets no block, so a locker
                         ' can yield zero, one or two new blocks.
-                        If oAttRefArbPlNrL IsNot Nothing AndAlso Not CType(oAttRefArbPlNrL, DBText).TextString = String.Empty Then
+                        If oAttRefArbPlNrL IsNot Nothing AndAlso Not oAttRefArbPlNrL.TextString = String.Empty Then
 
                             Dim oIDDummy As ObjectId
                             ' The new block is placed at the attribute's AlignmentPoint. This
                             ' point follows the text only when the text is not left/baseline
                             ' justified, so the attribute definitions must use another
                             ' justification.
-                            oIDDummy = insertBlockRef("LOCKER_A", btrModelSpace, CType(oAttRefArbPlNrL, DBText).AlignmentPoint, oEnt.Rotation + dDrehwinkel, New Scale3d(1, 1, 1), oLayer, True, False, AcadDoc.Database, ts)
+                            oIDDummy = insertBlockRef("LOCKER_A", btrModelSpace, oAttRefArbPlNrL.AlignmentPoint, oEnt.Rotation + dDrehwinkel, New Scale3d(1, 1, 1), oLayer, True, False, AcadDoc.Database, ts)
                             Dim oBrefDummy As BlockReference = ts.GetObject(oIDDummy, OpenMode.ForWrite)
 
                             BlockRefSetAttValue(ts, oBrefDummy.AttributeCollection, "FACHNR", BlockRefGetAttValue(ts, oEnt.AttributeCollection, "A-FACHNR"), False, False)
@@ -625,9 +623,9 @@ Public Class AcScriptObjects_VELDALIX_LockerExpl
 
                         Dim oAttRefArbPlNrR As AttributeReference = BlockRefGetAttRef(ts, oEnt.AttributeCollection, "B-FACHNR", OpenMode.ForRead)
 
-                        If oAttRefArbPlNrR IsNot Nothing AndAlso Not CType(oAttRefArbPlNrR, DBText).TextString = String.Empty Then
+                        If oAttRefArbPlNrR IsNot Nothing AndAlso Not oAttRefArbPlNrR.TextString = String.Empty Then
                             Dim oIDDummy As ObjectId
-                            oIDDummy = insertBlockRef("LOCKER_B", btrModelSpace, CType(oAttRefArbPlNrR, DBText).AlignmentPoint, oEnt.Rotation + dDrehwinkel, New Scale3d(1, 1, 1), oLayer, True, False, AcadDoc.Database, ts)
+                            oIDDummy = insertBlockRef("LOCKER_B", btrModelSpace, oAttRefArbPlNrR.AlignmentPoint, oEnt.Rotation + dDrehwinkel, New Scale3d(1, 1, 1), oLayer, True, False, AcadDoc.Database, ts)
                             Dim oBrefDummy As BlockReference = ts.GetObject(oIDDummy, OpenMode.ForWrite)
 
                             BlockRefSetAttValue(ts, oBrefDummy.AttributeCollection, "FACHNR", BlockRefGetAttValue(ts, oEnt.AttributeCollection, "B-FACHNR"), False, False)
