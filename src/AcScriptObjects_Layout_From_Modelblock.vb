@@ -245,9 +245,7 @@ Public Class AcScriptObjects_Layout_From_Modelblock
                     ' on, whether or not the layout block has that tag.
                     For Each attId As ObjectId In Modelblock.AttributeCollection
                         Dim tr As AttributeReference = ta.GetObject(attId, OpenMode.ForRead)
-                        ' AttributeReference derives from DBText, so the value is read through
-                        ' TextString.
-                        TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(ta, bR.AttributeCollection, tr.Tag, CType(tr, DBText).TextString)
+                        TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(ta, bR.AttributeCollection, tr.Tag, tr.TextString)
                     Next
                 End If
             Next
@@ -274,7 +272,7 @@ Public Class AcScriptObjects_Layout_From_Modelblock
                 ' Locked viewports are skipped by the search above, so this viewport will not be
                 ' picked as the template viewport if the layout is processed again.
                 mVpWithCorrectOrientation.Locked = True
-                CType(mVpWithCorrectOrientation, Entity).LayerId = DirectCast(vPort, Entity).LayerId
+                mVpWithCorrectOrientation.LayerId = vPort.LayerId
                 ' Block rotation is in radians; twisting the view by its negative turns the
                 ' block's own axis horizontal on the sheet.
                 mVpWithCorrectOrientation.TwistAngle = -1 * Modelblock.Rotation
