@@ -244,8 +244,8 @@ Public Class AcScriptObjects_Layout_From_Modelblock
                     ' Attributes are matched by tag. Every attribute of the model block is passed
                     ' on, whether or not the layout block has that tag.
                     For Each attId As ObjectId In Modelblock.AttributeCollection
-                        Dim tr As AttributeReference = ta.GetObject(attId, OpenMode.ForRead)
-                        TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(ta, bR.AttributeCollection, tr.Tag, tr.TextString)
+                        Dim attRef As AttributeReference = ta.GetObject(attId, OpenMode.ForRead)
+                        TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(ta, bR.AttributeCollection, attRef.Tag, attRef.TextString)
                     Next
                 End If
             Next
@@ -479,12 +479,12 @@ Public Class AcScriptObjects_Layout_From_Modelblock
                         btn.Text = "Select Viewport"
                     End If
                     btn.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
-                    Dim pCancel = pTextEditForm.Controls("cmdOK")
+                    Dim pOK = pTextEditForm.Controls("cmdOK")
                     ' The new button sits at the left edge, level with the form's "cmdOK" control
                     ' and the same height.
-                    btn.Location = New System.Drawing.Point(2, pCancel.Location.Y)
-                    btn.Size = New System.Drawing.Size(180, pCancel.Height)
-                    btn.Font = pCancel.Font
+                    btn.Location = New System.Drawing.Point(2, pOK.Location.Y)
+                    btn.Size = New System.Drawing.Size(180, pOK.Height)
+                    btn.Font = pOK.Font
                     btn.FlatStyle = FlatStyle.Flat
                     pTextEditForm.Controls.Add(btn)
                 End If
