@@ -188,11 +188,11 @@ Public Class AcScriptObjects_CADDIV_LayerViewportOverride
                             'check for current space being a viewport
                             If AcVPId.IsValid = True AndAlso AcVPId.ObjectClass.DxfName = "VIEWPORT" Then
                                 'add layers relevant for object
-                                For Each personID As ObjectId In objSelSet.GetObjectIds
+                                For Each objID As ObjectId In objSelSet.GetObjectIds
                                     ' Erased or invalid ids are skipped, so GetObject is never
                                     ' called on them.
-                                    If personID.IsValid = True AndAlso personID.IsErased = False Then
-                                        Dim ent As Entity = acTransx.GetObject(personID, OpenMode.ForRead)
+                                    If objID.IsValid = True AndAlso objID.IsErased = False Then
+                                        Dim ent As Entity = acTransx.GetObject(objID, OpenMode.ForRead)
                                         ' Keyed by layer name, so picking many objects on one
                                         ' layer yields one entry. The first layer id seen for
                                         ' a name is kept.
