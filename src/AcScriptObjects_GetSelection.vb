@@ -241,9 +241,8 @@ Imports Autodesk.AutoCAD.ApplicationServices.Core.Application
                     ' why the optional visibility filter below exists.
                     objSelResult = AcadDoc.Editor.SelectAll(SelFil)
 
-                    ' 5100 is PromptStatus.OK. A cancelled or empty result falls through to the
-                    ' no-match branch.
-                    If Not objSelResult Is Nothing AndAlso objSelResult.Status = 5100 AndAlso
+                    ' A cancelled or empty result falls through to the no-match branch.
+                    If Not objSelResult Is Nothing AndAlso objSelResult.Status = PromptStatus.OK AndAlso
                        Not objSelResult.Value Is Nothing AndAlso objSelResult.Value.GetObjectIds.Length > 0 Then
 
                         Dim arr_ResultOids() As Autodesk.AutoCAD.DatabaseServices.ObjectId = Nothing
