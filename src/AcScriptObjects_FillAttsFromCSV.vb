@@ -329,8 +329,7 @@ Public Class AcScriptObjects_FillAttsFromCSV
                             ' those are skipped.
                             If TypeOf objEnt Is BlockReference Then
                                 Dim brSourceBlock As BlockReference = objEnt
-                                Dim bIdCollection As Autodesk.AutoCAD.DatabaseServices.AttributeCollection = brSourceBlock.AttributeCollection
-                                Dim idValue As String = BlockRefGetAttValue(acTrans, bIdCollection, SearchBlkIDAttribute)
+                                Dim idValue As String = BlockRefGetAttValue(acTrans, brSourceBlock.AttributeCollection, SearchBlkIDAttribute)
 
                                 ' Blocks whose ID value has no row in the file are left unchanged.
                                 If csvDataList.ContainsKey(idValue) Then
