@@ -191,7 +191,7 @@ Public Class AcScriptObjects_ClosePolys
 
             ret = False
         Finally
-            If trans IsNot Nothing Then CType(trans, IDisposable).Dispose()
+            If trans IsNot Nothing Then trans.Dispose()
             If lock IsNot Nothing Then lock.Dispose()
         End Try
         Return ret
