@@ -196,7 +196,7 @@ Public Class AcScriptObjects_BlockNormalToPositiveZ
                         BlRef.UpgradeOpen()
                         Dim ins_pt_before As Point3d = BlRef.Position
 
-                        Dim bMatrix_Error As Boolean = False
+                        Dim bMatrix_OK As Boolean = False
                         Try
                             Dim M_elems = BlRef.BlockTransform.ToArray
                             M_elems(0) = -M_elems(0)
@@ -205,9 +205,9 @@ Public Class AcScriptObjects_BlockNormalToPositiveZ
                             M_elems(10) = -M_elems(10)
                             Dim M_new = New Matrix3d(M_elems)
                             BlRef.BlockTransform = M_new
-                            bMatrix_Error = True
+                            bMatrix_OK = True
                         Catch ex As Exception
-                            bMatrix_Error = False
+                            bMatrix_OK = False
                         End Try
                         Dim ins_pt_after As Point3d = BlRef.Position
                         Dim moveInsPt As Matrix3d = Matrix3d.Displacement(ins_pt_after.GetVectorTo(ins_pt_before))
