@@ -163,14 +163,14 @@ Public Class AcScriptObjects_CADDIV_PolyVertexAdd
 			End If
 			' Opened for read; VertexAdd upgrades it to write only when it actually inserts a
 			' vertex.
-			Dim EntID As Curve = TORTERIOAcadConn.TORTERIOAcTools.selectSingleCurve(trAct, AcadDoc, zeilu, OpenMode.ForRead, False)
+			Dim SelCurve As Curve = TORTERIOAcadConn.TORTERIOAcTools.selectSingleCurve(trAct, AcadDoc, zeilu, OpenMode.ForRead, False)
 			' Each loop pass adds one vertex. The loop ends when VertexAdd returns False because
 			' the point prompt or the drag was not accepted or an error was logged. With no
 			' selection nothing is committed and True is still returned.
-			If EntID IsNot Nothing Then
-                Do While VertexAdd(trAct, AcadDoc, EntID)
+			If SelCurve IsNot Nothing Then
+                Do While VertexAdd(trAct, AcadDoc, SelCurve)
                     ' Redraws so the previous insertion is visible before the next pick.
-                    EntID.Draw()
+                    SelCurve.Draw()
                 Loop
 				' All insertions are committed together. On an exception the transaction is
 				' disposed uncommitted in Finally, so every insertion of this run is discarded.
@@ -236,7 +236,7 @@ Public Class AcScriptObjects_CADDIV_PolyVertexAdd
                 Dim gripIndex As Integer = CInt(Int(paramStartGrip + 1))
                 ' The end width of the segment that is split (gripIndex - 1; gripIndex itself is past the
                 ' last vertex on the closing segment of a closed polyline).
-                Dim BogenAkt = PL.GetEndWidthAt(gripIndex - 1)
+                Dim BreiteAkt = PL.GetEndWidthAt(gripIndex - 1)
 
                 ' Z is dropped; polyline vertices are 2D.
                 Dim PntP2d As New Point2d(PLvor.X, PLvor.Y)
@@ -270,7 +270,7 @@ Public Class AcScriptObjects_CADDIV_PolyVertexAdd
 
                 ' Bulge 0 on the new vertex and on the one before it makes both new segments
                 ' straight; the new vertex takes the segment's end width as its start and end width.
-                PL.AddVertexAt(gripIndex, PntP2d, 0, BogenAkt, BogenAkt)
+                PL.AddVertexAt(gripIndex, PntP2d, 0, BreiteAkt, BreiteAkt)
                 PL.SetBulgeAt(gripIndex - 1, 0)
 
                 ' The vertex is inserted at the picked point, then moved to where the drag left
