@@ -231,13 +231,13 @@ Public Class AcScriptObjects_IslandGenerate
             Dim newIntern As New List(Of TORTERIOCurve)
             For Each currInn As TORTERIOCurve In innerents
                 If mmath.IsCompInArea(currOuter.pnts, currInn.pnts) Then
-                    Dim doAdd As Boolean = False
+                    Dim isDuplicate As Boolean = False
                     ' An inner that mmath.cmpArea matches with one already kept is skipped, so of
                     ' two such curves only the first is joined.
                     For Each currEx As TORTERIOCurve In newIntern
-                        If mmath.cmpArea(currEx.pnts, currInn.pnts) Then doAdd = True
+                        If mmath.cmpArea(currEx.pnts, currInn.pnts) Then isDuplicate = True
                     Next
-                    If doAdd = False Then
+                    If isDuplicate = False Then
                         newIntern.Add(currInn)
                     End If
 
@@ -250,16 +250,16 @@ Public Class AcScriptObjects_IslandGenerate
                 ' Drops any candidate that lies inside another candidate, so only the outermost
                 ' islands are joined; islands nested within an island stay untouched.
                 For Each A As TORTERIOCurve In newIntern
-                    Dim Add As Boolean = False
+                    Dim isInsideOther As Boolean = False
                     For Each B As TORTERIOCurve In newIntern
                         If (B.oricurve.ObjectId <> A.oricurve.ObjectId) Then
                             If mmath.IsCompInArea(B.pnts, A.pnts) = True Then
-                                Add = True
+                                isInsideOther = True
                             End If
                         End If
                     Next
 
-                    If Add = False Then
+                    If isInsideOther = False Then
                         newInTemp.Add(A)
                     End If
                 Next
