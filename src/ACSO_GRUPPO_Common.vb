@@ -97,8 +97,8 @@ Public Class AcScriptObjects_BindXRefs
             Dim layeroffunc As String = ";" 'names of all xref layers that are off
             Dim acLyrTbl As Autodesk.AutoCAD.DatabaseServices.LayerTable
             acLyrTbl = ta.GetObject(AcadDoc.Database.LayerTableId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
-            For Each layername As Autodesk.AutoCAD.DatabaseServices.ObjectId In acLyrTbl
-                Dim actstlayer As Autodesk.AutoCAD.DatabaseServices.LayerTableRecord = DirectCast(ta.GetObject(layername, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.LayerTableRecord)
+            For Each layerId As Autodesk.AutoCAD.DatabaseServices.ObjectId In acLyrTbl
+                Dim actstlayer As Autodesk.AutoCAD.DatabaseServices.LayerTableRecord = DirectCast(ta.GetObject(layerId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.LayerTableRecord)
                 ' Only names with "|" are xref-dependent layers. Local layers keep their state
                 ' and are left out.
                 If actstlayer.Name.Contains("|") Then
@@ -139,11 +139,11 @@ Public Class AcScriptObjects_BindXRefs
                     ' uppercased because layer names compare case-insensitively.
                     layerfrostfunc = layerfrostfunc.Replace("|", "$0$").ToUpper
                     layeroffunc = layeroffunc.Replace("|", "$0$").ToUpper
-                    For Each layername As Autodesk.AutoCAD.DatabaseServices.ObjectId In acLyrTbl
+                    For Each layerId As Autodesk.AutoCAD.DatabaseServices.ObjectId In acLyrTbl
                         ' A layer that cannot be opened or changed is skipped, so the rest are
                         ' still restored.
                         Try
-                            Dim actstlayer As Autodesk.AutoCAD.DatabaseServices.LayerTableRecord = DirectCast(ta.GetObject(layername, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.LayerTableRecord)
+                            Dim actstlayer As Autodesk.AutoCAD.DatabaseServices.LayerTableRecord = DirectCast(ta.GetObject(layerId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.LayerTableRecord)
                             ' Layer "0" is never frozen or switched off here.
                             If actstlayer.Name <> "0" Then
                                 ' The ";" on both sides forces a whole-name match, so "A$0$W"
@@ -377,14 +377,14 @@ Public Class AcScriptObjects_SaveAs
 
                 Dim dbcoll As Autodesk.AutoCAD.DatabaseServices.DBObjectCollection = TORTERIOAcadConn.TORTERIOAcTools.SelectionSet_to_DBObjectCollection(ss, ta, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
 
-                For Each id As Autodesk.AutoCAD.DatabaseServices.BlockReference In dbcoll
-                    Dim newattname As String = TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(ta, id.AttributeCollection, attname)
+                For Each blRef As Autodesk.AutoCAD.DatabaseServices.BlockReference In dbcoll
+                    Dim newattval As String = TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(ta, blRef.AttributeCollection, attname)
                     ' An empty value is replaced by the next one. Once a non-empty value is
                     ' held, any different value turns the result into "XXX".
                     If attval = String.Empty Then
-                        attval = newattname
+                        attval = newattval
                     Else
-                        If attval <> newattname Then
+                        If attval <> newattval Then
                             attval = "XXX"
                             Exit For
                         End If
