@@ -163,15 +163,15 @@ Imports System.ComponentModel.Design
     End Function
 
     Public Overrides Function initAssembly(Path As String) As Boolean
-        Dim strReturn As Boolean = False
+        Dim bReturn As Boolean = False
 
         Try
 
-            strReturn = True
+            bReturn = True
         Catch ex As Exception
         End Try
 
-        Return strReturn
+        Return bReturn
     End Function
 
     Public Overrides Function executeFunction(AcadDoc As Document) As Boolean
