@@ -96,15 +96,15 @@ Public Class AcScriptObjects_DeleteLayer
     ''' touched here. An exception ends the scan of this record silently, and the caller goes on
     ''' with the next record.
     ''' </summary>
-    Private Sub CleanLayersByBTR(ByVal acaddoc As Document, ta As Transaction, btr As BlockTableRecord, layername As String)
+    Private Sub CleanLayersByBTR(ByVal acaddoc As Document, ta As Transaction, btr As BlockTableRecord, layerNames As String)
         Try
-            If layername <> "0" Then
+            If layerNames <> "0" Then
                 'Check all Entities in Blocks
                 For Each objid As ObjectId In btr
                     ' Opening with forceOpenOnLockedLayer True lets entities on locked layers be
                     ' erased too.
                     Dim e As Entity = ta.GetObject(objid, OpenMode.ForWrite, False, True)
-                    If layername.ToLower.Contains(";" & e.Layer.ToLower & ";") Then
+                    If layerNames.ToLower.Contains(";" & e.Layer.ToLower & ";") Then
                         e.Erase()
                     End If
                 Next
