@@ -263,7 +263,7 @@ Public Class AcScriptObjects_BlRepl
                 dbObjColl = Nothing
 
                 If Not blkColl Is Nothing AndAlso blkColl.Count > 0 Then
-                    ' All found references are opened ForWrite inside acTrans, so the erase at 368
+                    ' All found references are opened ForWrite inside acTrans, so the erase below
                     ' normally needs no upgrade.
                     dbObjColl = TORTERIOAcConn.TORTERIOAcTools.DBObjectIDCollection_to_DBObjectCollection(blkColl, acTrans, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
                 Else
@@ -391,8 +391,8 @@ Public Class AcScriptObjects_BlRepl
                                             If sAttributes(iAttCount).Contains("|") Then
                                                 ' Only the first two pieces of an entry are used.
                                                 ' "A|B|C" maps A to B, and "A|" gives an empty
-                                                ' target name. Entries without '|' are skipped at
-                                                ' 333.
+                                                ' target name. Entries without '|' are skipped by
+                                                ' the check above.
                                                 Dim sAttOld As String = sAttributes(iAttCount).Split("|")(0)
                                                 Dim sAttNew As String = sAttributes(iAttCount).Split("|")(1)
                                                 ' %BLOCKNAME% is matched case-insensitively. For
@@ -460,7 +460,7 @@ Public Class AcScriptObjects_BlRepl
 
                     ' The commit that follows also runs when the new block could not be found or
                     ' imported. The count is 0 then, but anything already done through acTrans,
-                    ' such as the layer from 234, is kept.
+                    ' such as the layer created above, is kept.
                     If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                         TORTERIOAcConn.TORTERIOAcConn.AcSendMessage(pOldBlockName & " - Blöcke ersetzt: " & iCount.ToString)
                     Else
