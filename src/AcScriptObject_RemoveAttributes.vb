@@ -437,8 +437,7 @@ Public Class AcScriptObjects_RemoveAttributes
     <Browsable(True)>
     <DisplayName("Block-Layername")>
     <Description("Layer of block-insertions to modify (multiple names separated by ';', wildchar allowed)." &
-        Global.Microsoft.VisualBasic.ChrW(13) &
-        Global.Microsoft.VisualBasic.ChrW(10) &
+        vbCrLf &
         "Layer von Blockeinfügungen (Mehrfachangaben durch ';' getrennt, Wildchar zulässig)")>
     <Category("Function-Details")>
     Public Property SearchLayerName() As String
@@ -479,8 +478,7 @@ Public Class AcScriptObjects_RemoveAttributes
     <Browsable(True)>
     <DisplayName("Delete Attribute from BlockDef")>
     <Description("Attribute should be removed from the Block-Defintion too (not just from the Block-Insertions)." &
-        Global.Microsoft.VisualBasic.ChrW(13) &
-        Global.Microsoft.VisualBasic.ChrW(10) &
+        vbCrLf &
         "Löschen des Attributs auch aus der Blockdefinition (sollte zwecks sauberer Struktur so gemacht werden).")>
     <Category("Function-Details")>
     Public Property DeleteFromDef As Boolean
