@@ -92,13 +92,13 @@ Public Class AcScriptObjects_DeleteLayer
     End Property
 
     ''' <summary>
-    ''' Erases the entities of one block table record whose layer matches. Layer "0" is never
-    ''' touched here. An exception ends the scan of this record silently, and the caller goes on
-    ''' with the next record.
+    ''' Erases the entities of one block table record whose layer matches. When layer "0" alone is
+    ''' given (";0;"), the record is left as it is. An exception ends the scan of this record
+    ''' silently, and the caller goes on with the next record.
     ''' </summary>
     Private Sub CleanLayersByBTR(ByVal acaddoc As Document, ta As Transaction, btr As BlockTableRecord, layerNames As String)
         Try
-            If layerNames <> "0" Then
+            If layerNames <> ";0;" Then
                 'Check all Entities in Blocks
                 For Each objid As ObjectId In btr
                     ' Opening with forceOpenOnLockedLayer True lets entities on locked layers be

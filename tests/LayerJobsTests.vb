@@ -58,6 +58,10 @@ Public Class LayerJobsTests
         Assert.False(HasLayer(d, "WALL") OrElse HasLayer(d, "X2"))
         Assert.Equal("WALLS,X", LayersLeft(d))
         Assert.Equal("X", LayersLeft(d, "BLK") & LayersLeft(d, BlockTableRecord.PaperSpace))
+        ' Layer 0 alone: its model space objects go, the block definitions keep theirs.
+        Dim z As New Drawing("LayerTableRecord Name=0" & vbLf & "BlockTableRecord Name=*Model_Space" & vbLf & "Line Layer=0" & vbLf & "BlockTableRecord Name=DOOR" & vbLf & "Line Layer=0")
+        Assert.Contains("Result: True", z.Run("DeleteLayer Layername=0"))
+        Assert.Equal("|0", LayersLeft(z) & "|" & LayersLeft(z, "DOOR"))
     End Sub
 
     <Fact> Public Sub LayerRename_ToAnExistingLayer_MovesEverythingWithAttributesAndErasesTheOld()
